@@ -1,0 +1,235 @@
+Option Compare Text
+''' <summary>
+''' One queued command: arrival times, replay times (arrival plus DelayTime seconds), payload, reply
+''' connection and display text.
+''' </summary>
+<Serializable()>
+Public Class CommandList
+    Public utctime As Date
+    Public localtime As Date
+    Public scheduledlocaltime As Date
+    Public scheduledutctime As Date
+    Public data As Object
+    Public _guid As String
+    Public datatype As CommandType
+    Public resendboolean As Boolean = False
+    Private _delaytime As Integer = 0
+    Private _shortdatastring As String = ""
+    Public returnhandle 'the TCP/UDP/WS connection that the reply should be sent too
+    Sub UpdateReturnHandle(ByVal t)
+        Me.returnhandle = t
+    End Sub
+    Sub New(ByVal datatype As CommandType, ByVal data As Object, ByVal returnhandle As Object, ByVal delaytime As Integer)
+        ' Arrival times are set before DelayTime because its setter derives the scheduled times
+        ' from them.
+        utctime = Date.UtcNow
+        localtime = Date.Now
+        Me.DelayTime = delaytime
+        _guid = Guid.NewGuid.ToString
+        Me.datatype = datatype
+        Me.data = data
+        Me.returnhandle = returnhandle
+        ' For these types, data must expose length and data members, as tcpdata and udpdata do;
+        ' late binding throws otherwise.
+        If datatype = CommandList.CommandType.TCP Or datatype = CommandList.CommandType.UDP Or datatype = CommandList.CommandType.DATACLIENT Then
+            Dim length As Integer = Math.Min(data.length, 10)
+            ' shortbytes(10) holds 11 bytes; any not copied stay zero and decode as NUL
+            ' characters.
+            Dim shortbytes(10) As Byte
+            Array.Copy(data.data, shortbytes, length)
+            _shortdatastring = System.Text.Encoding.UTF8.GetString(shortbytes)
+        End If
+    End Sub
+    Sub UpdateData(ByVal t As Object, datatype As CommandType)
+        Me.data = t
+        ' The short display text is rebuilt only for TCP and DATACLIENT payloads.
+        If datatype = CommandList.CommandType.TCP Then
+            Dim length As Integer = Math.Min(t.length, 10)
+            Dim shortbytes(10) As Byte
+            Array.Copy(t.data, shortbytes, length)
+            _shortdatastring = System.Text.Encoding.UTF8.GetString(shortbytes)
+        ElseIf datatype = CommandList.CommandType.DATACLIENT Then
+            Dim length As Integer = Math.Min(t.length, 10)
+            Dim shortbytes(10) As Byte
+            Array.Copy(t.data, shortbytes, length)
+            _shortdatastring = System.Text.Encoding.UTF8.GetString(shortbytes)
+        End If
+    End Sub
+    ''' <summary>
+    ''' time is parsed as the scheduled local time, and arrival is set back by offset. "12:00:00"
+    ''' with a one-hour offset gives arrival 11:00:00. For TZD the offset is ignored, so arrival
+    ''' equals schedule. _delaytime is not changed.
+    ''' </summary>
+    Sub UpdateExecutionTime(ByVal time As String, offset As TimeSpan)
+        If datatype = CommandList.CommandType.TZD Then
+            offset = New TimeSpan(0, 0, 0, 0)
+        End If
+        Dim localspecificTimeWithOutOffset As Date = Date.Parse(time)
+        Dim localspecificTimeInOtherWithOffset As Date = localspecificTimeWithOutOffset.Subtract(offset)
+        Me.localtime = localspecificTimeInOtherWithOffset
+        Me.scheduledlocaltime = localspecificTimeWithOutOffset
+        ' ToUniversalTime treats the Unspecified kind from Date.Parse as local time.
+        Me.utctime = Me.localtime.ToUniversalTime
+        Me.scheduledutctime = Me.scheduledlocaltime.ToUniversalTime
+    End Sub
+    ReadOnly Property ReturnHandleID
+        Get
+            ' returnhandle must carry an id member for these four types; any other type gives "".
+            If datatype = CommandList.CommandType.TCP Then Return returnhandle.id
+            If datatype = CommandList.CommandType.UDP Then Return returnhandle.id
+            If datatype = CommandList.CommandType.WS Then Return returnhandle.id
+            If datatype = CommandList.CommandType.DATACLIENT Then Return returnhandle.id
+            Return ""
+        End Get
+    End Property
+    ReadOnly Property ShortDataString
+        Get
+            Return _shortdatastring
+        End Get
+    End Property
+    ReadOnly Property LocalTimeString
+        Get
+            ' 24-hour time first, then day/month/year.
+            Return Me.localtime.ToString("HH:mm:ss dd/MM/yyyy")
+        End Get
+    End Property
+
+    ReadOnly Property UTCTimeString
+        Get
+            Return Me.utctime.ToString("HH:mm:ss dd/MM/yyyy")
+        End Get
+    End Property
+
+    ReadOnly Property ScheduledTimeString
+        Get
+            Return Me.scheduledlocaltime.ToString("HH:mm:ss dd/MM/yyyy")
+        End Get
+    End Property
+
+    ReadOnly Property ScheduledUTCTimeString
+        Get
+            Return Me.scheduledutctime.ToString("HH:mm:ss dd/MM/yyyy")
+        End Get
+    End Property
+
+    ReadOnly Property DataString
+        Get
+            Dim dataprocess
+            Select Case datatype
+                Case CommandType.AXIA
+                    ' All three console types name their control through AxiaControl.ControlType.
+                    ' Only control values 11 to 20 add a suffix.
+                    Dim commandtypetext As String = [Enum].GetName(GetType(AxiaControl.ControlType), data.axiacontrol)
+                    Dim eq As String = ""
+                    Select Case data.axiacontrol
+                        Case 0, 1, 2, 3, 4, 5, 6, 7, 8, 9, 10
+                        Case 11, 12, 13, 14, 15, 16, 17, 18, 19, 20
+                            eq = " -" & Chr(data.type)
+                    End Select
+                    dataprocess = commandtypetext & eq
+                Case CommandType.WS
+                    Dim commandtypetext As String = [Enum].GetName(GetType(AxiaControl.ControlType), data.wscontrol)
+                    Dim eq As String = ""
+                    Select Case data.wscontrol
+                        Case 0, 1, 2, 3, 4, 5, 6, 7, 8, 9, 10
+                        Case 11, 12, 13, 14, 15, 16, 17, 18, 19, 20
+                            eq = " -" & If(data.type.ToString.ToLower = "true", "1", "0")
+                    End Select
+                    dataprocess = commandtypetext & eq
+                Case CommandType.EMBER
+                    Dim commandtypetext As String = [Enum].GetName(GetType(AxiaControl.ControlType), data.emberpluscontrol)
+                    Dim eq As String = ""
+                    Select Case data.emberpluscontrol
+                        Case 0, 1, 2, 3, 4, 5, 6, 7, 8, 9, 10
+                        Case 11, 12, 13, 14, 15, 16, 17, 18, 19, 20
+                            ' Only a type of "76" shows True.
+                            eq = " -" & If(data.type = "76", "True", "False")
+                    End Select
+                    dataprocess = commandtypetext & eq
+                Case CommandType.TCP
+                    If ShortDataString IsNot Nothing Then
+                        ' Holds at most the first 10 bytes; "..." is appended whatever the real
+                        ' length.
+                        dataprocess = ShortDataString.ToString.Replace(vbCrLf, "\r\n").Replace("vbcr", "\r").Replace("vblf", "\n") & "..."
+                    Else
+                        dataprocess = "..."
+                    End If
+                Case CommandType.UDP
+                    If ShortDataString IsNot Nothing Then
+                        dataprocess = ShortDataString.ToString.Replace(vbCrLf, "\r\n").Replace("vbcr", "\r").Replace("vblf", "\n") & "..."
+                    Else
+                        dataprocess = "..."
+                    End If
+                Case CommandType.DATACLIENT
+                    If ShortDataString IsNot Nothing Then
+                        dataprocess = ShortDataString.ToString.Replace(vbCrLf, "\r\n").Replace("vbcr", "\r").Replace("vblf", "\n") & "..."
+                    Else
+                        dataprocess = "..."
+                    End If
+                Case CommandType.TZD
+                    dataprocess = data.offset
+            End Select
+            Return dataprocess
+        End Get
+    End Property
+    ReadOnly Property DataTypeString
+        Get
+            Dim dataprocess
+            Select Case datatype
+                Case CommandType.AXIA
+                    dataprocess = [Enum].GetName(GetType(CommandType), datatype)
+                Case CommandType.TCP
+                    ' TCP shows the handle's port, UDP its _RXPORT and DATACLIENT its name, so
+                    ' returnhandle must carry that member.
+                    dataprocess = [Enum].GetName(GetType(CommandType), datatype) & " " & returnhandle.port
+                Case CommandType.UDP
+                    dataprocess = [Enum].GetName(GetType(CommandType), datatype) & " " & returnhandle._RXPORT
+                Case CommandType.DATACLIENT
+                    dataprocess = [Enum].GetName(GetType(CommandType), datatype) & " " & returnhandle.name
+                Case CommandType.TZD
+                    dataprocess = "DelayChange"
+                Case CommandType.WS
+                    dataprocess = "WheatStone"
+                Case CommandType.EMBER
+                    dataprocess = "Ember+"
+            End Select
+            Return dataprocess
+        End Get
+    End Property
+
+    Public Sub New()
+
+    End Sub
+    ''' <summary>
+    ''' The short display text is kept, so TCP, UDP and DATACLIENT rows still show text afterwards.
+    ''' </summary>
+    Public Sub RemoveDataPacket()
+        data = Nothing
+    End Sub
+    ''' <summary>
+    ''' Setting this re-derives both scheduled times from the arrival times. Arrival 10:00:00 with
+    ''' 90 gives 10:01:30.
+    ''' </summary>
+    Property DelayTime As Integer
+        Get
+            Return _delaytime
+        End Get
+        Set(value As Integer)
+            _delaytime = value
+            Me.scheduledlocaltime = Me.localtime.AddSeconds(value)
+            Me.scheduledutctime = Me.utctime.AddSeconds(value)
+        End Set
+    End Property
+    Sub UpdateDelayTime(value As Integer)
+        DelayTime = value
+    End Sub
+    Public Enum CommandType
+        TCP = 0
+        UDP = 1
+        AXIA = 2
+        WS = 3
+        EMBER = 4
+        TZD = 5
+        DATACLIENT = 6
+    End Enum
+End Class

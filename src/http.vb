@@ -1,0 +1,324 @@
+Option Compare Text
+
+Imports System.IO
+Imports WebSocketSharp
+Imports WebSocketSharp.Server
+Imports Newtonsoft.Json
+Imports Newtonsoft.Json.Linq
+Imports System.Text
+Imports LiteDB
+Imports System.Net
+
+Partial Public Class Http
+
+
+    Public db As LiteDatabase
+    <JsonIgnore()>
+    Public logger As log4net.ILog
+
+
+    Public Sub Writeline(sw As Stream, str As String)
+        Dim b As Byte() = UTF8Encoding.UTF8.GetBytes(str + vbLf)
+        sw.Write(b, 0, b.Length)
+    End Sub
+
+    Public Sub WriteIcy(guid As String, web As WebSocketSharp.Net.HttpListenerResponse)
+        Dim sw As IO.Stream = TryCast(web.OutputStream, WebSocketSharp.Net.ResponseStream).GetBaseStream
+        Writeline(sw, "HTTP/1.1 200 OK")
+        Writeline(sw, "Access-Control-Allow-Origin: *")
+        Writeline(sw, "Content-Type: audio/mpeg")
+        Writeline(sw, "rp-guid: " & guid)
+        Writeline(sw, "icy-br: 8")
+        Writeline(sw, "ice-audio-info: bitrate=8;samplerate=48000;channels=2")
+        Writeline(sw, "icy-description: MP3 8 Kbps")
+        Writeline(sw, "icy-genre: TimezoneDelayService")
+        Writeline(sw, "icy-name: TimezoneDelayService")
+        Writeline(sw, "icy-pub: 1")
+        Writeline(sw, "icy-url: http://www.streamvendor.example")
+        Writeline(sw, "Transfer-Encoding: identity")
+        Writeline(sw, "Connection: keep-alive")
+        Writeline(sw, "")
+    End Sub
+
+
+    Public Function processintialGet(data As String, sw As Stream, header As DordaTroHttpListnerResponse) As String
+
+
+        Dim username As String = ""
+        Dim pass As String = ""
+        Dim mypasshash As String = ""
+        Dim t As Date = Date.Now.ToUniversalTime
+        Dim t1 As Date
+        Dim isloginsuccess As Boolean = False
+
+
+        Dim cookie As String = ""
+        t1 = t.Add(New TimeSpan(1, 0, 0, 0))
+
+        Dim form() As String
+        Dim mycookieuser As tzduser = Nothing
+
+
+
+        If data.Contains("member_name") And data.Contains("member_password") Then
+            data = System.Uri.UnescapeDataString(data)
+            form = data.Split("&")
+            username = form(0).Replace("member_name=", "")
+
+            'check if there is a domain and group in the username
+            If username.Contains("\") Then
+                mypasshash = Left(username, username.IndexOf("\"))
+                username = username.Replace(mypasshash, "").Replace("\", "")
+            End If
+            pass = System.Uri.UnescapeDataString(form(1).Replace("member_password=", "").Replace("+", " ").Replace("%2B", "+"))
+
+            'get the user with the username above
+
+            Dim col As LiteCollection(Of tzduser) = db.GetCollection(Of tzduser)("users")
+            col.EnsureIndex(Function(x) x.Username)
+            Dim ed As IEnumerable(Of tzduser) = col.Find(Function(x) x.Username.Equals(username), 0, Integer.MaxValue)
+
+            mycookieuser = ed.ElementAtOrDefault(0)
+            If ed IsNot Nothing And ed.Count > 0 Then
+                mypasshash = PasswordHash.Decode(mycookieuser.Password)
+                If pass = mypasshash Then
+                    isloginsuccess = True
+                Else
+                    Return sendLoginFormError(sw, "Error Wrong Password")
+                End If
+
+            Else
+                Return sendLoginFormError(sw, "Error No User Found")
+            End If
+
+
+        Else
+                Return sendLoginFormError(sw, "Error in Form")
+        End If
+
+        'output the html of the index page
+        If isloginsuccess Then
+            Dim selector As String = Guid.NewGuid.ToString
+            Dim sessionID As String = Guid.NewGuid.ToString
+            Dim passhash As String = PasswordHash.Encode(selector)
+            Dim sessionIDHash As String = PasswordHash.Encode(sessionID)
+
+            'we need to put in session and state of things.
+            Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+
+            data2.EnsureIndex(Function(x) x.Username)
+            Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.Username.Equals(username) And x.isExpired = False, 0, Integer.MaxValue)
+
+            If col2 IsNot Nothing And col2.Count > 0 Then
+                'expire existing sessions
+                For i As Integer = 0 To col2.Count - 1
+                    Dim c As RPCookie = col2.ElementAtOrDefault(i)
+                    c.isExpired = True
+                    data2.Update(c)
+                Next
+            End If
+
+
+            Dim mysesid As String = Guid.NewGuid.ToString
+            Dim mycookie As WebSocketSharp.Net.Cookie = New WebSocketSharp.Net.Cookie("JSESSIONID", mysesid)
+
+            If data.Contains("remember") Then
+                mycookie.Expires = t1
+            End If
+
+            header.httplisenter.AppendCookie(mycookie)
+
+
+            'create a cookie referance for this session id
+            Dim mynewcookie As New RPCookie With {.Username = username, .PasswordHash = passhash, .SelectorHash = sessionIDHash, .Expirey = t1.ToString("dd-MM-yyyy HH:mm:ss"), .SessionID = mysesid}
+            data2.Insert(mynewcookie)
+
+            'add this user to holder
+            header.rpuser = New CookieUser With {.cookie = mynewcookie}
+
+            logger.Info("User logged in: " & username)
+
+            Return sendIndexPageLoggedInString(username)
+        End If
+        Return sendLoginFormError(sw, "Login Failed")
+    End Function
+
+    Public Sub expireSession(header As ExtendedCookie)
+        Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+
+        data2.EnsureIndex(Function(x) x.SessionID)
+        Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.SessionID.Equals(header.cookie("JSESSIONID").Value), 0, Integer.MaxValue)
+
+        If col2 IsNot Nothing And col2.Count > 0 Then
+            data2.Delete(col2.ElementAtOrDefault(0).Id)
+        End If
+    End Sub
+
+    Public Function ReadAllBytes(instream As Stream) As Byte()
+        Dim mydata() As Byte
+        If TypeOf instream Is MemoryStream Then Return (CType(instream, MemoryStream)).ToArray()
+
+        Using memStream = New MemoryStream()
+            instream.CopyTo(memStream)
+            mydata = memStream.ToArray()
+        End Using
+        Return mydata
+    End Function
+
+    Public Function checkIsLoggedInandAdmin(rpuser As ExtendedCookie)
+        If rpuser.isAdmin Then
+            Return True
+        End If
+        Return False
+    End Function
+
+    Public Function checkIsLoggedIn(user As ExtendedCookie)
+        If user.isLoggedin Then
+            Return True
+        End If
+        Return False
+    End Function
+
+    Public Function cookieCollectionToList(cookie As System.Net.CookieCollection) As Dictionary(Of String, String)
+        If cookie IsNot Nothing Then
+            Dim mylist As Dictionary(Of String, String) = New Dictionary(Of String, String)()
+            For i As Integer = 0 To cookie.Count - 1
+                mylist.Add(cookie(i).Name, cookie(i).Value)
+            Next
+            Return mylist
+        End If
+        Return Nothing
+    End Function
+
+    Public Function cookieCollectionToList(cookie As WebSocketSharp.Net.CookieCollection) As Dictionary(Of String, String)
+        If cookie IsNot Nothing Then
+            Dim mylist As Dictionary(Of String, String) = New Dictionary(Of String, String)()
+            For i As Integer = 0 To cookie.Count - 1
+                mylist.Add(cookie(i).Name, cookie(i).Value)
+            Next
+            Return mylist
+        End If
+        Return Nothing
+    End Function
+
+    Public Function expireSessionfromUsername(id As String)
+
+        Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+        data2.EnsureIndex(Function(x) x.Username)
+        Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.Username.Equals(id), 0, Integer.MaxValue)
+
+        If col2 IsNot Nothing And col2.Count > 0 Then
+            data2.Delete(col2.ElementAtOrDefault(0).Id)
+            Return True
+        End If
+
+        Return False
+    End Function
+
+    Public Function expireSessionfromID(id As String)
+
+        Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+
+        data2.EnsureIndex(Function(x) x.SessionID)
+        Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.SessionID.Equals(id), 0, Integer.MaxValue)
+
+        If col2 IsNot Nothing And col2.Count > 0 Then
+            data2.Delete(col2.ElementAtOrDefault(0).Id)
+            Return True
+        End If
+
+        Return False
+    End Function
+
+
+    Public Function sendIndexPageLoggedInString(rpuser As String) As String
+
+        Dim user As tzduser = getUserFromCookie(rpuser)
+
+        Dim doc As New HtmlAgilityPack.HtmlDocument()
+        doc.Load(GetEmbeddedResource(".index.html"))
+
+
+        Dim tst As HtmlAgilityPack.HtmlNode = doc.DocumentNode.SelectSingleNode("//head/title")
+        tst.InnerHtml = System.Net.Dns.GetHostName
+
+        tst = doc.DocumentNode.SelectSingleNode("//button[@id='logout']")
+        tst.InnerHtml = "<i class=""fa fa-user"" aria-hidden=""true""></i> Logout<span class=""d-none d-sm-inline""></span>"
+
+
+        Return doc.DocumentNode.OuterHtml
+    End Function
+
+
+    Public Function sendLoginFormError(sw As Stream, [error] As String)
+
+        Dim doc As New HtmlAgilityPack.HtmlDocument()
+        doc.Load(GetEmbeddedResource(".login.html"))
+
+
+        Dim newnode As HtmlAgilityPack.HtmlNode = doc.DocumentNode.SelectSingleNode("//div[@id='error-message']")
+        newnode.InnerHtml = [error]
+
+        newnode = doc.DocumentNode.SelectSingleNode("//form[@id='frmLogin']")
+        newnode.Attributes.Item("Class").Value = "login-form ahashakeheartache"
+
+
+        Return doc.DocumentNode.OuterHtml
+    End Function
+
+    Public Shared Function getUserFromSessionID(db As LiteDatabase, user As ExtendedCookie) As tzduser
+        If user.cookie("JSESSIONID") IsNot Nothing Then
+            Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+
+            data2.EnsureIndex(Function(x) x.SessionID)
+
+            Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.SessionID.Equals(user.cookie("JSESSIONID").Value), 0, Integer.MaxValue)
+            If col2 IsNot Nothing And col2.Count > 0 Then
+                Dim colr As LiteCollection(Of tzduser) = db.GetCollection(Of tzduser)("users")
+                colr.EnsureIndex(Function(x) x.Username)
+
+                Dim ed As IEnumerable(Of tzduser) = colr.Find(Function(x) x.Username.Equals(col2.ElementAtOrDefault(0).Username), 0, Integer.MaxValue)
+                If ed IsNot Nothing And ed.Count > 0 Then
+                    Return ed.ElementAtOrDefault(0)
+                End If
+            End If
+        End If
+        Return Nothing
+    End Function
+
+    Public Function getUserFromCookie(user As String) As tzduser
+        Dim colr As LiteCollection(Of tzduser) = db.GetCollection(Of tzduser)("users")
+        colr.EnsureIndex(Function(x) x.Username)
+
+        Dim ed As IEnumerable(Of tzduser) = colr.Find(Function(x) x.Username.Equals(user), 0, Integer.MaxValue)
+        If ed IsNot Nothing And ed.Count > 0 Then
+            Return ed.ElementAtOrDefault(0)
+        End If
+        Return Nothing
+    End Function
+
+    Public Function getTokenBySessionID(sessionsid As String) As RPCookie
+        Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+
+
+        data2.EnsureIndex(Function(x) x.SessionID)
+        Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.SessionID.Equals(sessionsid), 0, Integer.MaxValue)
+        If col2 IsNot Nothing And col2.Count > 0 Then
+            Return col2.ElementAtOrDefault(0)
+        End If
+        Return Nothing
+    End Function
+
+
+    Public Function getTokenByUsername(user As String) As RPCookie
+        Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+
+        data2.EnsureIndex(Function(x) x.Username)
+        Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.Username.Equals(user) And x.isExpired = False, 0, Integer.MaxValue)
+        If col2 IsNot Nothing And col2.Count > 0 Then
+            Return col2.ElementAtOrDefault(0)
+        End If
+        Return Nothing
+    End Function
+
+End Class

@@ -1,0 +1,589 @@
+Option Compare Text
+Imports System.Net, System.Net.Sockets, System.Text
+Imports TimeZoneDelayService.Helpers
+Imports log4net
+Imports Newtonsoft.Json.Linq
+
+Public Class tcpControl
+
+    Public Event raiseWebRefresh()
+    Public Delegate Sub WebsocketSendEventHandler(ByVal str As String)
+    Public Shared Event whocon(ByVal whoConnected As String)
+    Public Shared Event whodiscon(ByVal whoDisconnected As String)
+    Public Event WebsocketSend As WebsocketSendEventHandler
+
+    Public Shared AllConnectedClients As New Hashtable
+    Public Shared AllConnectedClientList As List(Of tcpControl) = New List(Of tcpControl)
+    Public Shared wait_aSec As String = ""
+
+    Dim _client As TcpClient
+    Dim data As Byte()
+    Public messageReceived, whoDisconnected, whoConnected As String
+    Public whologgedin, whologgedin_dst, whologgedin_src, is_crlf As Boolean
+
+    Property subtoBuild() As Boolean = False
+    Property subtoExit() As Boolean = False
+
+    Public TZDUnits As List(Of TZDUnit)
+
+    Private _clientIP As String
+    Public id As String
+    Public port As Integer
+    Public EPLicence As Licence
+    Public datalogger, log As ILog
+    Sub New(ByVal client As TcpClient, ByVal form As List(Of TZDUnit), ByVal port As Integer, ByVal log As ILog)
+        id = Guid.NewGuid().ToString()
+        Me.port = port
+        Me.TZDUnits = form
+        Me.log = log
+        _client = client
+        _clientIP = client.Client.RemoteEndPoint.ToString
+        tcpControl.AllConnectedClients.Add(_clientIP, Me)
+        tcpControl.AllConnectedClientList.Add(Me)
+        whoConnected = _clientIP
+        whologgedin = False
+    End Sub
+
+    Sub Start()
+        RaiseEvent whocon(Me.whoConnected)
+        Dim ja As New JArray()
+        ja.Add(New JObject(New JProperty("bdsControl", "{""port"":" & port & ", ""guid"":""4a4afd61-c991-4beb-a18c-c6fdec3117f0"",""connectedclients"":" & AllConnectedClientList.Count & "}")))
+        RaiseEvent WebsocketSend(ja.ToString) 'send message before control login
+        data = New Byte(_client.ReceiveBufferSize - 1) {}
+        _client.GetStream.BeginRead(data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
+    End Sub
+
+    Sub ReceiveMessage(ByVal ar As IAsyncResult)
+        Try
+            If _client.Connected Then
+                Dim rec As Integer
+                'All access to _client.GetStream() will be now protected on the _client.GetStream() object
+                SyncLock (_client.GetStream())
+                    rec = _client.GetStream.EndRead(ar)
+                End SyncLock
+                If rec < 1 Then
+                    _client.Close()
+                    AllConnectedClients.Remove(_clientIP)
+                    whoDisconnected = _clientIP
+                    For c = 0 To tcpControl.AllConnectedClientList.Count - 1
+                        If tcpControl.AllConnectedClientList(c)._clientIP = _clientIP Then
+                            tcpControl.AllConnectedClientList.RemoveAt(c)
+                            Exit For
+                        End If
+                    Next
+                    _clientIP = Nothing
+                    RaiseEvent whodiscon(Me.whoDisconnected)
+                    Exit Sub
+                End If
+                Dim str As String() = Split(Encoding.UTF8.GetString(data, 0, rec), vbCrLf)
+                For Each line As String In str
+                    line = line.Replace(vbCr, "")
+                    line = line.Replace(vbLf, "")
+                    If line <> "" Then
+                        is_crlf = True
+                    End If
+                    Try
+                        Dim reflectSocketIPAddress As IPAddress = IPAddress.Parse(CType(_client.Client.LocalEndPoint(), System.Net.IPEndPoint).Address.ToString)
+                        ProcessMessage(line, _clientIP, reflectSocketIPAddress.ToString())
+                    Catch ex As Exception
+                    End Try
+                Next
+
+                SyncLock (_client.GetStream())
+                    If _client.Connected Then
+                        _client.GetStream().BeginRead(data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
+                    End If
+                End SyncLock
+            End If
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    Public Sub SendMessage(ByVal message As String)
+        Try
+            SyncLock (_client.GetStream)
+                Dim ns As NetworkStream = _client.GetStream
+                Dim wrBuffer As Byte() = Encoding.ASCII.GetBytes(message)
+                If _client.Connected Then
+                    ns.Write(wrBuffer, 0, wrBuffer.Length)
+                    ns.Flush()
+                End If
+            End SyncLock
+
+        Catch ex As Exception
+        End Try
+    End Sub
+
+
+    Public Sub purgeConnected4010Client()
+        For c = 0 To tcpControl.AllConnectedClientList.Count - 1
+            Dim device As tcpControl = tcpControl.AllConnectedClientList.Item(c)
+            Try
+                device._client.Close()
+                tcpControl.AllConnectedClients.Remove(device)
+                whoDisconnected = _clientIP
+                RaiseEvent whodiscon(Me.whoDisconnected)
+            Catch ex As Exception
+            End Try
+        Next
+    End Sub
+
+
+    Public Sub disconnectConnected4010Client(ByVal ip As String, ByVal port As String)
+        For c = 0 To tcpControl.AllConnectedClientList.Count - 1
+            Dim device As tcpControl = tcpControl.AllConnectedClientList.Item(c)
+            If (device.whoConnected = ip & ":" & port) Then
+                device._client.Close()
+                tcpControl.AllConnectedClients.Remove(ip & ":" & port)
+                AllConnectedClientList.RemoveAt(c)
+                whoDisconnected = _clientIP
+                RaiseEvent whodiscon(Me.whoDisconnected)
+                Exit For
+            End If
+        Next
+    End Sub
+
+    Shared Sub broadcastmessage(ByVal msg As String, Optional ByVal subclass As String = "")
+        For c = 0 To AllConnectedClientList.Count - 1
+            Try
+                Dim device As tcpControl = AllConnectedClientList(c)
+                If (subclass <> "") And (device.GetType().GetProperty(subclass) IsNot Nothing) Then
+                    Dim logged_on As Boolean = device.GetType().GetProperty(subclass).GetValue(device)
+                    If logged_on Then
+                        Dim ns As NetworkStream = device._client.GetStream
+                        Dim wrBuffer As Byte() = Encoding.ASCII.GetBytes(msg)
+                        ns.Write(wrBuffer, 0, wrBuffer.Length)
+                        ns.Flush()
+                    End If
+                Else
+                    Dim ns As NetworkStream = device._client.GetStream
+                    Dim wrBuffer As Byte() = Encoding.ASCII.GetBytes(msg)
+                    ns.Write(wrBuffer, 0, wrBuffer.Length)
+                    ns.Flush()
+                End If
+            Catch ex As Exception
+            End Try
+        Next
+    End Sub
+
+    Sub ProcessMessage(ByVal str As String, ByVal theIP As String, ByVal ip As String)
+        Try
+            Dim word As String() = Split(str, " ")
+            SyncLock (wait_aSec)
+                If word(0) <> "" Then
+
+
+                    If word(0) = "LOGIN" Then
+                        whologgedin = True
+                        SendMessage("USER LOGGED IN" & vbCrLf)
+                        If word.Count > 1 Then
+                            If word(1) = "user" Then
+                                whologgedin = True
+
+                            End If
+
+                        End If
+
+                    ElseIf word(0) = "SET" Then
+                        If whologgedin Then
+                            If process_set_messages(str) = False Then
+                                SendMessage("ERROR IN COMMAND" & vbCrLf)
+                            End If
+                        Else
+                            SendMessage("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf)
+                        End If
+                    ElseIf word(0) = "ADD" Then
+                        If whologgedin Then
+                            If process_add_messages(str) = False Then
+                                SendMessage("ERROR IN COMMAND" & vbCrLf)
+                            End If
+                        Else
+                            SendMessage("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf)
+                        End If
+                    ElseIf word(0) = "DEL" Then
+                        If whologgedin Then
+                            If process_del_messages(str) = False Then
+                                SendMessage("ERROR IN COMMAND" & vbCrLf)
+                            End If
+                        Else
+                            SendMessage("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf)
+                        End If
+                    ElseIf word(0) = "GET" Then
+                        If str = "GET TZDUNITS" Then
+                            SendTZDUnits()
+                        ElseIf process_get_messages(str) = False Then
+                            SendMessage("ERROR IN COMMAND" & vbCrLf)
+                        End If
+                    ElseIf word(0) = "SUB" Then
+                        If whologgedin Then
+                            If process_sub_messages(str) = False Then
+                                SendMessage("ERROR IN COMMAND" & vbCrLf)
+                            End If
+                        Else
+                            SendMessage("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf)
+                        End If
+                    ElseIf word(0) = "UNSUB" Then
+                        If whologgedin Then
+                            If process_unsub_messages(str) = False Then
+                                SendMessage("ERROR IN COMMAND" & vbCrLf)
+                            End If
+                        Else
+                            SendMessage("ERROR IN COMMAND - NOT LOGGED IN" & vbCrLf)
+                        End If
+                    Else
+                        SendMessage("ERROR IN COMMAND" & vbCrLf)
+                    End If
+
+
+
+                End If
+
+            End SyncLock
+
+        Catch ex As Exception
+            SendMessage("ERROR IN COMMAND" & vbCrLf)
+        End Try
+    End Sub
+
+
+    Public Sub stop_server()
+        _client.Close()
+        AllConnectedClients.Remove(_clientIP)
+    End Sub
+    Private Function GetTZDUnit(str As String) As TZDUnit
+        Dim unit_no As String = Mid(str, str.IndexOf("DELAY_") + 7, str.IndexOf(".") - (str.IndexOf("DELAY_") + 6))
+        Try
+            Dim found1 As TZDUnit = TZDUnits.Find(Function(x) x.playerid = unit_no)
+            If (Not found1 Is Nothing) Then
+                Return found1
+            End If
+        Catch ex As Exception
+
+        End Try
+        Return Nothing
+    End Function
+
+    Private Function process_del_messages(str As String) As Boolean
+        Dim process_messages As Boolean = False
+        Dim getstr As String
+
+        Dim found1 As TZDUnit = GetTZDUnit(str)
+        getstr = str.Replace("DEL DELAY_" & found1.playerid & ".", "").Trim
+        Dim del_message As String = If(getstr.Contains("="), Left(getstr, getstr.IndexOf("=")).Trim(), getstr)
+
+        If del_message = "TCPCONTROLPORT" Then
+            Dim tcpcontrolport() As String = Split(GetSetState(getstr, "TCPCONTROLPORT"), ",")
+            For Ctrl As Integer = 0 To tcpcontrolport.Count - 1
+                If found1.DeleteTcpControlPort(CInt(tcpcontrolport(Ctrl).Trim())) Then
+                    SendMessage("STATUS TCPCONTROLPORT " & tcpcontrolport(Ctrl) & " DELETED" & vbCrLf)
+                Else
+                    SendMessage("STATUS TCPCONTROLPORT " & tcpcontrolport(Ctrl) & " DEL FAILED" & vbCrLf)
+                End If
+            Next
+            process_messages = True
+        ElseIf del_message = "TCPDATAPORT" Then
+            Dim tcpcontrolport() As String = Split(GetSetState(getstr, "TCPDATAPORT"), ",")
+            For Ctrl As Integer = 0 To tcpcontrolport.Count - 1
+                If found1.DeleteTcpDataPort(CInt(tcpcontrolport(Ctrl).Trim())) Then
+                    SendMessage("STATUS TCPDATAPORT " & tcpcontrolport(Ctrl) & " DELETED" & vbCrLf)
+                Else
+                    SendMessage("STATUS TCPDATAPORT " & tcpcontrolport(Ctrl) & " DEL FAILED" & vbCrLf)
+                End If
+            Next
+            process_messages = True
+        ElseIf del_message = "UDPDATAPORT" Then
+
+        End If
+
+        If process_messages Then
+            found1.SaveSetting()
+
+            Return True
+        Else
+            Return False
+        End If
+    End Function
+
+
+    Private Function process_add_messages(str As String) As Boolean
+        Dim process_messages As Boolean = False
+        Dim getstr As String
+        Dim found1 As TZDUnit = GetTZDUnit(str)
+        If found1 Is Nothing Then
+            Return False
+        End If
+        getstr = str.Replace("ADD DELAY_" & found1.playerid & ".", "").Trim
+        Dim add_message As String = If(getstr.Contains("="), Left(getstr, getstr.IndexOf("=")).Trim(), getstr)
+        If add_message = "TCPDATAPORT" Then
+            Dim tcpcontrolport() As String = Split(GetSetState(getstr, "TCPDATAPORT"), ",")
+            For Ctrl As Integer = 0 To tcpcontrolport.Count - 1
+                If found1.AddTcpDataPort(CInt(tcpcontrolport(Ctrl).Trim()), Nothing) Then
+                    SendMessage("STATUS TCPDATAPORT " & tcpcontrolport(Ctrl) & " ADDED" & vbCrLf)
+                Else
+                    SendMessage("STATUS TCPDATAPORT " & tcpcontrolport(Ctrl) & " FAILED" & vbCrLf)
+                End If
+            Next
+            process_messages = True
+        ElseIf add_message = "UDPDATAPORT" Then
+
+        End If
+
+        If process_messages Then
+            found1.SaveSetting()
+            Return True
+        Else
+            Return False
+        End If
+    End Function
+
+
+    Private Function process_set_messages(str As String) As Boolean
+        Dim process_messages As Boolean = False
+
+        Dim found1 As TZDUnit = GetTZDUnit(str)
+        If found1 Is Nothing Then
+            Return False
+        End If
+        Dim datacommands As String() = Split(str.Replace("SET DELAY_" & found1.playerid & ".", "").Trim, ",")
+        Dim redundantstr As String() = New String(datacommands.Count) {}
+        For element As Integer = 0 To datacommands.Count - 1
+            Dim setmessage As String = If(datacommands(element).Contains("="), Left(datacommands(element), datacommands(element).IndexOf("=")).Trim(), datacommands(element))
+            If setmessage = "OFFSET" Then
+
+                found1.DelayTime = TimeSpan.Parse(GetSetState(datacommands(element), "OFFSET"))
+                process_messages = True
+            ElseIf setmessage = "DELAYCONTROL" Then
+
+
+            ElseIf datacommands(element).Contains("DATAPORT.") Then
+                If datacommands(element).Contains(".TX.") Then
+                    Dim matrixdata() As String = datacommands(element).Split(".")
+                    Dim matrixtorp As String = GetSetState(datacommands(element), "ENABLE")
+                    Dim dChannel As dataChannel = found1.dataPortList.Find(Function(x) x.controlid = CInt(matrixdata(1)))
+                    If Not dChannel Is Nothing Then
+                        If matrixtorp.Contains("&") Then
+                            For index2 As Integer = 0 To dChannel.senders.Count - 1
+                                If matrixtorp.Contains("TRUE") Then
+                                    If dChannel.senders(index2).ctlid = CInt(matrixdata(3)) Then
+                                        dChannel.senders(index2).enabled = True
+                                    Else
+                                        dChannel.senders(index2).enabled = False
+                                    End If
+                                    process_messages = True
+                                ElseIf matrixtorp.Contains("FALSE") Then
+                                    If dChannel.senders(index2).ctlid = CInt(matrixdata(3)) Then
+                                        dChannel.senders(index2).enabled = False
+                                    Else
+                                        dChannel.senders(index2).enabled = True
+                                    End If
+                                    process_messages = True
+                                End If
+                            Next
+
+                        Else
+                            Dim customSender As List(Of dChannelSend) = dChannel.senders.FindAll(Function(x) x.ctlid = CInt(matrixdata(3)))
+                            If Not customSender Is Nothing Then
+                                customSender.ForEach(Sub(x) x.enabled = matrixtorp)
+                                process_messages = True
+                            End If
+                        End If
+                    End If
+                Else
+                    Dim matrixdata() As String = datacommands(element).Split(".")
+                    Dim matrixenable As String = GetSetState(datacommands(element), "ENABLE")
+                    If matrixenable.Contains("&") Then
+                        For index2 As Integer = 0 To found1.dataPortList.Count - 1
+                            If matrixenable.Contains("TRUE") Then
+                                If found1.dataPortList(index2).controlid = Int(matrixdata(1)) Then
+                                    found1.dataPortList(index2).enabled = True
+                                Else
+                                    found1.dataPortList(index2).enabled = False
+                                End If
+                                process_messages = True
+                            ElseIf matrixenable.Contains("FALSE") Then
+                                If found1.dataPortList(index2).controlid = Int(matrixdata(1)) Then
+                                    found1.dataPortList(index2).enabled = False
+                                Else
+                                    found1.dataPortList(index2).enabled = True
+                                End If
+                                process_messages = True
+                            End If
+                        Next
+                    Else
+                        Dim customreceiver As List(Of dataChannel) = found1.dataPortList.FindAll(Function(x) x.controlid = CInt(matrixdata(1)))
+                        If Not customreceiver Is Nothing Then
+                            customreceiver.ForEach(Sub(x) x.enabled = matrixenable)
+                            process_messages = True
+                        End If
+                    End If
+
+                End If
+
+            End If
+
+        Next
+        If process_messages Then
+            found1.SaveSetting()
+            Dim ja As New JArray()
+            ja.Add(New JObject(New JProperty("refreshsettings", "{""status"":""refreshsettings""}")))
+            RaiseEvent WebsocketSend(ja.ToString)
+            Return True
+        Else
+            Return False
+        End If
+    End Function
+
+    Private Function SendTZDUnits()
+        Dim units As String
+        units = vbCrLf & "BEGIN" & vbCrLf
+        For unitcounter As Integer = 0 To TZDUnits.Count - 1
+            units = units & "ID=" & TZDUnits(unitcounter).playerid & " NAME=" & TZDUnits(unitcounter).TZDUnitName & vbCrLf
+        Next
+        units = units & "END"
+        SendMessage("STATUS" & units & vbCrLf)
+    End Function
+    Private Function process_get_messages(str As String) As Boolean
+        Dim process_messages As Boolean = False
+
+        Dim found1 As TZDUnit = GetTZDUnit(str)
+        If found1 Is Nothing Then
+            Return False
+        End If
+        Dim datacommands As String() = Split(str.Replace("GET DELAY_" & found1.playerid & ".", "").Trim, ",")
+
+
+        Dim redundantstr As String() = New String(datacommands.Count) {}
+
+        For element As Integer = 0 To datacommands.Count - 1
+            If datacommands(element).Trim = "OFFSET" Then
+                redundantstr(element) = "OFFSET=" & found1.DelayTime.ToString()
+                process_messages = True
+            End If
+        Next
+        Dim realstring As String = ""
+        If datacommands.Count > 0 Then
+            For y As Integer = 0 To datacommands.Count - 1
+                If redundantstr(y) <> "" Then
+                    If y = 0 Then
+                        realstring = redundantstr(y).ToUpper
+
+                    Else
+                        realstring = realstring & "," & redundantstr(y).ToUpper
+                    End If
+
+                End If
+
+            Next
+        End If
+        If realstring <> "" Then
+            SendMessage("STATUS DELAY_" & found1.playerid & "." & realstring & vbCrLf)
+
+        End If
+        If process_messages Then
+            Return True
+        Else
+            Return False
+        End If
+    End Function
+
+    Private Function process_sub_messages(str As String) As Boolean
+        Dim process_messages As Boolean = False
+
+        Dim found1 As TZDUnit = GetTZDUnit(str)
+        If found1 Is Nothing Then
+            Return False
+        End If
+        Dim datacommands As String() = Split(str.Replace("SUB DELAY_" & found1.playerid & ".", "").Trim, ",")
+
+
+        Dim redundantstr As String() = New String(datacommands.Count) {}
+
+        For element As Integer = 0 To datacommands.Count - 1
+            Select Case datacommands(element).Trim
+                Case "BUILD"
+                    subtoBuild = True
+                    redundantstr(element) = "BUILD=TRUE"
+                    process_messages = True
+                Case "EXIT"
+                    subtoExit = True
+                    redundantstr(element) = "EXIT=TRUE"
+                    process_messages = True
+            End Select
+        Next
+        Dim realstring As String = ""
+        If datacommands.Count > 0 Then
+            For y As Integer = 0 To datacommands.Count - 1
+                If redundantstr(y) <> "" Then
+                    If y = 0 Then
+                        realstring = redundantstr(y).ToUpper
+
+                    Else
+                        realstring = realstring & "," & redundantstr(y).ToUpper
+                    End If
+
+                End If
+
+            Next
+        End If
+        If realstring <> "" Then
+            SendMessage("SUB DELAY_" & found1.playerid & "." & realstring & vbCrLf)
+
+        End If
+        If process_messages Then
+            Return True
+        Else
+            Return False
+        End If
+    End Function
+
+
+    Private Function process_unsub_messages(str As String) As Boolean
+        Dim process_messages As Boolean = False
+
+        Dim found1 As TZDUnit = GetTZDUnit(str)
+        If found1 Is Nothing Then
+            Return False
+        End If
+        Dim datacommands As String() = Split(str.Replace("UNSUB DELAY_" & found1.playerid & ".", "").Trim, ",")
+
+
+        Dim redundantstr As String() = New String(datacommands.Count) {}
+
+        For element As Integer = 0 To datacommands.Count - 1
+            Select Case datacommands(element).Trim
+                Case "BUILD"
+                    subtoBuild = False
+                    redundantstr(element) = "BUILD=FALSE"
+                    process_messages = True
+                Case "EXIT"
+                    subtoExit = False
+                    redundantstr(element) = "EXIT=FALSE"
+                    process_messages = True
+            End Select
+        Next
+        Dim realstring As String = ""
+        If datacommands.Count > 0 Then
+            For y As Integer = 0 To datacommands.Count - 1
+                If redundantstr(y) <> "" Then
+                    If y = 0 Then
+                        realstring = redundantstr(y).ToUpper
+
+                    Else
+                        realstring = realstring & "," & redundantstr(y).ToUpper
+                    End If
+
+                End If
+
+            Next
+        End If
+        If realstring <> "" Then
+            SendMessage("SUB DELAY_" & found1.playerid & "." & realstring & vbCrLf)
+
+        End If
+        If process_messages Then
+            Return True
+        Else
+            Return False
+        End If
+    End Function
+End Class

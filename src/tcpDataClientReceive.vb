@@ -1,0 +1,168 @@
+Option Compare Text
+
+<Serializable()>
+Public Class tcpDataClientReceive
+
+    Private _rxport As Integer
+    Public name As String
+    Public id As String
+
+
+    <NonSerialized()>
+    Public txlist As New List(Of tcpDataClientSend)
+
+
+    <NonSerialized()>
+    Dim listener As System.Net.Sockets.TcpListener
+
+    <NonSerialized()>
+    Public connectedclients As New List(Of tcpClientServer)
+    Public _dataType As dataType = dataType.tcp
+    Public controlid As Integer = 0
+    Public enabled As Boolean = True
+
+    <NonSerialized()>
+    <Newtonsoft.Json.JsonIgnore()>
+    Public log As log4net.ILog
+    <NonSerialized()>
+    <Newtonsoft.Json.JsonIgnore()>
+        Public TZDunit As TZDUnit
+
+    Public Sub New(rxport As Integer, form As TZDUnit, controlid As Integer, Optional id As String = "")
+        If (id = "") Then
+            Me.id = System.Guid.NewGuid.ToString
+        Else
+            Me.id = id
+        End If
+        Me._rxport = rxport
+        Me.TZDunit = form
+        Me.controlid = controlid
+        listener = New System.Net.Sockets.TcpListener(System.Net.IPAddress.Any, rxport)
+        ' Logger and appender names use the id argument, not Me.id, so instances created without
+        ' an id share one logger name.
+        log = log4net.LogManager.GetLogger("TCPClientAppender" & id)
+        log4net.Config.BasicConfigurator.Configure()
+        Logger4net.SetLevel("TCPClientAppender" & id, "INFO")
+        Dim app As log4net.Appender.IAppender = Logger4net.CreateFileAppender("TCPClientAppender_" & id, AppDomain.CurrentDomain.BaseDirectory & "\logs\tcp\tcpclientdataserver.log")
+        Logger4net.AddAppender2(log, app)
+
+    End Sub
+
+
+    ''' <summary>
+    ''' Connected clients are not stopped here, and senders stay in txlist after closeConnect.
+    ''' </summary>
+    Public Sub closeConnection()
+        listener.Stop()
+        listener = Nothing
+        For i As Integer = 0 To txlist.Count - 1
+            txlist(i).closeConnect()
+        Next
+
+    End Sub
+
+    Public Property rxport As Integer
+        Get
+            Return _rxport
+
+        End Get
+        Set(ByVal value As Integer)
+            ' Clients are stopped, the listener is rebound to the new port, and the setter then
+            ' blocks in ListenStart.
+            If (value <> _rxport) Then
+                _rxport = value
+                For i As Integer = 0 To connectedclients.Count - 1
+                    connectedclients(i).stop_server()
+                Next
+                listener.Stop()
+                listener = Nothing
+                listener = New System.Net.Sockets.TcpListener(System.Net.IPAddress.Any, rxport)
+                ListenStart()
+
+            End If
+        End Set
+    End Property
+
+    Public Property isConnected As Object
+        Get
+            Throw New NotImplementedException()
+        End Get
+        Set(value As Object)
+            Throw New NotImplementedException()
+        End Set
+    End Property
+
+    Public ReadOnly Property type As dataType
+        Get
+            Return _dataType
+        End Get
+    End Property
+
+    Sub DumpQueuedCommand()
+
+
+    End Sub
+    Public Function Listen() As Boolean
+        Try
+            listener.Start()
+        Catch ex As Exception
+            Return False
+        End Try
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Accepts clients forever and exits only through a swallowed exception, for example after
+    ''' closeConnection stops the listener.
+    ''' </summary>
+    Public Sub ListenStart()
+        Try
+
+            listener.Start()
+            While True
+                Dim tcpclient As New tcpClientServer(listener.AcceptTcpClient(), rxport, log)
+                AddHandler tcpclient.dataReceived, AddressOf processMessage
+                connectedclients.Add(tcpclient)
+            End While
+        Catch ex As Exception
+
+        End Try
+
+    End Sub
+
+
+    ''' <summary>
+    ''' length is not used: the whole array is logged as UTF-8 and forwarded unchanged.
+    ''' </summary>
+    Public Sub processMessage(data As Byte(), length As Integer)
+
+        log.Info("[TCP CLIENT RX]:" & Text.Encoding.UTF8.GetString(data))
+        sendMsg(data)
+    End Sub
+
+    Public Sub sendMsg(data() As Byte)
+        ' Sends in txlist order; with no senders the message is only logged.
+        txlist.ForEach(Sub(x) x.sendData(data))
+
+    End Sub
+
+    Public Sub addSend(send As tcpDataClientSend)
+        ' Duplicates are ignored, so StartConnect runs once per sender while that sender stays in
+        ' the list.
+        If Not txlist.Contains(send) Then
+            txlist.Add(send)
+            send.StartConnect()
+        End If
+
+    End Sub
+
+    Public Sub removeSend(send As tcpDataClientSend)
+        ' The sender is closed before it is removed; a sender not in the list is left untouched.
+        If txlist.Contains(send) Then
+            send.closeConnect()
+            txlist.Remove(send)
+
+        End If
+    End Sub
+
+End Class

@@ -1,0 +1,31 @@
+<Serializable()>
+Public Class udpdata
+    Public data As Byte()
+    Public length As Integer
+    Public datastring As String
+
+    ''' <summary>
+    ''' length is not set here and stays 0. data keeps the raw bytes as received.
+    ''' </summary>
+    Sub New(ByVal data As Byte())
+        Me.data = data
+        Dim props As String = System.Text.Encoding.UTF8.GetString(data)
+        datastring = props.Replace(vbCrLf, "\r\n").Replace("vbcr", "\r").Replace("vblf", "\n")
+    End Sub
+
+    Sub New(ByVal data As String)
+        ' Text escapes "\r", "\n" and "\t" are turned into real control characters, so the encoded
+        ' bytes carry them.
+        data = data.Replace("\r", vbCr).Replace("\n", vbLf).Replace("\t", vbTab)
+        Me.length = data.Length
+        Me.data = System.Text.Encoding.UTF8.GetBytes(data)
+        Dim props As String = System.Text.Encoding.UTF8.GetString(Me.data)
+        datastring = props.Replace(vbCrLf, "\r\n").Replace("vbcr", "\r").Replace("vblf", "\n")
+    End Sub
+
+    Sub New()
+
+    End Sub
+
+
+End Class
