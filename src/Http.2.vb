@@ -24,7 +24,6 @@ Imports Newtonsoft.Json.Linq
 Imports System.Xml
 Imports System.Xml.Serialization
 Imports NAudio.Wave.SampleProviders
-Imports HttpMultipartParser
 Imports LiteDB
 Imports ccsAsio
 

@@ -1,7 +1,5 @@
 Imports System.Timers
 
-Public Class timers
-End Class
 
 ''' <summary>
 ''' Timer that also holds a port and a pin number.

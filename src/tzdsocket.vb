@@ -138,7 +138,7 @@ Public Class tzdsocket
     ''' <summary>
     ''' Field initialisers have already run, so the timer starts at slowmeter (1000 ms).
     ''' </summary>
-    Public Sub New(ByVal DelayUnits As List(Of TZDUnit), ByRef asio As ccAsio.ccAsioOut)
+    Public Sub New(ByVal DelayUnits As List(Of TZDUnit), ByRef asio As ccAsioOut)
         _asioout = asio
         Me.DelayUnits = DelayUnits
         metertimer = New System.Timers.Timer()
@@ -240,7 +240,7 @@ Public Class tzdsocket
 
         End Try
     End Sub
-    Public _asioout As ccAsio.ccAsioOut
+    Public _asioout As ccAsioOut
 
     Protected Overrides Sub OnClose(ByVal e As CloseEventArgs)
 

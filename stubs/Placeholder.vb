@@ -1,0 +1,2 @@
+Namespace ccs.Delay
+End Namespace
