@@ -150,19 +150,19 @@ Public Class CommandList
                     If ShortDataString IsNot Nothing Then
                         ' Holds at most the first 10 bytes; "..." is appended whatever the real
                         ' length.
-                        dataprocess = ShortDataString.ToString.Replace(vbCrLf, "\r\n").Replace("vbcr", "\r").Replace("vblf", "\n") & "..."
+                        dataprocess = ShortDataString.ToString.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n") & "..."
                     Else
                         dataprocess = "..."
                     End If
                 Case CommandType.UDP
                     If ShortDataString IsNot Nothing Then
-                        dataprocess = ShortDataString.ToString.Replace(vbCrLf, "\r\n").Replace("vbcr", "\r").Replace("vblf", "\n") & "..."
+                        dataprocess = ShortDataString.ToString.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n") & "..."
                     Else
                         dataprocess = "..."
                     End If
                 Case CommandType.DATACLIENT
                     If ShortDataString IsNot Nothing Then
-                        dataprocess = ShortDataString.ToString.Replace(vbCrLf, "\r\n").Replace("vbcr", "\r").Replace("vblf", "\n") & "..."
+                        dataprocess = ShortDataString.ToString.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n") & "..."
                     Else
                         dataprocess = "..."
                     End If

@@ -235,9 +235,9 @@ Public Class DelayBuffer2
         ' Only 32-bit and 16-bit samples are handled; other depths return 0. For example, 2 s at
         ' 44100 Hz stereo 16-bit gives 352800.
         If waveFormat.BitsPerSample = 32 Then
-            bytecount = time.TotalSeconds * waveFormat.SampleRate * waveFormat.Channels * 4
+            bytecount = CLng(Math.Round(time.TotalSeconds * waveFormat.SampleRate)) * waveFormat.Channels * 4
         ElseIf waveFormat.BitsPerSample = 16 Then
-            bytecount = time.TotalSeconds * waveFormat.SampleRate * waveFormat.Channels * 2
+            bytecount = CLng(Math.Round(time.TotalSeconds * waveFormat.SampleRate)) * waveFormat.Channels * 2
         End If
 
 

@@ -162,7 +162,9 @@ Public Class DordaTroDiskRingBuffer
                 End If
 
             Catch ex As Exception
-
+                ' Start over at position 0 with the index stream opened once, below.
+                _indexostream?.Dispose()
+                SetWritePosition(0)
             End Try
             op = Nothing
 
@@ -181,12 +183,9 @@ Public Class DordaTroDiskRingBuffer
         Dim secondslength As Long = Helpers.TimeSpanToBytes(New TimeSpan(0, 0, 1), waveformat)
         Dim Silencedat(secondslength - 1) As Byte
         While totallenwriten < count
-            Write(Silencedat, 0, secondslength)
-            totallenwriten += secondslength
-            If totallenwriten + secondslength > count Then
-                Write(Silencedat, 0, count - totallenwriten)
-                totallenwriten = count
-            End If
+            Dim n As Long = Math.Min(secondslength, count - totallenwriten)
+            Write(Silencedat, 0, n)
+            totallenwriten += n
 
         End While
 
@@ -196,6 +195,9 @@ Public Class DordaTroDiskRingBuffer
 
 
     Public Sub dispose()
+        ' Under the lock, so a flush running on another thread finishes before the streams close.
+        SyncLock lockObject
+        fileStreamOpen = False
         ' The file is overwritten from the start but not truncated. The trailing '&' ends the
         ' record, so older bytes left after it fall outside the two fields that are parsed.
         _indexostream.Position = 0
@@ -226,6 +228,7 @@ Public Class DordaTroDiskRingBuffer
             br(i).Close()
             br(i).Dispose()
         Next
+        End SyncLock
 
     End Sub
 
@@ -361,6 +364,7 @@ Public Class DordaTroDiskRingBuffer
 
     Public Function Read(data() As Byte, offset As Integer, count As Integer) As Integer
         SyncLock (lockObject)
+            If Not fileStreamOpen Then Return 0
 
             Dim bytesRead As Integer = 0
 
@@ -417,7 +421,7 @@ Public Class DordaTroDiskRingBuffer
     Sub incrementWritePointer(amount As Integer)
 
         If writePosition + amount > (FileStorageCount * size) Then
-            writePosition = ((FileStorageCount * size) - (amount - writePosition))
+            writePosition = writePosition + amount - (FileStorageCount * size)
         Else
             writePosition = writePosition + amount
         End If

@@ -56,7 +56,7 @@ Partial Public Class Http
                                            New JProperty("server", EmailServerSettings.Server.server),
                                            New JProperty("serverport", EmailServerSettings.Server.port),
                                            New JProperty("user", EmailServerSettings.Server.user),
-                                           New JProperty("password", Convert.ToBase64String(System.Text.ASCIIEncoding.ASCII.GetBytes(EmailServerSettings.Server.pass)))
+                                           New JProperty("password", Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(EmailServerSettings.Server.pass)))
                                            ))
 
         For x As Integer = 0 To EmailServerSettings.emailGroups.Count - 1
@@ -218,8 +218,6 @@ Partial Public Class Http
 
         mainItem.Add(New JObject(New JProperty("WebsocketPort", "{""port"":""" & port & """,""useSSL"":""" & httpsv.IsSecure & """}")))
 
-        mainItem.Add(New JObject(New JProperty("WebsocketPort", port)))
-
         mainItem.Add(New JObject(New JProperty("fileVersion", System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString())))
 
 
@@ -257,7 +255,7 @@ Partial Public Class Http
         New JProperty("fileStoreCount", sortingoptions._defaultFiles)))
 
         mainItem.Add(New JObject(
-       New JProperty("fileStoreBufferHours", sortingoptions._defaultBufferSize.TotalHours)))
+       New JProperty("fileStoreBufferHours", Math.Truncate(sortingoptions._defaultBufferSize.TotalHours))))
         mainItem.Add(New JObject(
         New JProperty("fileStoreBufferMinutes", sortingoptions._defaultBufferSize.Minutes)))
         mainItem.Add(New JObject(

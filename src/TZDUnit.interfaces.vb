@@ -19,6 +19,8 @@ Public Interface dChannelReceive
     Sub addACL(acl As accessList)
     Sub removeAcl(acl As accessList)
     Property loggingEnabled As Boolean
+    ReadOnly Property type As dataType
+    Property port As Integer
 
 End Interface
 ''' <summary>
@@ -37,5 +39,6 @@ Public Interface dChannelSend
     Property initMsgString As String
     Property enabled As Boolean
     Property loggingEnabled As Boolean
+    ReadOnly Property type As dataType
 
 End Interface

@@ -82,7 +82,7 @@ Public Class TimeZoneDelay
     Public wslogger As ILog 'Used to log Wheatstone requests/responses
 
     Public logpurge As New Timers.Timer 'Timer object to handle purging of log files AFTER so many dayss 
-    Public wsheartbeat As New Timers.Timer
+    Public WithEvents wsheartbeat As New Timers.Timer(30000)
     Public http As Http 'Local HTTP Server for Status Updates and JSON api
     Public licencetimer As New Timers.Timer 'Licence Checking Timer
     Public webTheme As Integer = 0 'Theme for Web Console
@@ -364,7 +364,7 @@ Public Class TimeZoneDelay
     ''' password is created only when no user named admin exists.
     ''' </summary>
     Sub LoadDatabase()
-        db = New LiteDatabase(System.AppDomain.CurrentDomain.BaseDirectory & "\tzdserver.db")
+        db = New LiteDatabase("Filename=" & System.AppDomain.CurrentDomain.BaseDirectory & "\tzdserver.db;Upgrade=true")
 
         ' Get a collection (or create, if doesn't exist)
         Dim users = db.GetCollection(Of tzduser)("users")
@@ -476,14 +476,14 @@ Public Class TimeZoneDelay
 
     ''' <summary>
     ''' Stored pin states are cleared because they cannot be trusted while disconnected. A reconnect
-    ''' is attempted after 5 seconds and repeats on every later drop.
+    ''' is attempted after 5 seconds and repeats on every later drop, while useAxia is on.
     ''' </summary>
     Public Sub AxiaGpioDisconnected(sender As TCPConnection)
         AxiaGpioObj.AxiaConnected = False
         axialogger.Error("Axia GPIO Disconnected")
         gpilist.Clear()
         gpolist.Clear()
-        Execute(AddressOf StartAxiaGPIO, 5000)
+        Execute(Sub() If AxiaGpioObj.useAxia Then StartAxiaGPIO(), 5000)
     End Sub
 
     Public Sub SendStatusUpdate()
@@ -517,7 +517,7 @@ Public Class TimeZoneDelay
         axialogger.Error("Axia Socket Error - " & sender)
         gpilist.Clear()
         gpolist.Clear()
-        Execute(AddressOf StartAxiaGPIO, 5000)
+        Execute(Sub() If AxiaGpioObj.useAxia Then StartAxiaGPIO(), 5000)
     End Sub
 
     Public Function ReloadPlayer(guid As String)
@@ -598,7 +598,7 @@ Public Class TimeZoneDelay
                 Dim msgarray As New JArray
                 msgarray.Add(New JObject(New JProperty("axiamsg", msgs(i))))
                 jarray.Add(New JObject(New JProperty("axiamsg", msgarray)))
-                http.BroadcastMessage(jarray.ToString())
+                http?.BroadcastMessage(jarray.ToString())
                 saveRequired = True
             ElseIf msgs(i).Contains("GPI") Then
                 UpdateGlobalGPI(msgs(i))
@@ -834,11 +834,6 @@ Public Class TimeZoneDelay
                                                   End Sub
             newplayer.TZDUnitGuid = Guid.NewGuid
             newplayer.TZDUnitName = "TZDUnit " & newplayer.playerid
-            If waveMode = TZDUnit.WaveOutputMode.ASIO Then
-                If _asioout IsNot Nothing Then
-                    _asioout.LoadDelayUnits()
-                End If
-            End If
             If _asioout IsNot Nothing Then
                 newplayer.asioinputs = _asioout.input
                 newplayer.asiooutputs = _asioout.output
@@ -855,6 +850,12 @@ Public Class TimeZoneDelay
             End SyncLock
 
             newplayer.StartLoad()
+            ' Channels are mapped once the new unit is listed and has its device names.
+            If waveMode = TZDUnit.WaveOutputMode.ASIO Then
+                If _asioout IsNot Nothing Then
+                    _asioout.LoadDelayUnits()
+                End If
+            End If
             SaveSettings()
 
         End If
@@ -1144,9 +1145,9 @@ Public Class TimeZoneDelay
                 newDataPort.AppendChild(CreateSetting("port", TZDUnits(i).dataPortList(y).receiver.port, doc))
                 newDataPort.AppendChild(CreateSetting("controlID", TZDUnits(i).dataPortList(y).controlid, doc))
                 newDataPort.AppendChild(CreateSetting("enable", TZDUnits(i).dataPortList(y).enabled, doc))
-                ' initMsg is saved through Helpers.asciiOctets2String and read back with
-                ' UTF8.GetBytes in LoadPlayerSettings. The two conversions must stay inverse for
-                ' init messages to survive a save.
+                ' initMsg is saved through Helpers.asciiOctets2String and unescaped again in
+                ' LoadPlayerSettings. The two conversions must stay inverse for init messages to
+                ' survive a save.
                 newDataPort.AppendChild(CreateSetting("initMsg", Helpers.asciiOctets2String(TZDUnits(i).dataPortList(y).initMsg), doc))
                 newDataPort.AppendChild(CreateSetting("sendInitMsg", TZDUnits(i).dataPortList(y).sendInitMsg, doc))
                 newDataPort.AppendChild(CreateSetting("loggingEnabled", TZDUnits(i).dataPortList(y).loggingEnabled, doc))
@@ -1308,7 +1309,8 @@ Public Class TimeZoneDelay
                 ' The stored record is loaded from the cert folder under the application directory
                 ' with its decoded password and marked active. With no matching record, cert stays
                 ' Nothing.
-                Dim activecert As sslcertificates = certs.FindOne(Function(x) x._guid = Me.sslCertPath)
+                Dim certPath As String = Me.sslCertPath
+                Dim activecert As sslcertificates = certs.FindOne(Function(x) x._guid.Equals(certPath))
                 If activecert IsNot Nothing Then
                     Dim pat As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cert", activecert.Filename)
                     cert = New Security.Cryptography.X509Certificates.X509Certificate2(pat, PasswordHash.Decode(activecert.Password))
@@ -1388,9 +1390,9 @@ Public Class TimeZoneDelay
     ''' </summary>
     Sub CheckLicenceThreaded()
         Dim iLicence As New TreeksLicensingLibrary2.EasyIntegration.TLLInterface(bytInitChunk, "LICENSE_KEY_PLACEHOLDER", False)
-        If iLicence.MyLicense.ExpirationDateEnabled Then
-            If iLicence.MyLicense IsNot Nothing Then
-                Dim result = tlli.ActivateSerial(tlli.MyLicense.SerialNumber, "", "", "")
+        If iLicence.MyLicense IsNot Nothing Then
+            If iLicence.MyLicense.ExpirationDateEnabled Then
+                Dim result = iLicence.ActivateSerial(iLicence.MyLicense.SerialNumber, "", "", "")
                 logger.Info(result)
                 ' The responses are matched as exact strings with String.Equals, so any change in
                 ' the licensing library's wording sends the result to the final Else branch.
@@ -1418,7 +1420,7 @@ Public Class TimeZoneDelay
 
                     If iLicence.MyLicense IsNot Nothing Then
                         If iLicence.MyLicense.ExpirationDateEnabled Then
-                            If Date.Now <> Date.Parse(iLicence.MyLicense.ExpirationDate) Then
+                            If Date.Now <= Date.Parse(iLicence.MyLicense.ExpirationDate) Then
                                 EPLicence.isValid = True
                             Else
                                 EPLicence.isValid = False
@@ -1426,7 +1428,6 @@ Public Class TimeZoneDelay
                         Else
                             EPLicence.isValid = True
                         End If
-                        EPLicence.isValid = True
                     End If
                 End If
             End If
@@ -1599,14 +1600,14 @@ Public Class TimeZoneDelay
             If doc.SelectSingleNode("/configuration/globalSettings/fileStorageLocation") IsNot Nothing Then
                 _defaultLocations = doc.SelectSingleNode("/configuration/globalSettings/fileStorageLocation").InnerText
             End If
-            If doc.SelectSingleNode("/configuration/globalSettings/syslogEnabled") IsNot Nothing Then
-                syslogEnabled = doc.SelectSingleNode("/configuration/globalSettings/syslogEnabled").InnerText
-            End If
             If doc.SelectSingleNode("/configuration/globalSettings/syslogRemoteAddress") IsNot Nothing Then
                 syslogServer = doc.SelectSingleNode("/configuration/globalSettings/syslogRemoteAddress").InnerText
             End If
             If doc.SelectSingleNode("/configuration/globalSettings/syslogRemotePort") IsNot Nothing Then
                 syslogPort = doc.SelectSingleNode("/configuration/globalSettings/syslogRemotePort").InnerText
+            End If
+            If doc.SelectSingleNode("/configuration/globalSettings/syslogEnabled") IsNot Nothing Then
+                syslogEnabled = doc.SelectSingleNode("/configuration/globalSettings/syslogEnabled").InnerText
             End If
             If doc.SelectSingleNode("/configuration/globalSettings/webTheme") IsNot Nothing Then
                 webTheme = doc.SelectSingleNode("/configuration/globalSettings/webTheme").InnerText
@@ -1651,7 +1652,7 @@ Public Class TimeZoneDelay
             ' XmlNodeList returns Nothing for an index past the last node, and that check stops
             ' loading when the file holds fewer units.
             If PlayerCount > 0 Then
-                For i = 0 To PlayerCount
+                For i = 0 To PlayerCount - 1
                     If Not delayNodes(i) Is Nothing Then
                         LoadPlayerSettings(delayNodes, doc, i)
                     End If
@@ -1683,10 +1684,6 @@ Public Class TimeZoneDelay
                     AxiaGPIOThread = New System.Threading.Thread(AddressOf StartAxiaGPIO)
                     AxiaGPIOThread.Start()
                 End If
-                If syslogEnabled Then
-                    udpAppender = Nothing
-                    udpAppender = Logger4net.CreateUDPAppender("DelayLogger", syslogServer, syslogPort)
-                End If
                 WSThread = New System.Threading.Thread(AddressOf StartWS)
                 WSThread.Start()
 
@@ -1707,10 +1704,10 @@ Public Class TimeZoneDelay
     End Sub
 
     Sub StartEmberPlus()
-        useEmberPlus = True
         If emberplus IsNot Nothing Then
             StopEmberPlus()
         End If
+        useEmberPlus = True
         emberplus = New GlowListener(9000, 1024, TZDUnits)
         ' The listener takes the live TZDUnits list. Its status messages go straight to the web
         ' console.
@@ -1862,6 +1859,12 @@ Public Class TimeZoneDelay
         If Not Nodes(i).SelectSingleNode("Settings/commandListTrigger") Is Nothing Then
             newTZDUnit.useComputerTimeOffset = Nodes(i).SelectSingleNode("Settings/commandListTrigger").InnerText
         End If
+        If Not Nodes(i).SelectSingleNode("Settings/MinDb") Is Nothing Then
+            newTZDUnit.MinDb = CInt(Nodes(i).SelectSingleNode("Settings/MinDb").InnerText)
+        End If
+        If Not Nodes(i).SelectSingleNode("Settings/MaxDb") Is Nothing Then
+            newTZDUnit.MaxDb = CInt(Nodes(i).SelectSingleNode("Settings/MaxDb").InnerText)
+        End If
 
         ' A new guid is generated on every load and guids are not saved. After ReloadPlayer or a
         ' service restart, a unit has a different TZDUnitGuid, and anything holding the old guid
@@ -1952,7 +1955,7 @@ Public Class TimeZoneDelay
             newdataport.name = portNodes(x).SelectSingleNode("name").InnerText
             newdataport.enabled = enableport
             newdataport.sendInitMsg = sendInitMsg
-            newdataport.initMsg = System.Text.Encoding.UTF8.GetBytes(initMsg)
+            newdataport.initMsg = System.Text.Encoding.UTF8.GetBytes(initMsg.Replace("\n", Chr(10)).Replace("\r", Chr(13)))
             newdataport.buildPort()
             If Not portNodes(x).SelectSingleNode("loggingEnabled") Is Nothing Then
                 newdataport.loggingEnabled = portNodes(x).SelectSingleNode("loggingEnabled").InnerText
@@ -2052,6 +2055,7 @@ Public Class TimeZoneDelay
     ''' the first call. Every reconnect path calls this for all blades.
     ''' </summary>
     Sub StartWS()
+        wsheartbeat.Start()
         For i = 0 To wsServerGroup.Count - 1
             If wheatstoneblades.ContainsKey(wsServerGroup(i)) Then
                 If wheatstoneblades(wsServerGroup(i)).IsConnected = False Then
@@ -2090,7 +2094,7 @@ Public Class TimeZoneDelay
         End If
     End Sub
 
-    Public Sub SendWSHeartBeat()
+    Public Sub SendWSHeartBeat() Handles wsheartbeat.Elapsed
 
         wsheartbeat.Stop()
         For Each kvp As KeyValuePair(Of WSServerGroup, TCPConnection) In wheatstoneblades

@@ -286,17 +286,16 @@ Public Class ccAsioOut
             'need to clear silence tracking buffers
             For i As Integer = 0 To AsioClear.Count - 1
                 Dim silence As Single() = New Single(e.SamplesPerBuffer - 1) {}
-                Dim obj As AsioClearObject = AsioClear.Peek()
+                Dim obj As AsioClearObject = AsioClear.Dequeue()
                 ' Silence is written as 32-bit floats to the pair at obj.index and obj.index + 1,
                 ' one Single per sample.
                 System.Runtime.InteropServices.Marshal.Copy(silence, 0, e.OutputBuffers(obj.index), silence.Length)
                 System.Runtime.InteropServices.Marshal.Copy(silence, 0, e.OutputBuffers(obj.index + 1), silence.Length)
                 ' An entry stays queued until it reports expired, so its channel pair is zeroed on
                 ' every callback until then.
-                If obj.expired Then
-                    AsioClear.Dequeue()
-                Else
+                If Not obj.expired Then
                     obj.IncrementCount()
+                    AsioClear.Enqueue(obj)
                 End If
             Next
         End SyncLock
@@ -593,6 +592,9 @@ Public Class readPingPongProviders
                 pongisEmpty = True
             End If
         End If
+
+        ' A short read continues from the other half, so no silence is inserted at the switch.
+        If bytesRead < count Then bytesRead += ReadInActive(buffer, offset + bytesRead, count - bytesRead)
 
         ' The tail is zero-filled and the full count is reported, so the reader never sees a short
         ' read. For example, count=1024 with 300 bytes read clears bytes 300 to 1023 and returns

@@ -314,9 +314,19 @@ Public Class webencoder
 
     Sub AddStream(_stream As System.IO.Stream)
 
-        encodelist.Add(_stream)
+        SyncLock encodelist
+            encodelist.Add(_stream)
+        End SyncLock
 
     End Sub
+
+    Function HasStream(_stream As System.IO.Stream) As Boolean
+
+        SyncLock encodelist
+            Return encodelist.Contains(_stream)
+        End SyncLock
+
+    End Function
 
     ''' <summary>
     ''' Recorded bytes only enter the buffer here. The timer drains it.
@@ -358,12 +368,13 @@ Public Class webencoder
 
             If m_IsTimerStreamRunning = True Then
 
-                ' At most 1920 bytes are taken per tick. At 48 kHz 16-bit stereo that is
-                ' exactly the 10 ms of audio one tick covers. A zero-byte read makes Write do
-                ' nothing.
-                Dim buffer As Byte() = New Byte(1919) {}
+                ' One tick covers 10 ms of the input format, whole frames only. Read never
+                ' returns short: silence pads a starved buffer.
+                Dim tickBytes As Integer = inputFormat.AverageBytesPerSecond \ 100
+                tickBytes -= tickBytes Mod inputFormat.BlockAlign
+                Dim buffer As Byte() = New Byte(tickBytes - 1) {}
 
-                Dim read As Integer = audiobuffer.Read(buffer, 0, 1920)
+                Dim read As Integer = audiobuffer.Read(buffer, 0, tickBytes)
 
                 Write(buffer, 0, read)
 
@@ -403,7 +414,7 @@ Public Class webencoder
 
     Sub UpdateEncoderBitrate(quality As Integer)
 
-        _lame.BitRate = 8
+        _lame.BitRate = quality
         _lame.InitParams()  'reinitialize;
 
     End Sub
@@ -414,6 +425,7 @@ Public Class webencoder
         ' exitevent is an untyped field, so Set is resolved at run time. It is only called
         ' when something has been assigned to it.
         If exitevent IsNot Nothing Then exitevent.Set()
+        StopTimerStream()
 
         ' After this, CanWrite returns False and Encode throws InvalidOperationException.
         If _lame IsNot Nothing Then
@@ -434,32 +446,44 @@ Public Class webencoder
         ' gathered.
         If inPosition >= inputFormat.Channels * 2 Then
 
-            ' The count is in shorts, i.e. interleaved samples across all channels, so the
-            ' byte position is halved.
-            Dim numOutput As Integer = _lame.Write(inBuffer.shorts, inPosition / 2, outBuffer, outBuffer.Length)
+            ' LAME takes interleaved 16-bit samples; float input is scaled to 16-bit first.
+            ' The union's views are bounds-checked as doubles, so samples are copied out.
+            Dim pcm() As Short
+            If inputFormat.Encoding = WaveFormatEncoding.IeeeFloat Then
+                Dim f(inPosition \ 4 - 1) As Single
+                Buffer.BlockCopy(inBuffer.bytes, 0, f, 0, f.Length * 4)
+                ReDim pcm(f.Length - 1)
+                For k As Integer = 0 To f.Length - 1
+                    pcm(k) = If(Single.IsNaN(f(k)), 0S, CShort(Math.Max(-32768.0F, Math.Min(32767.0F, f(k) * 32767.0F))))
+                Next
+            Else
+                ReDim pcm(inPosition \ 2 - 1)
+                Buffer.BlockCopy(inBuffer.bytes, 0, pcm, 0, pcm.Length * 2)
+            End If
+            Dim numOutput As Integer = _lame.Write(pcm, pcm.Length, outBuffer, outBuffer.Length)
 
             If numOutput > 0 Then
 
-                Dim sendstream As Object = Nothing
+                Dim sendstream As System.IO.Stream = Nothing
 
                 ' The loop runs backwards so that removing a failed listener does not skip the
-                ' next one.
-                For i = encodelist.Count - 1 To 0 Step -1
+                ' next one. A listener whose write throws is removed from encodelist.
+                SyncLock encodelist
+                    For i = encodelist.Count - 1 To 0 Step -1
 
-                    Try
+                        Try
 
-                        sendstream = TryCast(encodelist.Item(i), WebSocketSharp.Net.ResponseStream)
+                            sendstream = encodelist.Item(i)
 
-                        ' The call is late-bound through Object and is resolved at run time. A
-                        ' listener whose write throws is removed from encodelist.
-                        sendstream.WriteMp3Stream(outBuffer, 0, numOutput)
-                    Catch ex As Exception
+                            sendstream.Write(outBuffer, 0, numOutput)
+                        Catch ex As Exception
 
-                        encodelist.Remove(sendstream)
+                            encodelist.Remove(sendstream)
 
-                    End Try
+                        End Try
 
-                Next
+                    Next
+                End SyncLock
 
 
                 ' Output is counted even when encodelist is empty. With no listeners the
@@ -544,24 +568,26 @@ Public Class webencoder
         If numOutput > 0 Then
 
 
-            Dim sendstream As Object = Nothing
+            Dim sendstream As System.IO.Stream = Nothing
 
-            For i = encodelist.Count - 1 To 0 Step -1
+            SyncLock encodelist
+                For i = encodelist.Count - 1 To 0 Step -1
 
-                Try
+                    Try
 
-                    sendstream = encodelist.Item(i)
+                        sendstream = encodelist.Item(i)
 
-                    sendstream.WriteMp3Stream(outBuffer, 0, numOutput)
+                        sendstream.Write(outBuffer, 0, numOutput)
 
-                Catch ex As Exception
+                    Catch ex As Exception
 
-                    encodelist.Remove(sendstream)
+                        encodelist.Remove(sendstream)
 
-                End Try
+                    End Try
 
 
-            Next
+                Next
+            End SyncLock
 
             _outputByteCount += numOutput
         End If

@@ -85,7 +85,7 @@ Public Class dataChannel
         ElseIf dt = dataType.udp Then
             receiver = New udpDataReceive(port, id)
         ElseIf dt = dataType.tcpclient Then
-            receiver = New tcpDataClient(address, port, sendInitMsg, name, _ctlid, log, enabled, id) With {.sendInitMsg = sendInitMsg, .initMsg = initMsg}
+            receiver = New tcpDataClient(address, port, sendInitMsg, name, controlid, log, enabled, id) With {.sendInitMsg = sendInitMsg, .initMsg = initMsg}
         End If
         AddHandler receiver.dataReceived, AddressOf dataReceived
     End Sub

@@ -18,12 +18,12 @@ Partial Public Class Http
 
 
     Public Sub Writeline(sw As Stream, str As String)
-        Dim b As Byte() = UTF8Encoding.UTF8.GetBytes(str + vbLf)
+        Dim b As Byte() = UTF8Encoding.UTF8.GetBytes(str + vbCrLf)
         sw.Write(b, 0, b.Length)
     End Sub
 
     Public Sub WriteIcy(guid As String, web As WebSocketSharp.Net.HttpListenerResponse)
-        Dim sw As IO.Stream = TryCast(web.OutputStream, WebSocketSharp.Net.ResponseStream).GetBaseStream
+        Dim sw As IO.Stream = GetBaseStream(web)
         Writeline(sw, "HTTP/1.1 200 OK")
         Writeline(sw, "Access-Control-Allow-Origin: *")
         Writeline(sw, "Content-Type: audio/mpeg")
@@ -61,16 +61,15 @@ Partial Public Class Http
 
 
         If data.Contains("member_name") And data.Contains("member_password") Then
-            data = System.Uri.UnescapeDataString(data)
             form = data.Split("&")
-            username = form(0).Replace("member_name=", "")
+            username = System.Uri.UnescapeDataString(form(0).Replace("member_name=", "").Replace("+", " "))
 
             'check if there is a domain and group in the username
             If username.Contains("\") Then
                 mypasshash = Left(username, username.IndexOf("\"))
                 username = username.Replace(mypasshash, "").Replace("\", "")
             End If
-            pass = System.Uri.UnescapeDataString(form(1).Replace("member_password=", "").Replace("+", " ").Replace("%2B", "+"))
+            pass = System.Uri.UnescapeDataString(form(1).Replace("member_password=", "").Replace("+", " "))
 
             'get the user with the username above
 
@@ -81,7 +80,7 @@ Partial Public Class Http
             mycookieuser = ed.ElementAtOrDefault(0)
             If ed IsNot Nothing And ed.Count > 0 Then
                 mypasshash = PasswordHash.Decode(mycookieuser.Password)
-                If pass = mypasshash Then
+                If String.Equals(pass, mypasshash, StringComparison.Ordinal) Then
                     isloginsuccess = True
                 Else
                     Return sendLoginFormError(sw, "Error Wrong Password")
@@ -107,7 +106,7 @@ Partial Public Class Http
             Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
 
             data2.EnsureIndex(Function(x) x.Username)
-            Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.Username.Equals(username) And x.isExpired = False, 0, Integer.MaxValue)
+            Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.Username.Equals(username) And x.isExpired = False, 0, Integer.MaxValue).ToList()
 
             If col2 IsNot Nothing And col2.Count > 0 Then
                 'expire existing sessions
@@ -122,7 +121,7 @@ Partial Public Class Http
             Dim mysesid As String = Guid.NewGuid.ToString
             Dim mycookie As WebSocketSharp.Net.Cookie = New WebSocketSharp.Net.Cookie("JSESSIONID", mysesid)
 
-            If data.Contains("remember") Then
+            If form.Any(Function(f) f.StartsWith("remember=")) Then
                 mycookie.Expires = t1
             End If
 
@@ -147,7 +146,8 @@ Partial Public Class Http
         Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
 
         data2.EnsureIndex(Function(x) x.SessionID)
-        Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.SessionID.Equals(header.cookie("JSESSIONID").Value), 0, Integer.MaxValue)
+        Dim sessionID As String = header.cookie("JSESSIONID").Value
+        Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.SessionID.Equals(sessionID), 0, Integer.MaxValue)
 
         If col2 IsNot Nothing And col2.Count > 0 Then
             data2.Delete(col2.ElementAtOrDefault(0).Id)
@@ -272,12 +272,14 @@ Partial Public Class Http
 
             data2.EnsureIndex(Function(x) x.SessionID)
 
-            Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.SessionID.Equals(user.cookie("JSESSIONID").Value), 0, Integer.MaxValue)
+            Dim sessionID As String = user.cookie("JSESSIONID").Value
+            Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.SessionID.Equals(sessionID) And x.isExpired = False, 0, Integer.MaxValue)
             If col2 IsNot Nothing And col2.Count > 0 Then
                 Dim colr As LiteCollection(Of tzduser) = db.GetCollection(Of tzduser)("users")
                 colr.EnsureIndex(Function(x) x.Username)
 
-                Dim ed As IEnumerable(Of tzduser) = colr.Find(Function(x) x.Username.Equals(col2.ElementAtOrDefault(0).Username), 0, Integer.MaxValue)
+                Dim username As String = col2.ElementAtOrDefault(0).Username
+                Dim ed As IEnumerable(Of tzduser) = colr.Find(Function(x) x.Username.Equals(username), 0, Integer.MaxValue)
                 If ed IsNot Nothing And ed.Count > 0 Then
                     Return ed.ElementAtOrDefault(0)
                 End If

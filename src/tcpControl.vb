@@ -268,6 +268,9 @@ Public Class tcpControl
         Dim getstr As String
 
         Dim found1 As TZDUnit = GetTZDUnit(str)
+        If found1 Is Nothing Then
+            Return False
+        End If
         getstr = str.Replace("DEL DELAY_" & found1.playerid & ".", "").Trim
         Dim del_message As String = If(getstr.Contains("="), Left(getstr, getstr.IndexOf("=")).Trim(), getstr)
 
@@ -464,7 +467,7 @@ Public Class tcpControl
         If datacommands.Count > 0 Then
             For y As Integer = 0 To datacommands.Count - 1
                 If redundantstr(y) <> "" Then
-                    If y = 0 Then
+                    If realstring = "" Then
                         realstring = redundantstr(y).ToUpper
 
                     Else
@@ -514,7 +517,7 @@ Public Class tcpControl
         If datacommands.Count > 0 Then
             For y As Integer = 0 To datacommands.Count - 1
                 If redundantstr(y) <> "" Then
-                    If y = 0 Then
+                    If realstring = "" Then
                         realstring = redundantstr(y).ToUpper
 
                     Else
@@ -565,7 +568,7 @@ Public Class tcpControl
         If datacommands.Count > 0 Then
             For y As Integer = 0 To datacommands.Count - 1
                 If redundantstr(y) <> "" Then
-                    If y = 0 Then
+                    If realstring = "" Then
                         realstring = redundantstr(y).ToUpper
 
                     Else

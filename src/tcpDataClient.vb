@@ -25,12 +25,24 @@ Public Class tcpDataClient
     Private _enabled As Boolean
     Private _loggingEnabled As Boolean
     <NonSerialized> <JsonIgnore> Public log As log4net.ILog
+
+    ''' <summary>Stores the target only; connect starts the link. An empty id gets a new GUID.</summary>
+    Public Sub New(address As String, port As Integer, sendInitMsg As Boolean, name As String, ctlid As Integer, log As log4net.ILog, enabled As Boolean, id As String)
+        txaddress = address
+        txport = port
+        Me.sendInitMsg = sendInitMsg
+        Me.name = name
+        _ctlid = ctlid
+        Me.log = log
+        _enabled = enabled
+        Me.id = If(String.IsNullOrEmpty(id), Guid.NewGuid().ToString(), id)
+    End Sub
     Public ReadOnly Property dataTypeString As String
         Get
             Return System.Enum.GetName(GetType(dataType), dataType.tcpclient).ToUpper
         End Get
     End Property
-    Public ReadOnly Property type As dataType
+    Public ReadOnly Property type As dataType Implements dChannelReceive.type
         Get
             Return dataType.tcpclient
         End Get
@@ -67,7 +79,7 @@ Public Class tcpDataClient
         End Set
     End Property
 
-    Public Property port As Integer
+    Public Property port As Integer Implements dChannelReceive.port
         Get
             Return txport
         End Get

@@ -29,12 +29,28 @@ Public Class tcpDataClientSend
     Private _enabled As Boolean
     Private _loggingEnabled As Boolean
     <NonSerialized> <JsonIgnore> Public log As log4net.ILog
+
+    ''' <summary>
+    ''' Stores the target; addSend connects. init is the escaped text of initMsgString and is
+    ''' sent on each connect when not empty. An empty id gets a new GUID.
+    ''' </summary>
+    Public Sub New(address As String, port As Integer, init As String, name As String, ctlid As Integer, log As log4net.ILog, enabled As Boolean, id As String)
+        txaddress = address
+        txport = port
+        initMsgString = If(init, "")
+        sendInitMsg = initMsg.Length > 0
+        Me.name = name
+        _ctlid = ctlid
+        Me.log = log
+        _enabled = enabled
+        Me.id = If(String.IsNullOrEmpty(id), Guid.NewGuid().ToString(), id)
+    End Sub
     Public ReadOnly Property dataTypeString As String
         Get
             Return System.Enum.GetName(GetType(dataType), dataType.tcp).ToUpper
         End Get
     End Property
-    Public ReadOnly Property type As dataType
+    Public ReadOnly Property type As dataType Implements dChannelSend.type
         Get
             Return dataType.tcp
         End Get

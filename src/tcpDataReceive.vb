@@ -49,7 +49,7 @@ Public Class tcpDataReceive
 
     End Sub
 
-    Public Property port As Integer
+    Public Property port As Integer Implements dChannelReceive.port
         Get
             Return _rxport
 
@@ -83,7 +83,7 @@ Public Class tcpDataReceive
         End Set
     End Property
 
-    Public ReadOnly Property type As dataType
+    Public ReadOnly Property type As dataType Implements dChannelReceive.type
         Get
             Return _dataType
         End Get

@@ -80,6 +80,7 @@ Public Class tcpServer
     End Sub
 
     Public Async Sub Listen()
+        Dim token As CancellationToken = CancellationTokenSource.Token
 
         Try
             Listener.Start()
@@ -87,12 +88,12 @@ Public Class tcpServer
             Log.Error("[TCP CONTROL] Listener Start Port Failure - " & e.ToString)
 
             RaiseEvent RaiseFailure(Port)
+            RaiseEvent RestartService()
+            Return
         End Try
 
 
         Try
-
-            Dim token As CancellationToken = CancellationTokenSource.Token
 
 
             While Not token.IsCancellationRequested
@@ -107,14 +108,15 @@ Public Class tcpServer
             End While
 
         Catch e As Exception
-            If Not CancellationTokenSource.IsCancellationRequested Then
+            If Not token.IsCancellationRequested Then
                 Log.Error("[TCP CONTROL] Port Failure - " & e.ToString)
 
                 RaiseEvent RaiseFailure(Port)
             End If
         End Try
 
-        RaiseEvent RestartService()
+        ' A deliberate StopListening/ClearPort cancels the token; only a failure rebuilds the server.
+        If Not token.IsCancellationRequested Then RaiseEvent RestartService()
     End Sub
 
     Private Sub tcpServer_WebsocketSent(Str As String)

@@ -11,7 +11,7 @@ Public Class tcpdata
     Sub New(ByVal data As Byte())
         Me.data = data
         Dim props As String = System.Text.Encoding.UTF8.GetString(data)
-        datastring = props.Replace(vbCrLf, "\r\n").Replace("vbcr", "\r").Replace("vblf", "\n")
+        datastring = props.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n")
     End Sub
 
     Sub New(ByVal data As String)
@@ -21,7 +21,7 @@ Public Class tcpdata
         Me.length = data.Length
         Me.data = System.Text.Encoding.UTF8.GetBytes(data)
         Dim props As String = System.Text.Encoding.UTF8.GetString(Me.data)
-        datastring = props.Replace(vbCrLf, "\r\n").Replace("vbcr", "\r").Replace("vblf", "\n")
+        datastring = props.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n")
     End Sub
 
     Sub New()

@@ -91,7 +91,7 @@ Public Class tzdsocket
                     If _asioout.sampleRateIn.sampleRateRecordQueue.q.Where(Function(y) y.recordedTimeUTC >= DateTime.UtcNow.Subtract(timespanstart)).ToList.Count < 1 Then
                         reclockbytes = WebSocketSharp.Ext.ToByteArray(_asioout.sampleRateIn.lastSamplerate, WebSocketSharp.ByteOrder.Little)
                     Else
-                        reclockbytes = WebSocketSharp.Ext.ToByteArray(_asioout.sampleRateIn.sampleRateRecordQueue.q.Where(Function(y) y.recordedTimeUTC >= DateTime.UtcNow.Subtract(timespanstart)).Average(Function(z) z.sampleRate), WebSocketSharp.ByteOrder.Little)
+                        reclockbytes = WebSocketSharp.Ext.ToByteArray(CInt(_asioout.sampleRateIn.sampleRateRecordQueue.q.Where(Function(y) y.recordedTimeUTC >= DateTime.UtcNow.Subtract(timespanstart)).Average(Function(z) z.sampleRate)), WebSocketSharp.ByteOrder.Little)
                     End If
                 Else
                     ' Without an ASIO output the clock field is four zero bytes. Only the first
@@ -162,15 +162,20 @@ Public Class tzdsocket
 
     ''' <summary>
     ''' The timer is stopped while a frame is built and sent, so slow sends do not overlap. When
-    ''' meters are off, ticks do nothing.
+    ''' meters are off, ticks do nothing. A frame that cannot be built or sent is skipped.
     ''' </summary>
     Private Sub go()
         If (SendMeterMessage = True) Then
             metertimer.Stop()
-            If (Context.WebSocket.IsAlive) Then
-                Context.WebSocket.Send(GetMeterData)
-            End If
-            metertimer.Start()
+            Try
+                Dim frame As Byte() = GetMeterData()
+                If frame IsNot Nothing AndAlso Context.WebSocket.IsAlive Then
+                    Context.WebSocket.Send(frame)
+                End If
+            Catch ex As Exception
+            Finally
+                metertimer.Start()
+            End Try
 
         End If
     End Sub
@@ -243,6 +248,8 @@ Public Class tzdsocket
     Public _asioout As ccAsioOut
 
     Protected Overrides Sub OnClose(ByVal e As CloseEventArgs)
+        SendMeterMessage = False
+        metertimer.Stop()
 
     End Sub
 

@@ -19,6 +19,19 @@ Public Class udpDataClientSend
     Private _enabled As Boolean
     Private _loggingEnabled As Boolean
     <NonSerialized> <JsonIgnore> Public log As log4net.ILog
+
+    ''' <summary>Same shape as tcpDataClientSend.New; the socket is created here. An empty id gets a new GUID.</summary>
+    Public Sub New(address As String, port As Integer, init As String, name As String, ctlid As Integer, log As log4net.ILog, enabled As Boolean, id As String)
+        _address = address
+        _port = port
+        initMsgString = If(init, "")
+        _name = name
+        _ctlid = ctlid
+        Me.log = log
+        _enabled = enabled
+        Me.id = If(String.IsNullOrEmpty(id), Guid.NewGuid().ToString(), id)
+        udpClient = New UdpClient()
+    End Sub
     ''' <summary>
     ''' 1 when enabled, 0 otherwise.
     ''' </summary>
@@ -65,7 +78,7 @@ Public Class udpDataClientSend
         End Set
     End Property
 
-    Public ReadOnly Property type As dataType
+    Public ReadOnly Property type As dataType Implements dChannelSend.type
         Get
             Return dataType.udp
         End Get

@@ -152,7 +152,7 @@ Public Class udpDataReceive
         End If
     End Sub
 
-    Public Property port As Integer
+    Public Property port As Integer Implements dChannelReceive.port
         Get
             Return _rxport
         End Get
@@ -181,7 +181,7 @@ Public Class udpDataReceive
         End Set
     End Property
 
-    Public ReadOnly Property type As dataType
+    Public ReadOnly Property type As dataType Implements dChannelReceive.type
         Get
             Return _dataType
         End Get

@@ -10,7 +10,7 @@ Public Class udpdata
     Sub New(ByVal data As Byte())
         Me.data = data
         Dim props As String = System.Text.Encoding.UTF8.GetString(data)
-        datastring = props.Replace(vbCrLf, "\r\n").Replace("vbcr", "\r").Replace("vblf", "\n")
+        datastring = props.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n")
     End Sub
 
     Sub New(ByVal data As String)
@@ -20,7 +20,7 @@ Public Class udpdata
         Me.length = data.Length
         Me.data = System.Text.Encoding.UTF8.GetBytes(data)
         Dim props As String = System.Text.Encoding.UTF8.GetString(Me.data)
-        datastring = props.Replace(vbCrLf, "\r\n").Replace("vbcr", "\r").Replace("vblf", "\n")
+        datastring = props.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n")
     End Sub
 
     Sub New()

@@ -4,7 +4,7 @@ Imports NAudio.Wave
 ''' <summary>
 ''' Byte ring exposed as a wave provider; the ring is created on the first AddSamples call.
 ''' </summary>
-Public Class CircularAudioBuffer
+Public Class ccsBufferProvider
     Implements IWaveProvider
 
     Public Event BufferEmpty()
@@ -75,23 +75,23 @@ Public Class CircularAudioBuffer
 
     End Property
 
-    Public Sub AddSamples(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer)
+    ''' <summary>
+    ''' Stores what fits (never overwrites) and returns the number of bytes stored.
+    ''' </summary>
+    Public Function AddSamples(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) As Integer
 
         If circularBuffer Is Nothing Then
             circularBuffer = New CircularBuffer3(Of Byte)(BufferLength)
-            circularBuffer.AllowOverwrite = True
+            circularBuffer.AllowOverwrite = False
         End If
 
         Dim written As Integer = circularBuffer.Put(buffer, offset, count)
-        ' A short write throws only when DiscardOnBufferOverflow is off.
-        If written < count AndAlso Not DiscardOnBufferOverflow Then
-            Throw New InvalidOperationException("Buffer full")
-        End If
+        Return written
 
 
-    End Sub
+    End Function
     Public Sub ClearBuffer()
-
+        If Not (circularBuffer Is Nothing) Then circularBuffer.Clear()
     End Sub
 
     ''' <summary>

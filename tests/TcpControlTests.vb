@@ -1,0 +1,171 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Xml
+
+''' <summary>
+''' The TCP control protocol (issue 5): the service's own BeginTcpServer over a unit that
+''' LoadPlayerSettings builds from a Settings.xml DelayUnit, driven by a TcpClient.
+''' </summary>
+Public Class TcpControlTests
+    Implements IDisposable
+
+    Private Const Id As Integer = 7
+    Private ReadOnly svc As New TimeZoneDelay
+    Private ReadOnly settingsPath As String = New ApplicationServices.ApplicationBase().Info.DirectoryPath & "\Settings.xml"
+    Private ReadOnly savedSettings As String
+    Private ReadOnly store As String = Path.Combine(Path.GetTempPath(), "tzd-tcpcontrol-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly controlPort As Integer = FreePort()
+    Private ReadOnly unit As TZDUnit
+    Private ReadOnly webMessages As New List(Of String)
+    Private client As TcpClient
+    Private reader As StreamReader
+
+    Public Sub New()
+        If File.Exists(settingsPath) Then savedSettings = File.ReadAllText(settingsPath)
+        Directory.CreateDirectory(store)
+        Dim ch As String = "<port><datatype>1</datatype><port>{0}</port><id>ch{1}</id><name>ch{1}</name><controlID>{1}</controlID><enable>{2}</enable><txPorts>" &
+            "<txPort><datatype>1</datatype><address>127.0.0.1</address><port>{0}</port><init></init><name>s1</name><ctlid>1</ctlid><enabled>true</enabled><id>s{1}1</id></txPort>" &
+            "<txPort><datatype>1</datatype><address>127.0.0.1</address><port>{0}</port><init></init><name>s2</name><ctlid>2</ctlid><enabled>true</enabled><id>s{1}2</id></txPort></txPorts></port>"
+        File.WriteAllText(settingsPath, "<configuration><TimeZoneDelay><DelayUnit><FriendlyName>Studio A</FriendlyName><WaveinDeviceID>0</WaveinDeviceID><WaveoutDeviceID>0</WaveoutDeviceID>" &
+            "<Settings><PlayerID>" & Id & "</PlayerID><wasapiLatencyMS>100</wasapiLatencyMS><emailGroup></emailGroup><storageLocation>" & store & "</storageLocation>" &
+            "<fileStorageCount>1</fileStorageCount><bufferSize>00:00:20</bufferSize></Settings><dataPorts>" &
+            String.Format(ch, FreePort(), 1, "true") & String.Format(ch, FreePort(), 2, "false") & "</dataPorts></DelayUnit></TimeZoneDelay>" &
+            "<globalSettings><tcpControl>" & controlPort & "</tcpControl><mailServer/><mailPort/><mailAuth/><mailUser/><mailPass/><mailFrom/><mailGroups/></globalSettings></configuration>")
+        ' OnStart builds mailsettings before any unit loads; SaveSettings writes from it.
+        GetType(TimeZoneDelay).GetField("mailsettings", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(svc,
+            New EmailSettings With {.Server = New EmailServerSettings, .emailGroups = New List(Of EmailGroup)})
+        Dim doc As New XmlDocument
+        doc.Load(settingsPath)
+        svc.LoadPlayerSettings(doc.SelectNodes("/configuration/TimeZoneDelay/DelayUnit"), doc, 0)
+        unit = svc.TZDUnits(0)
+        unit.EPLicence = New Licence With {.isValid = True}
+        svc.TCPControlPort = controlPort
+        svc.BeginTcpServer(controlPort)
+        AddHandler svc.new_server.WebsocketSend, Sub(s As String) SyncLock webMessages : webMessages.Add(s) : End SyncLock
+    End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    Private Shared Function Listening(port As Integer) As Boolean
+        Try
+            Using c As New TcpClient
+                c.Connect(IPAddress.Loopback, port)
+                Return True
+            End Using
+        Catch ex As SocketException
+            Return False
+        End Try
+    End Function
+
+    Private Sub Connect()
+        client = New TcpClient
+        client.Connect(IPAddress.Loopback, controlPort)
+        client.ReceiveTimeout = 3000
+        reader = New StreamReader(client.GetStream(), Text.Encoding.ASCII)
+    End Sub
+
+    ''' <summary>Sends one line, then GET OFFSET as a fence; returns the reply lines before the fence's.</summary>
+    Private Function Cmd(line As String) As List(Of String)
+        Dim w = Text.Encoding.ASCII.GetBytes(line & vbCrLf & "GET DELAY_" & Id & ".OFFSET" & vbCrLf)
+        client.GetStream().Write(w, 0, w.Length)
+        Dim lines As New List(Of String)
+        Dim l As String = reader.ReadLine()
+        While Not l.StartsWith("STATUS DELAY_" & Id & ".OFFSET=")
+            lines.Add(l)
+            l = reader.ReadLine()
+        End While
+        Return lines
+    End Function
+
+    Private Function SavedUnit() As XmlNode
+        Dim doc As New XmlDocument
+        doc.Load(settingsPath)
+        Return doc.SelectSingleNode("/configuration/TimeZoneDelay/DelayUnit")
+    End Function
+
+    <Fact>
+    Public Sub ControlProtocol_RepliesAndEffects()
+        Connect()
+        Assert.Equal({"ERROR IN COMMAND - NOT LOGGED IN"}, Cmd("SET DELAY_" & Id & ".OFFSET=00:00:05"))
+        Assert.Equal(TimeSpan.Zero, unit.DelayTime)
+        Assert.Equal({"ERROR IN COMMAND"}, Cmd("FROB DELAY_" & Id))
+        Assert.Equal({"STATUS", "BEGIN", "ID=" & Id & " NAME=Studio A", "END"}, Cmd("GET TZDUNITS"))
+        Assert.Equal({"USER LOGGED IN"}, Cmd("LOGIN"))
+
+        ' SET OFFSET: the delay changes, Settings.xml is saved, the web console is told to refresh.
+        Assert.Empty(Cmd("SET DELAY_" & Id & ".OFFSET=00:00:05"))
+        Assert.Equal(TimeSpan.FromSeconds(5), unit.DelayTime)
+        Assert.Equal("5", SavedUnit().SelectSingleNode("Settings/delayBySeconds").InnerText)
+        Assert.Contains(webMessages, Function(m) m.Contains("refreshsettings"))
+        ' A first item that is not OFFSET must not leave a leading comma.
+        Assert.Equal({"STATUS DELAY_" & Id & ".OFFSET=00:00:05"}, Cmd("GET DELAY_" & Id & ".BUILD,OFFSET"))
+
+        ' Data channel ENABLE: plain, exclusive TRUE& / FALSE&, and the .TX.<ctlid>. sender form.
+        Dim ch1 = unit.dataPortList.Find(Function(x) x.controlid = 1)
+        Dim ch2 = unit.dataPortList.Find(Function(x) x.controlid = 2)
+        Assert.Empty(Cmd("SET DELAY_" & Id & ".DATAPORT.2.ENABLE=TRUE"))
+        Assert.True(ch1.enabled AndAlso ch2.enabled)
+        Assert.Empty(Cmd("SET DELAY_" & Id & ".DATAPORT.2.ENABLE=TRUE&"))
+        Assert.False(ch1.enabled)
+        Assert.True(ch2.enabled)
+        Assert.Empty(Cmd("SET DELAY_" & Id & ".DATAPORT.2.ENABLE=FALSE&"))
+        Assert.True(ch1.enabled)
+        Assert.False(ch2.enabled)
+        Assert.Equal("false", SavedUnit().SelectSingleNode("dataPorts/port[controlID=2]/enable").InnerText.ToLower)
+        Assert.Empty(Cmd("SET DELAY_" & Id & ".DATAPORT.1.TX.1.ENABLE=FALSE"))
+        Assert.Equal({False, True}, ch1.senders.Select(Function(s) s.enabled))
+        Assert.Empty(Cmd("SET DELAY_" & Id & ".DATAPORT.1.TX.2.ENABLE=FALSE&"))
+        Assert.Equal({True, False}, ch1.senders.Select(Function(s) s.enabled))
+        Assert.Equal({True, True}, ch2.senders.Select(Function(s) s.enabled))
+
+        ' Unit TCP data ports: added port listens and is saved; a second add of it fails.
+        Dim dataPort = FreePort()
+        Assert.Equal({"STATUS TCPDATAPORT " & dataPort & " ADDED", "STATUS TCPDATAPORT " & dataPort & " FAILED"},
+                     Cmd("ADD DELAY_" & Id & ".TCPDATAPORT=" & dataPort & "," & dataPort))
+        Assert.True(Listening(dataPort))
+        Assert.Equal(CStr(dataPort), SavedUnit().SelectSingleNode("TcpDataControlPort/port").InnerText)
+        Assert.Equal({"STATUS TCPDATAPORT " & dataPort & " DELETED", "STATUS TCPDATAPORT 1 DEL FAILED"},
+                     Cmd("DEL DELAY_" & Id & ".TCPDATAPORT=" & dataPort & ",1"))
+        Assert.False(Listening(dataPort))
+        Assert.Null(SavedUnit().SelectSingleNode("TcpDataControlPort/port"))
+        Assert.Equal({"STATUS TCPCONTROLPORT " & controlPort & " DEL FAILED"}, Cmd("DEL DELAY_" & Id & ".TCPCONTROLPORT=" & controlPort))
+        Assert.Equal({"ERROR IN COMMAND"}, Cmd("DEL DELAY_99.TCPDATAPORT=" & dataPort))
+
+        ' SUB / UNSUB decide which broadcasts reach this connection.
+        Assert.Equal({"SUB DELAY_" & Id & ".BUILD=TRUE,EXIT=TRUE"}, Cmd("SUB DELAY_" & Id & ".BUILD,EXIT"))
+        Assert.Equal({"SUB DELAY_" & Id & ".BUILD=FALSE"}, Cmd("UNSUB DELAY_" & Id & ".BUILD"))
+        tcpControl.broadcastmessage("BUILD 1" & vbCrLf, "subtoBuild")
+        tcpControl.broadcastmessage("EXIT 1" & vbCrLf, "subtoExit")
+        Assert.Equal("EXIT 1", reader.ReadLine())
+    End Sub
+
+    <Fact>
+    Public Sub StopBdsControlServer_DoesNotRebuildControlServer()
+        Connect()
+        Assert.Equal({"USER LOGGED IN"}, Cmd("LOGIN"))
+        svc.StopBdsControlServer()
+        Thread.Sleep(500)
+        Assert.Null(svc.new_server)
+        Assert.Equal(0, svc.tcpControlFail)
+        Assert.False(Listening(controlPort))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        client?.Close()
+        If svc.new_server IsNot Nothing Then svc.StopBdsControlServer()
+        unit.StopTZDUnit()
+        If savedSettings Is Nothing Then File.Delete(settingsPath) Else File.WriteAllText(settingsPath, savedSettings)
+        Try
+            Directory.Delete(store, True)
+        Catch
+        End Try
+    End Sub
+End Class
