@@ -19,6 +19,8 @@ Public Class GlowListener
     Private ReadOnly _maxPackageLength As Integer
     Private ReadOnly _delayunits As List(Of TZDUnit)
     Private _disposed As Boolean
+    ''' <summary>The service's logger (the same named logger when the service has not set it).</summary>
+    Private ReadOnly _log As log4net.ILog = If(TimeZoneDelay.logger, log4net.LogManager.GetLogger("TimeDelayLogger"))
 
     Public Sub New(port As Integer, maxPackageLength As Integer, delayunits As List(Of TZDUnit))
         _maxPackageLength = maxPackageLength
@@ -28,7 +30,7 @@ Public Class GlowListener
             _listener.Start()
             _listener.BeginAcceptSocket(AddressOf AcceptCallback, Nothing)
         Catch ex As Exception
-            TimeZoneDelay.logger?.Error("Ember+ listener on port " & port & ": " & ex.Message)
+            _log.Error("Ember+ listener on port " & port & ": " & ex.Message)
         End Try
     End Sub
 
@@ -39,22 +41,22 @@ Public Class GlowListener
             client = New EmberClient(sock)
             Dim provider As New RegistryProvider
             AddHandler provider._RaiseCommand, Sub(path As Integer()) RaiseEvent _RaiseCommand(path)
-            AddHandler client.GlowReceived, Sub(c As EmberClient, glow As GlowContainer) provider.ReadGlow(glow, c, _delayunits, TimeZoneDelay.logger)
+            AddHandler client.GlowReceived, Sub(c As EmberClient, glow As GlowContainer) provider.ReadGlow(glow, c, _delayunits, _log)
             SyncLock ClientList
                 ClientList.Add(client)
             End SyncLock
-            TimeZoneDelay.logger?.Info("Ember+ client connected: " & sock.RemoteEndPoint.ToString)
+            _log.Info("Ember+ client connected: " & sock.RemoteEndPoint.ToString)
             SendClientCount()
             Dim buf(_maxPackageLength - 1) As Byte
             sock.BeginReceive(buf, 0, buf.Length, SocketFlags.None, AddressOf ReceiveCallback, Tuple.Create(client, buf))
         Catch ex As Exception
-            If Not _disposed Then TimeZoneDelay.logger?.Error("Ember+ accept: " & ex.Message)
+            If Not _disposed Then _log.Error("Ember+ accept: " & ex.Message)
             If client IsNot Nothing Then RemoveClient(client)
         End Try
         Try
             If Not _disposed Then _listener.BeginAcceptSocket(AddressOf AcceptCallback, Nothing)
         Catch ex As Exception
-            If Not _disposed Then TimeZoneDelay.logger?.Error("Ember+ accept: " & ex.Message)
+            If Not _disposed Then _log.Error("Ember+ accept: " & ex.Message)
         End Try
     End Sub
 
@@ -81,7 +83,7 @@ Public Class GlowListener
         End SyncLock
         client.Dispose()
         If removed AndAlso Not _disposed Then
-            TimeZoneDelay.logger?.Info("Ember+ client disconnected")
+            _log.Info("Ember+ client disconnected")
             SendClientCount()
         End If
     End Sub
@@ -96,7 +98,7 @@ Public Class GlowListener
             Dim msg As New JArray(New JObject(New JProperty("emberplus", "{""enabled"":""" & True & """, ""guid"":""4a4afd61-c991-4beb-a18c-c6fdec3117f0"",""connectedclients"":" & n & "}")))
             RaiseEvent WebsocketSend(msg.ToString(Newtonsoft.Json.Formatting.None))
         Catch ex As Exception
-            TimeZoneDelay.logger?.Error("Ember+ websocket: " & ex.Message)
+            _log.Error("Ember+ websocket: " & ex.Message)
         End Try
     End Sub
 
@@ -116,7 +118,7 @@ Public Class GlowListener
                 End If
             Next
         Catch ex As Exception
-            TimeZoneDelay.logger?.Error("Ember+ status update: " & ex.Message)
+            _log.Error("Ember+ status update: " & ex.Message)
         End Try
     End Sub
 

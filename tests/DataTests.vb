@@ -23,7 +23,7 @@ Public Class DataFixture
     Public DataPortsXml As String
 
     Public Sub New()
-        UT = Sink.Udp() : UD = Sink.Udp() : UB = Sink.Udp() : UC = Sink.Udp()
+        UT = Sink.OnUdp() : UD = Sink.OnUdp() : UB = Sink.OnUdp() : UC = Sink.OnUdp()
         Dim ttListener As New TcpListener(IPAddress.Loopback, 0)
         Dim clListener As New TcpListener(IPAddress.Loopback, 0)
         ttListener.Start() : clListener.Start()
@@ -53,7 +53,7 @@ Public Class DataFixture
         Svc.startCommandList()
         Assert.True(ttAccept.Wait(5000), "the TCP sender did not connect")
         Assert.True(clAccept.Wait(5000), "the tcpclient receiver did not connect")
-        TT = Sink.Tcp(ttAccept.Result) : CL = Sink.Tcp(clAccept.Result)
+        TT = Sink.OnTcp(ttAccept.Result) : CL = Sink.OnTcp(clAccept.Result)
         ttListener.Stop() : clListener.Stop()
     End Sub
 
@@ -89,21 +89,21 @@ End Class
 Public Class Sink
     Public ReadOnly Got As New List(Of (At As Date, Text As String))
     Public Port As Integer
-    Public Tcp As TcpClient
-    Private udp As UdpClient
+    Public Client As TcpClient
+    Private socket As UdpClient
 
-    Public Shared Function Udp() As Sink
-        Dim s As New Sink With {.udp = New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))}
-        s.Port = CType(s.udp.Client.LocalEndPoint, IPEndPoint).Port
+    Public Shared Function OnUdp() As Sink
+        Dim s As New Sink With {.socket = New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))}
+        s.Port = CType(s.socket.Client.LocalEndPoint, IPEndPoint).Port
         s.Run(Function()
                   Dim from As IPEndPoint = Nothing
-                  Return s.udp.Receive(from)
+                  Return s.socket.Receive(from)
               End Function)
         Return s
     End Function
 
-    Public Shared Function Tcp(client As TcpClient) As Sink
-        Dim s As New Sink With {.Tcp = client}
+    Public Shared Function OnTcp(client As TcpClient) As Sink
+        Dim s As New Sink With {.Client = client}
         Dim buf(4095) As Byte
         s.Run(Function()
                   Dim n = client.GetStream().Read(buf, 0, buf.Length)
@@ -149,8 +149,8 @@ Public Class Sink
     End Function
 
     Public Sub Close()
-        udp?.Close()
-        Tcp?.Close()
+        socket?.Close()
+        Client?.Close()
     End Sub
 End Class
 
@@ -194,7 +194,7 @@ Public Class DataTests
             Dim sent = Date.UtcNow
             c.GetStream().Write(Encoding.UTF8.GetBytes("tcp-rx" & vbLf), 0, 7)
             Dim b = Encoding.UTF8.GetBytes("client-rx é" & vbLf)
-            f.CL.Tcp.GetStream().Write(b, 0, b.Length)
+            f.CL.Client.GetStream().Write(b, 0, b.Length)
             Thread.Sleep(1800)
             Assert.Equal("", f.UB.All() & f.UC.All())
             Report("tcp rx -> UDP sender", sent, f.UB.WaitFor("tcp-rx" & vbLf))
@@ -205,7 +205,7 @@ Public Class DataTests
     <Fact>
     Public Sub UnitTcpDataPortClientGetsAnotherClientsBytesAfterTheDelay()
         Using a As New TcpClient("127.0.0.1", f.P), b As New TcpClient("127.0.0.1", f.P)
-            Dim sa = Sink.Tcp(a), sb = Sink.Tcp(b)
+            Dim sa = Sink.OnTcp(a), sb = Sink.OnTcp(b)
             Thread.Sleep(200)
             Dim sent = Date.UtcNow
             a.GetStream().Write(Encoding.ASCII.GetBytes("relay" & vbCrLf), 0, 7)

@@ -43,7 +43,11 @@ Public Class TcpControlTests
         unit.EPLicence = New Licence With {.isValid = True}
         svc.TCPControlPort = controlPort
         svc.BeginTcpServer(controlPort)
-        AddHandler svc.new_server.WebsocketSend, Sub(s As String) SyncLock webMessages : webMessages.Add(s) : End SyncLock
+        AddHandler svc.new_server.WebsocketSend, Sub(s As String)
+                                                     SyncLock webMessages
+                                                         webMessages.Add(s)
+                                                     End SyncLock
+                                                 End Sub
     End Sub
 
     Private Shared Function FreePort() As Integer

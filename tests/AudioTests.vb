@@ -1,0 +1,194 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Xml
+
+''' <summary>
+''' Delay unit audio (issue 3). Each test builds the service's ASIO path as LoadSettings does:
+''' ccAsioOut over the ASIO stand-in (4 channels, 480-frame buffers, clock sped up, input "ramp":
+''' frame n carries n/2^23, so an output sample decodes to the input frame it came from), units loaded by
+''' TimeZoneDelay.LoadPlayerSettings from a Settings.xml DelayUnit (input "Input 3", output "Output 3"),
+''' then LoadDelayUnits. The output WAV the stand-in writes gives, per output frame m, delay = m - n.
+''' </summary>
+Public Class AudioTests
+    Implements IDisposable
+
+    Private Const Speed As Double = 8
+    Private Const Rate As Integer = 48000
+    Private Const Buf As Integer = 480
+    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "tzdaudio-" & Guid.NewGuid.ToString("N"))
+    Private ReadOnly wav As String
+    Private ReadOnly svc As New TimeZoneDelay
+
+    Public Sub New()
+        Directory.CreateDirectory(dir)
+        wav = Path.Combine(dir, "out.wav")
+        TimeZoneDelay.logger = log4net.LogManager.GetLogger("AudioTests")
+        Environment.SetEnvironmentVariable("TZD_ASIO_CHANNELS", "4")
+        Environment.SetEnvironmentVariable("TZD_ASIO_BUFFER", CStr(Buf))
+        Environment.SetEnvironmentVariable("TZD_ASIO_SPEED", CStr(Speed))
+        Environment.SetEnvironmentVariable("TZD_ASIO_SIGNAL", "ramp")
+        Environment.SetEnvironmentVariable("TZD_ASIO_OUT", wav)
+        GetType(TimeZoneDelay).GetField("mailsettings", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(svc, New EmailSettings With {.emailGroups = New List(Of EmailGroup), .Server = New EmailServerSettings})
+        svc.waveMode = TZDUnit.WaveOutputMode.ASIO
+    End Sub
+
+    Private Function UnitXml(seconds As Integer) As String
+        Return "<configuration><TimeZoneDelay><DelayUnit><FriendlyName>Audio</FriendlyName><WaveinDeviceID>Input 3</WaveinDeviceID><WaveoutDeviceID>Output 3</WaveoutDeviceID>" &
+            "<Settings><PlayerID>7</PlayerID><storageLocation>" & dir & "</storageLocation><delayByHours>0</delayByHours><delayByMins>0</delayByMins>" &
+            "<delayBySeconds>" & seconds & "</delayBySeconds><delayByMilliseconds>0</delayByMilliseconds><fileStorageCount>2</fileStorageCount>" &
+            "<bufferSize>00:01:00</bufferSize><MinDb>-90</MinDb><MaxDb>3</MaxDb><wasapiLatencyMS>20</wasapiLatencyMS><commandListTrigger>True</commandListTrigger>" &
+            "<waveOutputMode>ASIO</waveOutputMode><emailGroup>g1</emailGroup><advancedwaveOutLatency>150</advancedwaveOutLatency><advancedwaveOutBuffers>3</advancedwaveOutBuffers>" &
+            "<dstEnabled>False</dstEnabled><dstStartInterval>5</dstStartInterval><dstStartDay>0</dstStartDay><dstStartMonth>3</dstStartMonth><dstStartTime>1:00</dstStartTime>" &
+            "<dstEndInterval>5</dstEndInterval><dstEndDay>0</dstEndDay><dstEndMonth>10</dstEndMonth><dstEndTime>2:00</dstEndTime><dstStartOffset>01:00</dstStartOffset>" &
+            "<dstEndOffset>00:00</dstEndOffset><timezoneOffset>+01:00</timezoneOffset></Settings></DelayUnit></TimeZoneDelay></configuration>"
+    End Function
+
+    ''' <summary>Loads the unit as LoadPlayerSettings does, maps channels, gives it the licence.</summary>
+    Private Function LoadUnit(seconds As Integer, Optional valid As Boolean = True) As TZDUnit
+        If svc._asioout Is Nothing Then svc._asioout = New ccAsioOut(svc.TZDUnits, svc.AsioClear, TimeZoneDelay.logger, dir, "")
+        Dim doc As New XmlDocument
+        doc.LoadXml(UnitXml(seconds))
+        svc.LoadPlayerSettings(doc.SelectNodes("/configuration/TimeZoneDelay/DelayUnit"), doc, 0)
+        svc._asioout.LoadDelayUnits()
+        Dim u = svc.TZDUnits.Last
+        u.EPLicence = New Licence With {.isValid = valid}
+        Assert.True(u._audioReady)
+        Assert.Equal(2, u.asiooutputoffset)
+        Return u
+    End Function
+
+    Private Sub StopUnit(u As TZDUnit)
+        u.StopTZDUnit()
+        SyncLock svc.TZDUnits
+            svc.TZDUnits.Remove(u)
+        End SyncLock
+    End Sub
+
+    ''' <summary>Driver frame position now.</summary>
+    Private Function Pos() As Long
+        Return svc._asioout.asioSamplePos
+    End Function
+
+    ''' <summary>Waits (bounded) until the driver clock has run audioSeconds more.</summary>
+    Private Sub RunFor(audioSeconds As Double)
+        Dim target = Pos() + CLng(audioSeconds * Rate)
+        Dim sw = Stopwatch.StartNew()
+        While Pos() < target AndAlso sw.Elapsed.TotalSeconds < audioSeconds / Speed * 4 + 5
+            Thread.Sleep(20)
+        End While
+        Assert.True(Pos() >= target, "ASIO clock stalled")
+    End Sub
+
+    ''' <summary>Stops everything and returns (output frame, input frame) for every non-silent frame of the unit's left output.</summary>
+    Private Function Measure() As List(Of KeyValuePair(Of Long, Long))
+        For Each u In svc.TZDUnits.ToList
+            StopUnit(u)
+        Next
+        StopDriver()
+        Dim res As New List(Of KeyValuePair(Of Long, Long))
+        Using r As New NAudio.Wave.WaveFileReader(wav)
+            Dim ch = r.WaveFormat.Channels
+            Dim bytes(CInt(r.Length) - 1) As Byte
+            Dim n = r.Read(bytes, 0, bytes.Length)
+            For m As Long = 0 To n \ (4 * ch) - 1
+                Dim v = BitConverter.ToSingle(bytes, CInt((m * ch + 2) * 4))
+                If v <> 0 Then res.Add(New KeyValuePair(Of Long, Long)(m, CLng(v * 8388608.0R)))
+            Next
+        End Using
+        Return res
+    End Function
+
+    Private Shared Sub AssertDelay(frames As IEnumerable(Of KeyValuePair(Of Long, Long)), seconds As Double)
+        Dim d = frames.Select(Function(f) f.Key - f.Value).ToList
+        Assert.True(d.Count > Rate, "too little delayed audio: " & d.Count)
+        Dim expected = CLng(seconds * Rate)
+        Assert.True(d.All(Function(x) Math.Abs(x - expected) <= Buf), $"delay {d.Min}..{d.Max} frames, expected {expected}")
+    End Sub
+
+    <Theory>
+    <InlineData(3)>
+    <InlineData(25)>
+    Public Sub ClickComesOutAfterDelay(seconds As Integer)
+        LoadUnit(seconds)
+        RunFor(seconds + 4)
+        AssertDelay(Measure(), seconds)
+    End Sub
+
+    <Fact>
+    Public Sub DelayChangeMovesOutput()
+        Dim u = LoadUnit(2)
+        RunFor(5)
+        Dim changedAt = Pos()
+        u.DelayTime = TimeSpan.FromSeconds(22)
+        Assert.Equal(22, u.delaybyseconds)
+        RunFor(24)
+        Dim frames = Measure()
+        AssertDelay(frames.Where(Function(f) f.Key < changedAt - Buf), 2)
+        AssertDelay(frames.Where(Function(f) f.Key > changedAt + Buf), 22)
+    End Sub
+
+    <Fact>
+    Public Sub StoppedUnitRestartsAtOnceWithRingIntact()
+        Dim u = LoadUnit(21)
+        RunFor(36)
+        Dim stoppedAt = Pos()
+        StopUnit(u)
+        LoadUnit(21)
+        Dim restartedAt = Pos()
+        RunFor(3)
+        Dim after = Measure().Where(Function(f) f.Key > restartedAt + Buf).ToList
+        ' Audio recorded before the stop plays from the disk ring right after the restart.
+        Assert.True(after.Count > Rate, "no audio after restart")
+        Assert.True(after.All(Function(f) f.Value > 0 AndAlso f.Value < stoppedAt), "restart played audio not from the ring")
+    End Sub
+
+    <Fact>
+    Public Sub NotValidLicenceOutputsSilenceAndStoresNothing()
+        Dim u = LoadUnit(1, valid:=False)
+        RunFor(3)
+        Dim enabledAt = Pos()
+        u.EPLicence.isValid = True
+        RunFor(3)
+        Dim frames = Measure()
+        ' Silence while disabled, and nothing stored then: the first second after enabling is silent too.
+        Assert.DoesNotContain(frames, Function(f) f.Key < enabledAt + Rate - Buf)
+        AssertDelay(frames, 1)
+    End Sub
+
+    <Fact>
+    Public Sub SettingsRoundTrip()
+        Dim file = Path.Combine(Path.GetDirectoryName(GetType(TimeZoneDelay).Assembly.Location), "Settings.xml")
+        Dim original As New XmlDocument
+        original.LoadXml(UnitXml(4).Replace("<configuration>", "<configuration><globalSettings><mailServer/><mailPort/><mailAuth/><mailUser/><mailPass/><mailFrom/><mailGroups/></globalSettings>"))
+        original.Save(file)
+        Dim u = LoadUnit(4)
+        u.DelayTime = TimeSpan.FromSeconds(4)
+        svc.SaveSettings()
+        StopUnit(u)
+        Dim saved As New XmlDocument
+        saved.Load(file)
+        Dim before = original.SelectSingleNode("//DelayUnit")
+        Dim after = saved.SelectSingleNode("//DelayUnit")
+        For Each el As XmlNode In before.SelectNodes(".//*[not(*)]")
+            Dim p = If(el.ParentNode.Name = "Settings", "Settings/", "") & el.Name
+            Assert.Equal(p & "=" & el.InnerText, p & "=" & after.SelectSingleNode(p)?.InnerText)
+        Next
+        StopDriver()
+    End Sub
+
+    Private Sub StopDriver()
+        If svc._asioout IsNot Nothing Then svc._asioout.StopAsio()
+        svc._asioout = Nothing
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            For Each u In svc.TZDUnits.ToList
+                StopUnit(u)
+            Next
+            StopDriver()
+            Directory.Delete(dir, True)
+        Catch ex As Exception
+        End Try
+    End Sub
+End Class
