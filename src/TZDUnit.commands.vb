@@ -32,7 +32,7 @@ Partial Public Class TZDUnit
             SyncLock commandQueue
                 due = commandQueue.FindAll(Function(c) c.scheduledutctime <= now)
                 If due.Count = 0 Then Exit Sub
-                commandQueue.RemoveAll(Function(c) due.Contains(c))
+                commandQueue.RemoveAll(Function(c) c.scheduledutctime <= now)
             End SyncLock
         Catch
             Exit Sub
@@ -136,7 +136,7 @@ Partial Public Class TZDUnit
             channel.rxThread.Start()
         Next
         For Each port As Integer In _tcpDataServerPort.ToArray()
-            AddTcpDataPort(port, Nothing)
+            If Not AddTcpDataPort(port, Nothing) Then log?.Error("Delay Unit " & playerid & " TCP data port " & port & " could not be opened")
         Next
     End Sub
 

@@ -205,7 +205,8 @@ Public Class TimeZoneDelay
         End Set
     End Property
     Protected Overrides Sub OnStart(ByVal args() As String)
-        Debugger.Launch()
+        ' Debugger.Launch is not implemented under Mono and would stop the start there.
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then Debugger.Launch()
         If args.Count > 0 Then
             For i = 0 To args.Count - 1
                 If args(i).Contains("delaystart") = True Then

@@ -10,7 +10,7 @@ Imports System.Xml
 ''' TimeZoneDelay.LoadPlayerSettings with three data ports and one unit TCP data port:
 ''' udp receiver UA -> UDP sender UT, TCP sender TT (init HELLO\r\n), disabled UDP sender UD;
 ''' tcp receiver TB -> UDP sender UB; tcpclient receiver (to the test's listener CL, init HI\r\n) ->
-''' UDP sender UC; TcpDataControlPort P.
+''' UDP sender UC; TcpDataControlPorts P and P2.
 ''' </summary>
 Public Class DataFixture
     Implements IDisposable
@@ -19,7 +19,7 @@ Public Class DataFixture
     Public Svc As TimeZoneDelay
     Public UT, UD, UB, UC As Sink
     Public TT, CL As Sink
-    Public UA, TB, P As Integer
+    Public UA, TB, P, P2 As Integer
     Public DataPortsXml As String
 
     Public Sub New()
@@ -29,7 +29,7 @@ Public Class DataFixture
         ttListener.Start() : clListener.Start()
         Dim ttAccept = ttListener.AcceptTcpClientAsync()
         Dim clAccept = clListener.AcceptTcpClientAsync()
-        UA = FreePort() : TB = FreePort() : P = FreePort()
+        UA = FreePort() : TB = FreePort() : P = FreePort() : P2 = FreePort()
 
         DataPortsXml = "<dataPorts>" &
             Port(1, "a1", UA, 1, "True", "", "False",
@@ -42,7 +42,7 @@ Public Class DataFixture
 "<configuration><globalSettings><mailServer/><mailPort/><mailAuth>false</mailAuth><mailUser/><mailPass/><mailFrom/></globalSettings>
 <TimeZoneDelay><DelayUnit><FriendlyName>Data</FriendlyName><WaveinDeviceID>0</WaveinDeviceID><WaveoutDeviceID>0</WaveoutDeviceID>
 <Settings><PlayerID>1</PlayerID><wasapiLatencyMS>100</wasapiLatencyMS><emailGroup/><delayBySeconds>2</delayBySeconds></Settings>
-" & DataPortsXml & "<TcpDataControlPort><port>" & P & "</port></TcpDataControlPort></DelayUnit></TimeZoneDelay></configuration>")
+" & DataPortsXml & "<TcpDataControlPort><port>" & P & "</port><port>" & P2 & "</port></TcpDataControlPort></DelayUnit></TimeZoneDelay></configuration>")
 
         Svc = New TimeZoneDelay
         GetType(TimeZoneDelay).GetField("mailsettings", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Svc, New EmailSettings With {.emailGroups = New List(Of EmailGroup), .Server = New EmailServerSettings})
@@ -204,8 +204,8 @@ Public Class DataTests
 
     <Fact>
     Public Sub UnitTcpDataPortClientGetsAnotherClientsBytesAfterTheDelay()
-        Using a As New TcpClient("127.0.0.1", f.P), b As New TcpClient("127.0.0.1", f.P)
-            Dim sa = Sink.OnTcp(a), sb = Sink.OnTcp(b)
+        Using a As New TcpClient("127.0.0.1", f.P), b As New TcpClient("127.0.0.1", f.P), other As New TcpClient("127.0.0.1", f.P2)
+            Dim sa = Sink.OnTcp(a), sb = Sink.OnTcp(b), so = Sink.OnTcp(other)
             Thread.Sleep(200)
             Dim sent = Date.UtcNow
             a.GetStream().Write(Encoding.ASCII.GetBytes("relay" & vbCrLf), 0, 7)
@@ -213,7 +213,7 @@ Public Class DataTests
             Assert.Equal("", sb.All())
             Report("TCP data port client a -> client b", sent, sb.WaitFor("relay" & vbCrLf))
             Thread.Sleep(300)
-            Assert.Equal("", sa.All())
+            Assert.Equal("", sa.All() & so.All())
         End Using
     End Sub
 
@@ -223,6 +223,6 @@ Public Class DataTests
         Dim doc As New XmlDocument
         doc.Load(Path.Combine(f.Dir, "Settings.xml"))
         Assert.Equal(f.DataPortsXml, doc.SelectSingleNode("//DelayUnit/dataPorts").OuterXml)
-        Assert.Equal(CStr(f.P), doc.SelectSingleNode("//DelayUnit/TcpDataControlPort/port").InnerText)
+        Assert.Equal(f.P & "," & f.P2, String.Join(",", doc.SelectNodes("//DelayUnit/TcpDataControlPort/port").Cast(Of XmlNode).Select(Function(n) n.InnerText)))
     End Sub
 End Class

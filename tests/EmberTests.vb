@@ -41,33 +41,29 @@ Public Class EmberTests
         Return c
     End Function
 
+    ' StartEmberPlus again (a restart) disposes the old listener, binds 9000 anew and keeps useEmberPlus.
     <Fact>
-    Public Sub ListenerCountsClientsAndDisposeFreesPort9000()
+    Public Sub ServiceListenerCountsClientsAndRestartsOnPort9000()
         WaitPort9000Free()
-        Dim messages As New List(Of String)
-        Dim first As New GlowListener(9000, 1024, New List(Of TZDUnit))
-        AddHandler first.WebsocketSend, Sub(s)
-                                            SyncLock messages
-                                                messages.Add(s)
-                                            End SyncLock
-                                        End Sub
-        Dim a = Connect(9000), b = Connect(9000)
+        Dim svc As New TimeZoneDelay
+        Dim a As TcpClient = Nothing, b As TcpClient = Nothing, c As TcpClient = Nothing
         Try
-            Assert.True(WaitFor(Function() first.ClientList.Count = 2))
-            Assert.True(WaitFor(Function() messages.ToArray().Any(Function(m) m.Contains("""connectedclients"":2"))), String.Join(" ", messages))
+            svc.StartEmberPlus()
+            a = Connect(9000) : b = Connect(9000)
+            Assert.True(WaitFor(Function() svc.emberplus.ClientList.Count = 2))
             b.Close()
-            Assert.True(WaitFor(Function() first.ClientList.Count = 1))
+            Assert.True(WaitFor(Function() svc.emberplus.ClientList.Count = 1))
+            Dim first = svc.emberplus
+            svc.StartEmberPlus()
+            Assert.True(svc.useEmberPlus)
+            Assert.Empty(first.ClientList)
+            c = Connect(9000)
+            Assert.True(WaitFor(Function() svc.emberplus.ClientList.Count = 1))
         Finally
-            first.Dispose()
-            a.Close()
-        End Try
-        Dim second As New GlowListener(9000, 1024, New List(Of TZDUnit))
-        Dim c = Connect(9000)
-        Try
-            Assert.True(WaitFor(Function() second.ClientList.Count = 1))
-        Finally
-            second.Dispose()
-            c.Close()
+            svc.StopEmberPlus()
+            For Each t In {a, b, c}
+                t?.Close()
+            Next
         End Try
     End Sub
 
@@ -86,7 +82,7 @@ Public Class EmberTests
     ''' <summary>The node or parameter with that number among the children of parent (first match).</summary>
     Private Shared Function Child(parent As GlowContainer, number As Integer) As GlowContainer
         Dim kids = If(TypeOf parent Is GlowNodeBase, CType(parent, GlowNodeBase).Children, parent)
-        Return kids.OfType(Of GlowContainer).First(Function(x) (TryCast(x, GlowNode)?.Number = number) OrElse (TryCast(x, GlowParameter)?.Number = number))
+        Return kids.OfType(Of GlowContainer).First(Function(x) If(TryCast(x, GlowNode)?.Number, TryCast(x, GlowParameter)?.Number) = number)
     End Function
 
     <Fact>
@@ -97,10 +93,15 @@ Public Class EmberTests
         Dim unit = NewUnit(7)
         Dim listener As New GlowListener(port, 1024, New List(Of TZDUnit) From {NewUnit(3), unit})
         Dim raised As New List(Of Integer())
+        Dim sentCount As String = Nothing
         AddHandler listener._RaiseCommand, Sub(p) raised.Add(p)
+        AddHandler listener.WebsocketSend, Sub(m) sentCount = m
         Dim tcp = Connect(port)
         Try
-            Assert.True(WaitFor(Function() listener.ClientList.Count = 1))
+            Assert.True(WaitFor(Function() listener.ClientList.Count = 1 AndAlso sentCount IsNot Nothing))
+            ' The "emberplus" item of /settings, sent as a websocket message.
+            Dim item = Newtonsoft.Json.Linq.JObject.Parse(Newtonsoft.Json.Linq.JArray.Parse(sentCount)(0)("emberplus").ToString)
+            Assert.Equal(1, CInt(item("connectedclients")))
             Dim client = listener.ClientList(0)
 
             ' GetDirectory at each depth: root, units, Controls/Status, leaves.

@@ -97,6 +97,8 @@ Public Class TcpControlTests
 
     <Fact>
     Public Sub ControlProtocol_RepliesAndEffects()
+        unit.DelayTime = TimeSpan.FromSeconds(5) 'DEBUG
+        svc.SaveSettings() 'DEBUG
         Connect()
         Assert.Equal({"ERROR IN COMMAND - NOT LOGGED IN"}, Cmd("SET DELAY_" & Id & ".OFFSET=00:00:05"))
         Assert.Equal(TimeSpan.Zero, unit.DelayTime)

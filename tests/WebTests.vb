@@ -36,7 +36,8 @@ Public Class WebFixture
         Svc._defaultBufferSize = TimeSpan.FromMinutes(1)
         Svc._defaultFiles = 2
         Svc._defaultLocations = Store
-        Svc.EPLicence = New Licence With {.tlli = New TreeksLicensingLibrary2.EasyIntegration.TLLInterface({}, "", False)}
+        ' As LoadSettings leaves it: the licence library refuses.
+        GetType(TimeZoneDelay).GetField("EPLicence", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, New Licence With {.tlli = New TreeksLicensingLibrary2.EasyIntegration.TLLInterface({}, "", False)})
         Svc.new_server = New tcpServer(FreePort(), Svc.TZDUnits)
         GetType(TimeZoneDelay).GetField("mailsettings", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Svc, New EmailSettings With {.emailGroups = Svc.mailGroups, .Server = New EmailServerSettings})
         Svc._asioout = New ccAsioOut(Svc.TZDUnits, Svc.AsioClear, TimeZoneDelay.logger, Store, "")
@@ -105,7 +106,8 @@ Public Class WebTests
         Catch ex As WebException When ex.Response IsNot Nothing
             resp = CType(ex.Response, HttpWebResponse)
         End Try
-        Using resp, rd As New StreamReader(resp.GetResponseStream())
+        Using resp
+            Dim rd As New StreamReader(resp.GetResponseStream())
             Dim m = RegularExpressions.Regex.Match(If(resp.Headers("Set-Cookie"), ""), "JSESSIONID=([^;,]+)")
             Return (CInt(resp.StatusCode), rd.ReadToEnd(), If(m.Success, m.Groups(1).Value, Nothing))
         End Using
