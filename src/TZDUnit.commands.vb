@@ -157,6 +157,13 @@ Partial Public Class TZDUnit
             Next
             _tcpServerDataList.Clear()
         End SyncLock
+        ' The clients accepted on those ports would otherwise keep feeding this stopped unit.
+        Dim clients As List(Of tcpControlData)
+        SyncLock tcpControlData.AllConnectedClientList
+            clients = tcpControlData.AllConnectedClientList.FindAll(Function(x) x.TZDUnit Is Me)
+            tcpControlData.AllConnectedClientList.RemoveAll(Function(x) x.TZDUnit Is Me)
+        End SyncLock
+        clients.ForEach(Sub(x) x.stop_server())
         SyncLock commandQueue
             commandQueue.Clear()
         End SyncLock

@@ -1387,7 +1387,7 @@ Public Class TimeZoneDelay
     ''' <summary>
     ''' Revoked and expired licences become invalid, and a name-resolution error counts toward the
     ''' grace period. Any other answer refreshes the licensed player count and marks the licence
-    ''' valid.
+    ''' valid up to its expiration date. Without a licence nothing is checked.
     ''' </summary>
     Sub CheckLicenceThreaded()
         Dim iLicence As New TreeksLicensingLibrary2.EasyIntegration.TLLInterface(bytInitChunk, "LICENSE_KEY_PLACEHOLDER", False)
@@ -1883,7 +1883,7 @@ Public Class TimeZoneDelay
             ' snakeMode and (2) to (6) are pin1 to pin5. This must match the element order written
             ' in SaveSettings. XmlDocument.Load drops whitespace-only nodes, so indentation does
             ' no harm, but an XML comment inside controlPort would shift every index.
-            newTZDUnit.ControlPorts.Add(New AxiaControl(CInt(ControlNodes(x).ChildNodes(0).InnerText)) With {._pin1 = CInt([Enum].Parse(GetType(AxiaControl.ControlType), ControlNodes(x).ChildNodes(2).InnerText.ToLower)), ._pin2 = CInt([Enum].Parse(GetType(AxiaControl.ControlType), ControlNodes(x).ChildNodes(3).InnerText.ToLower)), ._pin3 = CInt([Enum].Parse(GetType(AxiaControl.ControlType), ControlNodes(x).ChildNodes(4).InnerText.ToLower)), ._pin4 = CInt([Enum].Parse(GetType(AxiaControl.ControlType), ControlNodes(x).ChildNodes(5).InnerText.ToLower)), ._pin5 = CInt([Enum].Parse(GetType(AxiaControl.ControlType), ControlNodes(x).ChildNodes(6).InnerText.ToLower)), .snakeMode = ControlNodes(x).ChildNodes(1).InnerText.ToLower})
+            newTZDUnit.ControlPorts.Add(New AxiaControl(CInt(ControlNodes(x).ChildNodes(0).InnerText)) With {._pin1 = CInt([Enum].Parse(GetType(AxiaControl.ControlType), ControlNodes(x).ChildNodes(2).InnerText.ToLower)), ._pin2 = CInt([Enum].Parse(GetType(AxiaControl.ControlType), ControlNodes(x).ChildNodes(3).InnerText.ToLower)), ._pin3 = CInt([Enum].Parse(GetType(AxiaControl.ControlType), ControlNodes(x).ChildNodes(4).InnerText.ToLower)), ._pin4 = CInt([Enum].Parse(GetType(AxiaControl.ControlType), ControlNodes(x).ChildNodes(5).InnerText.ToLower)), ._pin5 = CInt([Enum].Parse(GetType(AxiaControl.ControlType), ControlNodes(x).ChildNodes(6).InnerText.ToLower)), .snakeMode = ControlNodes(x).ChildNodes(1).InnerText})
         Next
 
         Dim StatusNodes As XmlNodeList = Nodes(i).SelectNodes("axiaStatusPorts/statusPort")

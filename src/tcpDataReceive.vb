@@ -40,12 +40,14 @@ Public Class tcpDataReceive
     ''' <summary>
     ''' Stopping the listener makes a blocked AcceptTcpClient throw, which ends the ListenStart
     ''' loop. The listener is Nothing after this, so Listen, ListenStart or a port change must not
-    ''' follow.
+    ''' follow. Accepted clients are closed too.
     ''' </summary>
     Public Sub closeConnection()
         closeDown = True
         listener.Stop()
         listener = Nothing
+        connectedclients.ForEach(Sub(c) c.stop_server())
+        connectedclients.Clear()
 
     End Sub
 

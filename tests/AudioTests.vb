@@ -4,7 +4,7 @@ Imports System.Xml
 
 ''' <summary>
 ''' Delay unit audio (issue 3). Each test builds the service's ASIO path as LoadSettings does:
-''' ccAsioOut over the ASIO stand-in (4 channels, 480-frame buffers, clock sped up, input "ramp":
+''' ccAsioOut over the ASIO stand-in (4 channels, 512-frame buffers, which do not divide the store's 10 s blocks, clock sped up, input "ramp":
 ''' frame n carries n/2^23, so an output sample decodes to the input frame it came from), units loaded by
 ''' TimeZoneDelay.LoadPlayerSettings from a Settings.xml DelayUnit (input "Input 3", output "Output 3"),
 ''' then LoadDelayUnits. The output WAV the stand-in writes gives, per output frame m, delay = m - n.
@@ -14,7 +14,7 @@ Public Class AudioTests
 
     Private Const Speed As Double = 8
     Private Const Rate As Integer = 48000
-    Private Const Buf As Integer = 480
+    Private Const Buf As Integer = 512
     Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "tzdaudio-" & Guid.NewGuid.ToString("N"))
     Private ReadOnly wav As String
     Private ReadOnly svc As New TimeZoneDelay
@@ -118,13 +118,14 @@ Public Class AudioTests
     Public Sub DelayChangeMovesOutput()
         Dim u = LoadUnit(2)
         RunFor(5)
-        Dim changedAt = Pos()
+        Dim changeFrom = Pos()
         u.DelayTime = TimeSpan.FromSeconds(22)
+        Dim changeTo = Pos()
         Assert.Equal(22, u.delaybyseconds)
         RunFor(24)
         Dim frames = Measure()
-        AssertDelay(frames.Where(Function(f) f.Key < changedAt - Buf), 2)
-        AssertDelay(frames.Where(Function(f) f.Key > changedAt + Buf), 22)
+        AssertDelay(frames.Where(Function(f) f.Key < changeFrom), 2)
+        AssertDelay(frames.Where(Function(f) f.Key > changeTo + Buf), 22)
     End Sub
 
     <Fact>

@@ -7,7 +7,7 @@ Imports System.Xml
 ''' <summary>
 ''' GPIO through the delay (issue 7): a TcpListener on 127.0.0.1:93 plays the Axia node and one on
 ''' 127.0.0.1:55776 the Wheatstone blade. Delay unit 1 (delay 2 s) is loaded from Settings.xml:
-''' Axia GPO 5 = pulse1, latch1 (snake mode "abc") -> GPI 6; blade SLIO 12 = latch2 -> SLIO 13.
+''' Axia GPO 5 = pulse1, latch1 (snake mode "Abc") -> GPI 6; blade SLIO 12 = latch2 -> SLIO 13.
 ''' </summary>
 Public Class GpioTests
     Private Const BladeGuid As String = "6f1c2a9e-0000-4000-8000-00000000b1ad"
@@ -65,7 +65,7 @@ Public Class GpioTests
 </globalSettings><TimeZoneDelay><DelayUnit>
 <FriendlyName>Gpio</FriendlyName><WaveinDeviceID>0</WaveinDeviceID><WaveoutDeviceID>0</WaveoutDeviceID>
 <Settings><PlayerID>1</PlayerID><wasapiLatencyMS>100</wasapiLatencyMS><emailGroup/><delayBySeconds>2</delayBySeconds></Settings>
-<axiaControlPorts><controlPort><port>5</port><snakeMode>abc</snakeMode><pin1>pulse1</pin1><pin2>latch1</pin2><pin3>none</pin3><pin4>none</pin4><pin5>none</pin5></controlPort></axiaControlPorts>
+<axiaControlPorts><controlPort><port>5</port><snakeMode>Abc</snakeMode><pin1>pulse1</pin1><pin2>latch1</pin2><pin3>none</pin3><pin4>none</pin4><pin5>none</pin5></controlPort></axiaControlPorts>
 <axiaStatusPorts><statusPort><port>6</port><pin1>pulse1</pin1><pin2>latch1</pin2><pin3>none</pin3><pin4>none</pin4><pin5>none</pin5></statusPort></axiaStatusPorts>
 <wheatstoneStatusPorts><statusPort><port>13</port><server>" & BladeGuid & "</server><status>latch2</status></statusPort></wheatstoneStatusPorts>
 <wheatstoneControlPorts><controlPort><port>12</port><server>" & BladeGuid & "</server><control>latch2</control></controlPort></wheatstoneControlPorts>
@@ -107,7 +107,7 @@ Public Class GpioTests
             svc.StartAxiaGPIO()
             Dim peer As New Peer(node)
             Dim t0 = Date.UtcNow.AddSeconds(-1)
-            For Each l In {"LOGIN user", "VER", "ADD GPI", "ADD GPO", "CFG GPO", "CFG GPO 5 SRCA:""abc"""}
+            For Each l In {"LOGIN user", "VER", "ADD GPI", "ADD GPO", "CFG GPO", "CFG GPO 5 SRCA:""Abc"""}
                 Assert.True(peer.WaitFor(l, t0).HasValue, "node did not get " & l)
             Next
 
@@ -118,11 +118,11 @@ Public Class GpioTests
             End While
             Assert.Equal({"8", "8", "1.3", """xNode"""}, {svc.AxiaGpioObj.ngpo, svc.AxiaGpioObj.ngpi, svc.AxiaGpioObj.lwrp, svc.AxiaGpioObj.devn})
 
-            ' pin1 pulse1 and pin2 latch1 go low; 1 s later pin2 goes high again.
+            ' pin1 pulse1 and pin2 latch1 go low; 1 s later both go high (a pulse ignores H).
             Dim sent = Date.UtcNow
             peer.Send("GPO 5 LLhhh")
             Thread.Sleep(1000)
-            peer.Send("GPO 5 hHhhh")
+            peer.Send("GPO 5 HHhhh")
             Dim pulseOn = peer.WaitFor("GPI 6 lxxxx", sent)
             Dim latchOn = peer.WaitFor("GPI 6 xlxxx", sent)
             Dim pulseOff = peer.WaitFor("GPI 6 hxxxx", sent)
@@ -132,6 +132,7 @@ Public Class GpioTests
             Assert.InRange((latchOn.Value - sent).TotalSeconds, 1.9, 3.0)
             Assert.InRange((pulseOff.Value - pulseOn.Value).TotalMilliseconds, 400, 1000)
             Assert.InRange((latchOff.Value - sent).TotalSeconds, 2.9, 4.0)
+            Assert.Equal(1, peer.Lines.Where(Function(x) x.Text.StartsWith("GPI")).Count(Function(x) x.Text = "GPI 6 lxxxx"))
             Dim gpi = peer.Lines.Where(Function(x) x.Text.StartsWith("GPI")).Select(Function(x) $"+{(x.At - sent).TotalSeconds:0.00}s {x.Text}")
             Console.WriteLine("Axia node saw: " & String.Join(" | ", gpi))
 

@@ -13,7 +13,8 @@ Public Class TcpControlTests
 
     Private Const Id As Integer = 7
     Private ReadOnly svc As New TimeZoneDelay
-    Private ReadOnly settingsPath As String = New ApplicationServices.ApplicationBase().Info.DirectoryPath & "\Settings.xml"
+    ' Where the service's My.Application.Info.DirectoryPath points (the runner shadow-copies assemblies).
+    Private ReadOnly settingsPath As String = Path.Combine(Path.GetDirectoryName(GetType(TimeZoneDelay).Assembly.Location), "Settings.xml")
     Private ReadOnly savedSettings As String
     Private ReadOnly store As String = Path.Combine(Path.GetTempPath(), "tzd-tcpcontrol-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly controlPort As Integer = FreePort()
@@ -21,6 +22,7 @@ Public Class TcpControlTests
     Private ReadOnly webMessages As New List(Of String)
     Private client As TcpClient
     Private reader As StreamReader
+    Private fence As List(Of String)
 
     Public Sub New()
         If File.Exists(settingsPath) Then savedSettings = File.ReadAllText(settingsPath)
@@ -76,17 +78,16 @@ Public Class TcpControlTests
         reader = New StreamReader(client.GetStream(), Text.Encoding.ASCII)
     End Sub
 
-    ''' <summary>Sends one line, then GET OFFSET as a fence; returns the reply lines before the fence's.</summary>
+    ''' <summary>Sends one line, then GET TZDUNITS as a fence; returns the reply lines before the fence's four.</summary>
     Private Function Cmd(line As String) As List(Of String)
-        Dim w = Text.Encoding.ASCII.GetBytes(line & vbCrLf & "GET DELAY_" & Id & ".OFFSET" & vbCrLf)
+        Dim w = Text.Encoding.ASCII.GetBytes(line & vbCrLf & "GET TZDUNITS" & vbCrLf)
         client.GetStream().Write(w, 0, w.Length)
         Dim lines As New List(Of String)
-        Dim l As String = reader.ReadLine()
-        While Not l.StartsWith("STATUS DELAY_" & Id & ".OFFSET=")
-            lines.Add(l)
-            l = reader.ReadLine()
-        End While
-        Return lines
+        Do
+            lines.Add(reader.ReadLine())
+        Loop Until lines.Last() = "END"
+        fence = lines.Skip(lines.Count - 4).ToList()
+        Return lines.Take(lines.Count - 4).ToList()
     End Function
 
     Private Function SavedUnit() As XmlNode
@@ -97,13 +98,12 @@ Public Class TcpControlTests
 
     <Fact>
     Public Sub ControlProtocol_RepliesAndEffects()
-        unit.DelayTime = TimeSpan.FromSeconds(5) 'DEBUG
-        svc.SaveSettings() 'DEBUG
         Connect()
         Assert.Equal({"ERROR IN COMMAND - NOT LOGGED IN"}, Cmd("SET DELAY_" & Id & ".OFFSET=00:00:05"))
         Assert.Equal(TimeSpan.Zero, unit.DelayTime)
         Assert.Equal({"ERROR IN COMMAND"}, Cmd("FROB DELAY_" & Id))
-        Assert.Equal({"STATUS", "BEGIN", "ID=" & Id & " NAME=Studio A", "END"}, Cmd("GET TZDUNITS"))
+        Assert.Empty(Cmd(""))
+        Assert.Equal({"STATUS", "BEGIN", "ID=" & Id & " NAME=Studio A", "END"}, fence) ' GET TZDUNITS
         Assert.Equal({"USER LOGGED IN"}, Cmd("LOGIN"))
 
         ' SET OFFSET: the delay changes, Settings.xml is saved, the web console is told to refresh.

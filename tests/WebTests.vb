@@ -165,14 +165,17 @@ Public Class WebTests
     Public Sub UnitActionsPersistAndBroadcast()
         Dim session = Login()
         Dim messages As New List(Of String)
+        Dim meters As New List(Of Byte())
         Using ws As New WebSocketSharp.WebSocket("ws://127.0.0.1:" & F.Port & "/tzdsocket")
             AddHandler ws.OnMessage, Sub(s, e)
                                          SyncLock messages
-                                             messages.Add(e.Data)
+                                             If e.IsBinary Then meters.Add(e.RawData) Else messages.Add(e.Data)
                                          End SyncLock
                                      End Sub
             ws.Connect()
             Assert.Equal(WebSocketSharp.WebSocketState.Open, ws.ReadyState)
+            ws.Send("{""control"":""metermsgon""}")
+            ws.Send("{""control"":""fastmetermsgon""}")
 
             Dim before = F.Svc.TZDUnits.Count
             Assert.Equal(200, Req("POST", "/addplayer", session).Status)
@@ -199,6 +202,12 @@ Public Class WebTests
             Dim reloaded = F.Svc.TZDUnits.Single(Function(u) u.playerid = unit.playerid)
             Assert.Equal("Renamed", reloaded.TZDUnitName)
             Assert.Equal(7, reloaded.delaybyseconds)
+
+            ' Meter frames: 57 bytes per unit, "<&" ... "&>".
+            Dim frame = meters.ToArray().Last()
+            Assert.Equal(57 * F.Svc.TZDUnits.Count, frame.Length)
+            Assert.Equal("<&", Encoding.ASCII.GetString(frame, 0, 2))
+            Assert.Equal("&>", Encoding.ASCII.GetString(frame, 55, 2))
 
             Assert.Equal(200, Req("POST", "/deleteplayer?guid=" & reloaded.TZDUnitGuid.ToString, session).Status)
             Assert.Equal(before, F.Svc.TZDUnits.Count)
@@ -235,13 +244,21 @@ Public Class WebTests
             Dim frames = 0
             Using mp3 As New MemoryStream(all, headEnd + 4, all.Length - headEnd - 4)
                 Do
-                    Dim fr = NAudio.Wave.Mp3Frame.LoadFromStream(mp3)
+                    Dim fr As NAudio.Wave.Mp3Frame = Nothing
+                    Try
+                        fr = NAudio.Wave.Mp3Frame.LoadFromStream(mp3)
+                    Catch ex As EndOfStreamException
+                    End Try
                     If fr Is Nothing Then Exit Do
                     Assert.Equal(48000, fr.SampleRate)
                     frames += 1
                 Loop
             End Using
-            Assert.True(frames > 10, "MP3 frames: " & frames)
+            Dim kbps = (all.Length - headEnd - 4) * 8 / (frames * 1152 / 48000) / 1000
+            Console.WriteLine($"/listen: {all.Length - headEnd - 4} MP3 bytes, {frames} frames ({kbps:0} kbps) in 3.5 s")
+            ' About 3.5 s of audio (1152 samples a frame at 48 kHz): float input read as 16-bit
+            ' would double it, pacing by 16-bit bytes would halve it.
+            Assert.InRange(frames, 90, 200)
         End Using
     End Sub
 
