@@ -196,14 +196,16 @@ Partial Public Class TZDUnit
         End Get
     End Property
 
+    ''' <summary>Web console message, shaped as the service's own (TimeZoneDelay.ReloadPlayer): [{"msg":"{guid, status}"}].</summary>
     Private Function StatusMessage(status As String) As String
-        Return New Newtonsoft.Json.Linq.JObject(
-            New Newtonsoft.Json.Linq.JProperty("type", "unitstatus"),
-            New Newtonsoft.Json.Linq.JProperty("playerid", playerid),
+        Dim msg As New Newtonsoft.Json.Linq.JObject(
             New Newtonsoft.Json.Linq.JProperty("guid", TZDUnitGuid.ToString),
-            New Newtonsoft.Json.Linq.JProperty("name", TZDUnitName),
+            New Newtonsoft.Json.Linq.JProperty("playerid", playerid),
             New Newtonsoft.Json.Linq.JProperty("status", status),
-            New Newtonsoft.Json.Linq.JProperty("delaytime", DelayTime.ToString)).ToString(Newtonsoft.Json.Formatting.None)
+            New Newtonsoft.Json.Linq.JProperty("delaytime", DelayTime.ToString))
+        Dim jarray As New Newtonsoft.Json.Linq.JArray
+        jarray.Add(New Newtonsoft.Json.Linq.JObject(New Newtonsoft.Json.Linq.JProperty("msg", msg.ToString(Newtonsoft.Json.Formatting.None))))
+        Return jarray.ToString()
     End Function
 
     '--- audio path
