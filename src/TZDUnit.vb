@@ -83,9 +83,8 @@ Partial Public Class TZDUnit
     Private _appliedFrames As Long = 0
     Private _lastPll As DateTime = DateTime.MinValue
     Private _bufferFrames As Integer = 480
-    Private _rateAvg As Double = 0
-    Private _rateSeen As DateTime = DateTime.MinValue
-    Private _rateCount As Integer = 0
+    Private _anchorPos As Long = -1
+    Private _anchorNs As Long = 0
 
     Public Sub New(settings As TZDUnitSettings, logger As log4net.ILog, playerid As Integer, mailsettings As EmailSettings, parent As TimeZoneDelay)
         Me.log = logger
@@ -169,7 +168,7 @@ Partial Public Class TZDUnit
                 Return
             End If
             Dim base As TimeSpan = value - _dstOffset
-            delaybyhours = CInt(Math.Floor(base.TotalHours))
+            delaybyhours = CInt(Math.Truncate(base.TotalHours))
             delaybymins = base.Minutes
             delaybyseconds = base.Seconds
             delaybymilliseconds = base.Milliseconds
@@ -398,7 +397,11 @@ Partial Public Class TZDUnit
                 End If
                 delayBuffer = db
             End SyncLock
-            ScheduleDst()
+            Try
+                ScheduleDst()
+            Catch ex As Exception
+                log?.Error("Delay Unit " & playerid & " daylight saving rule: " & ex.Message)
+            End Try
             SyncLock UnitsLock
                 ApplyDelay(DelayTime)
             End SyncLock
@@ -407,9 +410,16 @@ Partial Public Class TZDUnit
 
             If WaveOutMode = WaveOutputMode.WAVEOUT Then OpenWaveDevices()
 
+            Dim stale As Boolean
             SyncLock UnitsLock
-                If generation = _loadGeneration Then _audioReady = True
+                stale = generation <> _loadGeneration
+                If Not stale Then _audioReady = True
             End SyncLock
+            If stale Then
+                ' Stopped while starting: undo what this start opened.
+                StopTZDUnit()
+                Return
+            End If
             log?.Info("Delay Unit " & playerid & " (" & TZDUnitName & ") started, delay " & DelayTime.ToString & ", " & WaveOutMode.ToString)
             RaiseEvent BroadcastMessage(StatusMessage("started"))
         Catch ex As Exception
@@ -506,7 +516,8 @@ Partial Public Class TZDUnit
 
     ''' <summary>
     ''' ASIO only, once per callback on the audio thread. Keeps the wall-clock delay on target while
-    ''' the driver clock drifts: the distance behind the writer should be DelayTime × measured rate.
+    ''' the driver clock drifts: the distance behind the writer should be DelayTime × measured rate
+    ''' (asioSamplePos over the driver's system time; asioDerivedRate only gates).
     ''' When it is off by more than one buffer, the read position moves by whole frames.
     ''' </summary>
     Public Sub UpdateDriftServo()
@@ -519,17 +530,19 @@ Partial Public Class TZDUnit
         If rate <= 0 OrElse (now - a.asioLastDerivedAt).TotalSeconds > 5 OrElse
            (now - a.asioSampleRateChangeUtc).TotalSeconds < 5 OrElse (now - a.asioClockSourceChangeUtc).TotalSeconds < 5 OrElse
            Math.Abs(rate - nominal) > nominal * 0.01 Then
-            _rateCount = 0
+            _anchorPos = -1
             Return
         End If
-        ' Each 1 s measurement jitters with the callback timing: average them (about 30 s) before acting.
-        If a.asioLastDerivedAt <> _rateSeen Then
-            _rateSeen = a.asioLastDerivedAt
-            _rateAvg = If(_rateCount = 0, rate, _rateAvg + (rate - _rateAvg) / 30)
-            _rateCount += 1
+        ' The rate that counts is the long-run one (frames per wall second since an anchor): one 1 s
+        ' window jitters with the callback timing. Act only after observing at least max(30 s, delay).
+        If _anchorPos < 0 OrElse a.asioSamplePos < _anchorPos OrElse a.asioSystemTimeNs <= _anchorNs Then
+            _anchorPos = a.asioSamplePos
+            _anchorNs = a.asioSystemTimeNs
+            Return
         End If
-        If _rateCount < 10 Then Return
-        rate = _rateAvg
+        Dim elapsed As Double = (a.asioSystemTimeNs - _anchorNs) / 1000000000.0R
+        If elapsed < Math.Max(30, DelayTime.TotalSeconds) Then Return
+        rate = (a.asioSamplePos - _anchorPos) / elapsed
         Dim target As Long = CLng(Math.Round(DelayTime.TotalSeconds * rate))
         Dim correction As Long = target - _appliedFrames
         If Math.Abs(correction) > _bufferFrames Then
