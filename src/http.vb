@@ -28,9 +28,11 @@ Partial Public Class Http
         Writeline(sw, "Access-Control-Allow-Origin: *")
         Writeline(sw, "Content-Type: audio/mpeg")
         Writeline(sw, "rp-guid: " & guid)
-        Writeline(sw, "icy-br: 8")
-        Writeline(sw, "ice-audio-info: bitrate=8;samplerate=48000;channels=2")
-        Writeline(sw, "icy-description: MP3 8 Kbps")
+        Dim fmt As NAudio.Wave.WaveFormat = TZDUnit.Find(Function(x) x.TZDUnitGuid.ToString = guid)._globalWaveFormat
+        Dim br As Integer = sortingoptions.defaultEncodingRate
+        Writeline(sw, "icy-br: " & br)
+        Writeline(sw, "ice-audio-info: bitrate=" & br & ";samplerate=" & fmt.SampleRate & ";channels=" & fmt.Channels)
+        Writeline(sw, "icy-description: MP3 " & br & " Kbps")
         Writeline(sw, "icy-genre: TimezoneDelayService")
         Writeline(sw, "icy-name: TimezoneDelayService")
         Writeline(sw, "icy-pub: 1")

@@ -158,16 +158,18 @@ Public Class AudioTests
 
     <Fact>
     Public Sub SettingsRoundTrip()
-        Dim file = Path.Combine(Path.GetDirectoryName(GetType(TimeZoneDelay).Assembly.Location), "Settings.xml")
+        Dim settingsFile = Path.Combine(Path.GetDirectoryName(GetType(TimeZoneDelay).Assembly.Location), "Settings.xml")
+        Dim keep As String = If(File.Exists(settingsFile), File.ReadAllText(settingsFile), Nothing)
         Dim original As New XmlDocument
         original.LoadXml(UnitXml(4).Replace("<configuration>", "<configuration><globalSettings><mailServer/><mailPort/><mailAuth/><mailUser/><mailPass/><mailFrom/><mailGroups/></globalSettings>"))
-        original.Save(file)
+        original.Save(settingsFile)
         Dim u = LoadUnit(4)
         u.DelayTime = TimeSpan.FromSeconds(4)
         svc.SaveSettings()
         StopUnit(u)
         Dim saved As New XmlDocument
-        saved.Load(file)
+        saved.Load(settingsFile)
+        If keep IsNot Nothing Then File.WriteAllText(settingsFile, keep)
         Dim before = original.SelectSingleNode("//DelayUnit")
         Dim after = saved.SelectSingleNode("//DelayUnit")
         For Each el As XmlNode In before.SelectNodes(".//*[not(*)]")

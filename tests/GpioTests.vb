@@ -95,6 +95,7 @@ Public Class GpioTests
         For Each u In svc.TZDUnits.ToArray
             u.StopTZDUnit()
         Next
+        File.Delete(Path.Combine(Dir, "Settings.xml"))
     End Sub
 
     <Fact>

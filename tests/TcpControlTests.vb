@@ -154,9 +154,16 @@ Public Class TcpControlTests
     End Sub
 
     <Fact>
-    Public Sub StopBdsControlServer_DoesNotRebuildControlServer()
-        Connect()
-        Assert.Equal({"USER LOGGED IN"}, Cmd("LOGIN"))
+    Public Sub ControlServer_FailureRebuildsOnce_StopDoesNot()
+        ' A second server on the busy port: one failure, one rebuild request.
+        Dim busy As New tcpServer(controlPort, svc.TZDUnits)
+        Dim failures, restarts As Integer
+        AddHandler busy.RaiseFailure, Sub(p As Integer) failures += 1
+        AddHandler busy.RestartService, Sub() restarts += 1
+        busy.Listen()
+        Assert.Equal(1, failures)
+        Assert.Equal(1, restarts)
+        ' A deliberate stop (service OnStop) closes the port and does not rebuild it.
         svc.StopBdsControlServer()
         Thread.Sleep(500)
         Assert.Null(svc.new_server)
