@@ -32,22 +32,24 @@ Public Class AudioTests
         svc.waveMode = TZDUnit.WaveOutputMode.ASIO
     End Sub
 
-    Private Function UnitXml(seconds As Integer) As String
+    Private Const NoDst As String = "<dstEnabled>False</dstEnabled><dstStartInterval>5</dstStartInterval><dstStartDay>0</dstStartDay><dstStartMonth>3</dstStartMonth><dstStartTime>1:00</dstStartTime>" &
+        "<dstEndInterval>5</dstEndInterval><dstEndDay>0</dstEndDay><dstEndMonth>10</dstEndMonth><dstEndTime>2:00</dstEndTime><dstStartOffset>01:00</dstStartOffset>" &
+        "<dstEndOffset>00:00</dstEndOffset><timezoneOffset>+01:00</timezoneOffset>"
+
+    Private Function UnitXml(seconds As Integer, Optional dst As String = NoDst) As String
         Return "<configuration><TimeZoneDelay><DelayUnit><FriendlyName>Audio</FriendlyName><WaveinDeviceID>Input 3</WaveinDeviceID><WaveoutDeviceID>Output 3</WaveoutDeviceID>" &
             "<Settings><PlayerID>7</PlayerID><storageLocation>" & dir & "</storageLocation><delayByHours>0</delayByHours><delayByMins>0</delayByMins>" &
             "<delayBySeconds>" & seconds & "</delayBySeconds><delayByMilliseconds>0</delayByMilliseconds><fileStorageCount>2</fileStorageCount>" &
             "<bufferSize>00:01:00</bufferSize><MinDb>-90</MinDb><MaxDb>3</MaxDb><wasapiLatencyMS>20</wasapiLatencyMS><commandListTrigger>True</commandListTrigger>" &
             "<waveOutputMode>ASIO</waveOutputMode><emailGroup>g1</emailGroup><advancedwaveOutLatency>150</advancedwaveOutLatency><advancedwaveOutBuffers>3</advancedwaveOutBuffers>" &
-            "<dstEnabled>False</dstEnabled><dstStartInterval>5</dstStartInterval><dstStartDay>0</dstStartDay><dstStartMonth>3</dstStartMonth><dstStartTime>1:00</dstStartTime>" &
-            "<dstEndInterval>5</dstEndInterval><dstEndDay>0</dstEndDay><dstEndMonth>10</dstEndMonth><dstEndTime>2:00</dstEndTime><dstStartOffset>01:00</dstStartOffset>" &
-            "<dstEndOffset>00:00</dstEndOffset><timezoneOffset>+01:00</timezoneOffset></Settings></DelayUnit></TimeZoneDelay></configuration>"
+            dst & "</Settings></DelayUnit></TimeZoneDelay></configuration>"
     End Function
 
     ''' <summary>Loads the unit as LoadPlayerSettings does, maps channels, gives it the licence.</summary>
-    Private Function LoadUnit(seconds As Integer, Optional valid As Boolean = True) As TZDUnit
+    Private Function LoadUnit(seconds As Integer, Optional valid As Boolean = True, Optional dst As String = NoDst) As TZDUnit
         If svc._asioout Is Nothing Then svc._asioout = New ccAsioOut(svc.TZDUnits, svc.AsioClear, TimeZoneDelay.logger, dir, "")
         Dim doc As New XmlDocument
-        doc.LoadXml(UnitXml(seconds))
+        doc.LoadXml(UnitXml(seconds, dst))
         svc.LoadPlayerSettings(doc.SelectNodes("/configuration/TimeZoneDelay/DelayUnit"), doc, 0)
         svc._asioout.LoadDelayUnits()
         Dim u = svc.TZDUnits.Last
@@ -154,6 +156,21 @@ Public Class AudioTests
         ' Silence while disabled, and nothing stored then: the first second after enabling is silent too.
         Assert.DoesNotContain(frames, Function(f) f.Key < enabledAt + Rate - Buf)
         AssertDelay(frames, 1)
+    End Sub
+
+    <Fact>
+    Public Sub StartInsideDstWindowAddsStartOffset()
+        ' Window: today 0:00 to 23:59 in the machine's own zone; start offset one minute.
+        Dim now = DateTime.Now
+        Dim off = TimeZoneInfo.Local.GetUtcOffset(now)
+        Dim rule = $"<Interval>{(now.Day - 1) \ 7 + 1}</Interval><Day>{CInt(now.DayOfWeek)}</Day><Month>{now.Month}</Month>"
+        Dim u = LoadUnit(4, dst:="<dstEnabled>True</dstEnabled>" & rule.Replace("<", "<dstStart").Replace("<dstStart/", "</dstStart") & "<dstStartTime>0:00</dstStartTime>" &
+            rule.Replace("<", "<dstEnd").Replace("<dstEnd/", "</dstEnd") & "<dstEndTime>23:59</dstEndTime><dstStartOffset>00:01</dstStartOffset><dstEndOffset>00:00</dstEndOffset>" &
+            "<timezoneOffset>" & If(off < TimeSpan.Zero, "-", "+") & off.Duration.ToString("hh\:mm") & "</timezoneOffset>")
+        Assert.Equal(TimeSpan.FromSeconds(64), u.DelayTime)
+        Assert.Equal(64, u.GetDelayTime())
+        Assert.Equal(4, u.delaybyseconds)
+        Assert.Equal(0, u.delaybymins)
     End Sub
 
     <Fact>
