@@ -206,6 +206,7 @@ Partial Public Class Http
             Dim guid As String = e.Request.QueryString("guid")
             Dim result As Object = True
             Dim reload As Boolean = False
+            Dim restart As Boolean = False
             Select Case route
                 Case "/addplayer"
                     RaiseEvent AddNewPlayer()
@@ -219,7 +220,7 @@ Partial Public Class Http
                 Case "/reloadall"
                     result = sortingoptions.ReloadAllPlayers()
                 Case "/restart"
-                    sortingoptions.Restart()
+                    restart = True
                 Case "/addws"
                     Dim form = FormValues(e.Request)
                     sortingoptions.AddWS(form("name"), form("address"))
@@ -238,8 +239,9 @@ Partial Public Class Http
                     Return
             End Select
             Reply(e.Response, 200, "application/json", New JObject(New JProperty("result", If(result, False))).ToString)
-            ' Reloading stops this server, so it runs after the reply has gone.
+            ' Reloading or restarting stops this server, so it runs after the reply has gone.
             If reload Then sortingoptions.Execute(AddressOf sortingoptions.ReloadWebServer, 500)
+            If restart Then sortingoptions.Execute(AddressOf sortingoptions.Restart, 500)
         Catch ex As Exception
             logger.Error("Web POST " & e.Request.RawUrl & ": " & ex.ToString)
             Try

@@ -361,22 +361,28 @@ Public Class webencoder
 
     End Sub
 
+    ' Held by a tick while it encodes and by Dispose while it closes LAME, so the native
+    ' encoder is never closed under a running encode.
+    Private ReadOnly encodeLock As New Object
+
     Private Sub OnTimerStream()
 
         Try
 
 
             If m_IsTimerStreamRunning = True Then
+                SyncLock encodeLock
 
-                ' One tick covers 10 ms of the input format, whole frames only. Read never
-                ' returns short: silence pads a starved buffer.
-                Dim tickBytes As Integer = inputFormat.AverageBytesPerSecond \ 100
-                tickBytes -= tickBytes Mod inputFormat.BlockAlign
-                Dim buffer As Byte() = New Byte(tickBytes - 1) {}
+                    ' One tick covers 10 ms of the input format, whole frames only. Read never
+                    ' returns short: silence pads a starved buffer.
+                    Dim tickBytes As Integer = inputFormat.AverageBytesPerSecond \ 100
+                    tickBytes -= tickBytes Mod inputFormat.BlockAlign
+                    Dim buffer As Byte() = New Byte(tickBytes - 1) {}
 
-                Dim read As Integer = audiobuffer.Read(buffer, 0, tickBytes)
+                    Dim read As Integer = audiobuffer.Read(buffer, 0, tickBytes)
 
-                Write(buffer, 0, read)
+                    Write(buffer, 0, read)
+                End SyncLock
 
             End If
 
@@ -428,10 +434,12 @@ Public Class webencoder
         StopTimerStream()
 
         ' After this, CanWrite returns False and Encode throws InvalidOperationException.
-        If _lame IsNot Nothing Then
-            _lame.Dispose()
-            _lame = Nothing
-        End If
+        SyncLock encodeLock
+            If _lame IsNot Nothing Then
+                _lame.Dispose()
+                _lame = Nothing
+            End If
+        End SyncLock
         MyBase.Dispose(final)
 
     End Sub
