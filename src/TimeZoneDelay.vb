@@ -365,6 +365,8 @@ Public Class TimeZoneDelay
     ''' password is created only when no user named admin exists.
     ''' </summary>
     Sub LoadDatabase()
+        ' A restart opens the file again; LiteDB holds it exclusively until disposed.
+        db?.Dispose()
         db = New LiteDatabase("Filename=" & System.AppDomain.CurrentDomain.BaseDirectory & "\tzdserver.db;Upgrade=true")
 
         ' Get a collection (or create, if doesn't exist)
