@@ -35,7 +35,12 @@ Imports Newtonsoft.Json.Linq
         _client.GetStream.BeginRead(Me.data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
     End Sub
 
-    Sub New(ByVal client As TcpClient, ByVal port As Integer)
+    ''' <summary>
+    ''' received is attached before the first read is queued, so bytes that arrive at once are not
+    ''' raised before the owner listens.
+    ''' </summary>
+    Sub New(ByVal client As TcpClient, ByVal port As Integer, Optional received As dataReceivedEventHandler = Nothing)
+        If received IsNot Nothing Then AddHandler dataReceived, received
         _client = client
         _clientIP = client.Client.RemoteEndPoint.ToString
         Me.port = port

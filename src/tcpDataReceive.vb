@@ -200,11 +200,10 @@ Public Class tcpDataReceive
 
             listener.Start()
             While True
-                Dim tcpclient As New tcpClientServer(listener.AcceptTcpClient(), port)
                 ' Each client's messages are raised again as this object's dataReceived; the
                 ' handlers are never removed.
-                AddHandler tcpclient.dataReceived, New tcpClientServer.dataReceivedEventHandler(
-                                Sub(data, length) RaiseEvent dataReceived(data, length))
+                Dim tcpclient As New tcpClientServer(listener.AcceptTcpClient(), port, New tcpClientServer.dataReceivedEventHandler(
+                                Sub(data, length) RaiseEvent dataReceived(data, length)))
                 connectedclients.Add(tcpclient)
             End While
         Catch ex As Exception

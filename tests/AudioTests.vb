@@ -28,7 +28,7 @@ Public Class AudioTests
         Environment.SetEnvironmentVariable("TZD_ASIO_SPEED", CStr(Speed))
         Environment.SetEnvironmentVariable("TZD_ASIO_SIGNAL", "ramp")
         Environment.SetEnvironmentVariable("TZD_ASIO_OUT", wav)
-        GetType(TimeZoneDelay).GetField("mailsettings", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(svc, New EmailSettings With {.emailGroups = New List(Of EmailGroup), .Server = New EmailServerSettings})
+        SetMailSettings(svc)
         svc.waveMode = TZDUnit.WaveOutputMode.ASIO
     End Sub
 

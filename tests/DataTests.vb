@@ -45,7 +45,7 @@ Public Class DataFixture
 " & DataPortsXml & "<TcpDataControlPort><port>" & P & "</port><port>" & P2 & "</port></TcpDataControlPort></DelayUnit></TimeZoneDelay></configuration>")
 
         Svc = New TimeZoneDelay
-        GetType(TimeZoneDelay).GetField("mailsettings", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Svc, New EmailSettings With {.emailGroups = New List(Of EmailGroup), .Server = New EmailServerSettings})
+        SetMailSettings(Svc)
         Dim doc As New XmlDocument
         doc.Load(Path.Combine(Dir, "Settings.xml"))
         Svc.LoadPlayerSettings(doc.SelectNodes("/configuration/TimeZoneDelay/DelayUnit"), doc, 0)
@@ -57,13 +57,6 @@ Public Class DataFixture
         ttListener.Stop() : clListener.Stop()
     End Sub
 
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
 
     ''' <summary>A dataPorts/port element in the order SaveSettings writes it.</summary>
     Private Shared Function Port(dt As Integer, id As String, p As Integer, cid As Integer, enable As String, init As String, sendInit As String, tx As String) As String

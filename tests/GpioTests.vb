@@ -79,7 +79,7 @@ Public Class GpioTests
         svc.axialogger = log4net.LogManager.GetLogger("AxiaLogger")
         svc.wslogger = log4net.LogManager.GetLogger("WheatstoneLogger")
         Dim f = BindingFlags.NonPublic Or BindingFlags.Instance
-        GetType(TimeZoneDelay).GetField("mailsettings", f).SetValue(svc, New EmailSettings With {.emailGroups = New List(Of EmailGroup), .Server = New EmailServerSettings})
+        SetMailSettings(svc)
         Dim doc As New XmlDocument
         doc.Load(Path.Combine(Dir, "Settings.xml"))
         GetType(TimeZoneDelay).GetMethod("GetWSBlades", f).Invoke(svc, {doc})

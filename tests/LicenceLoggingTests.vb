@@ -12,13 +12,6 @@ Public Class LicenceLoggingTests
         Return New TimeZoneDelay()
     End Function
 
-    Private Shared Function FreeTcpPort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim port = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return port
-    End Function
 
     Private Shared Function ReceiveUntil(udp As UdpClient, expected As String) As Boolean
         Dim until = DateTime.Now.AddSeconds(3)
@@ -44,7 +37,7 @@ Public Class LicenceLoggingTests
                 "<DelayUnit><Settings><name>A</name></Settings></DelayUnit>" &
                 "<DelayUnit><Settings><name>B</name></Settings></DelayUnit>" &
                 "</TimeZoneDelay></configuration>")
-            svc.WebPort = FreeTcpPort()
+            svc.WebPort = FreePort()
             Try
                 svc.LoadDatabase()
                 svc.LoadSettings(New ReloadSettings With {.delayunits = svc.TZDUnits, .reload = False})

@@ -36,8 +36,7 @@ Public Class TcpControlTests
             String.Format(ch, FreePort(), 1, "true") & String.Format(ch, FreePort(), 2, "false") & "</dataPorts></DelayUnit></TimeZoneDelay>" &
             "<globalSettings><tcpControl>" & controlPort & "</tcpControl><mailServer/><mailPort/><mailAuth/><mailUser/><mailPass/><mailFrom/><mailGroups/></globalSettings></configuration>")
         ' OnStart builds mailsettings before any unit loads; SaveSettings writes from it.
-        GetType(TimeZoneDelay).GetField("mailsettings", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(svc,
-            New EmailSettings With {.Server = New EmailServerSettings, .emailGroups = New List(Of EmailGroup)})
+        SetMailSettings(svc)
         Dim doc As New XmlDocument
         doc.Load(settingsPath)
         svc.LoadPlayerSettings(doc.SelectNodes("/configuration/TimeZoneDelay/DelayUnit"), doc, 0)
@@ -52,13 +51,6 @@ Public Class TcpControlTests
                                                  End Sub
     End Sub
 
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
 
     Private Shared Function Listening(port As Integer) As Boolean
         Try

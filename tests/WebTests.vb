@@ -17,13 +17,6 @@ Public Class WebFixture
     Public ReadOnly Port As Integer = FreePort()
     Public ReadOnly Store As String = Path.Combine(Path.GetTempPath(), "tzd-web-" & Guid.NewGuid.ToString("N"))
 
-    Public Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
 
     Public Sub New()
         Directory.CreateDirectory(Store)
@@ -40,7 +33,7 @@ Public Class WebFixture
         ' As LoadSettings leaves it: the licence library refuses.
         GetType(TimeZoneDelay).GetField("EPLicence", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, New Licence With {.tlli = New TreeksLicensingLibrary2.EasyIntegration.TLLInterface({}, "", False)})
         Svc.new_server = New tcpServer(FreePort(), Svc.TZDUnits)
-        GetType(TimeZoneDelay).GetField("mailsettings", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Svc, New EmailSettings With {.emailGroups = Svc.mailGroups, .Server = New EmailServerSettings})
+        SetMailSettings(Svc)
         Svc._asioout = New ccAsioOut(Svc.TZDUnits, Svc.AsioClear, TimeZoneDelay.logger, Store, "")
         Svc.AddNewPlayer()
         Svc.StartHttp()
