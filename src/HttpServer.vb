@@ -30,8 +30,7 @@ Partial Public Class Http
     Public Event AddNewPlayer()
     Public Event DeletePlayer(guid As String)
 
-    ' Open /listen requests; Stop releases them.
-    Private ReadOnly listeners As New List(Of webencoder)
+    ' Set by Stop: open /listen requests end.
     Private stopping As Boolean = False
 
     Public Sub New(name As String, units As List(Of TZDUnit), logger As log4net.ILog, port As Integer, mailsettings As EmailSettings, service As TimeZoneDelay, axiagpio As AxiaGPIO, useSSL As Boolean, cert As X509Certificate2)
@@ -131,9 +130,7 @@ Partial Public Class Http
                 Reply(res, 404, "text/plain", "Not Found")
                 Return
             End If
-            Dim types As New Dictionary(Of String, String) From {{".html", "text/html; charset=utf-8"}, {".js", "application/javascript"}, {".css", "text/css"}, {".png", "image/png"}, {".ico", "image/x-icon"}, {".svg", "image/svg+xml"}}
-            Dim ext = Path.GetExtension(suffix).ToLowerInvariant()
-            res.ContentType = If(types.ContainsKey(ext), types(ext), "application/octet-stream")
+            res.ContentType = "text/html; charset=utf-8"
             res.WriteContent(ReadAllBytes(s))
         End Using
     End Sub
@@ -144,7 +141,7 @@ Partial Public Class Http
             Dim ec = GetSession(e.Request, user)
             Dim route = e.Request.Url.AbsolutePath.ToLowerInvariant()
             Select Case route
-                Case "/", "/index.html", "/login"
+                Case "/"
                     If checkIsLoggedIn(ec) Then
                         Reply(e.Response, 200, "text/html; charset=utf-8", sendIndexPageLoggedInString(user.Username))
                     Else
@@ -177,7 +174,7 @@ Partial Public Class Http
                     End If
                     Listen(e)
                 Case Else
-                    ReplyResource(e.Response, "." & route.TrimStart("/"c))
+                    Reply(e.Response, 404, "text/plain", "Not Found")
             End Select
         Catch ex As Exception
             logger.Error("Web GET " & e.Request.RawUrl & ": " & ex.ToString)
@@ -268,13 +265,12 @@ Partial Public Class Http
     End Function
 
     ''' <summary>
-    ''' Applies a /savesettings body (the array /settings sends, or one object with the same keys).
+    ''' Applies a /savesettings body (the array /settings sends).
     ''' Returns True when the web server has to be reloaded (port or theme changed).
     ''' </summary>
     Private Function ApplySettings(body As String) As Boolean
         Dim reload As Boolean = False
-        Dim token = JToken.Parse(body)
-        Dim items As IEnumerable(Of JObject) = If(TypeOf token Is JArray, CType(token, JArray).OfType(Of JObject)(), {CType(token, JObject)})
+        Dim items As IEnumerable(Of JObject) = JArray.Parse(body).OfType(Of JObject)()
         Dim svc = sortingoptions
         For Each item In items
             For Each p As JProperty In item.Properties()
@@ -317,7 +313,7 @@ Partial Public Class Http
                     Case "defaultEncodingRate"
                         svc.defaultEncodingRate = CInt(v)
                     Case "WebsocketPort"
-                        Dim newport As Integer = If(v.Type = JTokenType.String AndAlso CStr(v).StartsWith("{"), CInt(JObject.Parse(CStr(v))("port")), CInt(v))
+                        Dim newport As Integer = CInt(JObject.Parse(CStr(v))("port"))
                         If newport <> svc.WebPort Then
                             svc.WebPort = newport
                             reload = True
@@ -332,8 +328,11 @@ Partial Public Class Http
                         svc.TCPControlPort = CInt(JObject.Parse(CStr(v))("port"))
                     Case "syslog"
                         Dim sl = JObject.Parse(CStr(v))
+                        Dim moved As Boolean = svc.syslogServer <> CStr(sl("server")) OrElse svc.syslogPort <> CStr(sl("port"))
                         svc.syslogServer = CStr(sl("server"))
                         svc.syslogPort = CStr(sl("port"))
+                        ' The setter ignores an unchanged value, so a moved target is applied here.
+                        If moved AndAlso svc.syslogEnabled AndAlso CBool(sl("syslogEnabled")) Then svc.updateUDPAppender(svc.syslogServer, svc.syslogPort)
                         svc.syslogEnabled = CBool(sl("syslogEnabled"))
                     Case "axiagpio"
                         Dim wasOn As Boolean = svc.AxiaGpioObj.useAxia
@@ -382,8 +381,9 @@ Partial Public Class Http
         If u("useComputerTimeOffset") IsNot Nothing Then unit.useComputerTimeOffset = CBool(u("useComputerTimeOffset"))
         If u("filestorage") IsNot Nothing Then unit.filestoragecount = CInt(u("filestorage"))
         If u("emailGroup") IsNot Nothing Then unit.EmailGroup = CStr(u("emailGroup"))
-        If u("waveinselected") IsNot Nothing Then unit._waveinDeviceString = CStr(u("waveinselected"))
-        If u("waveoutselected") IsNot Nothing Then unit._waveoutDeviceString = CStr(u("waveoutselected"))
+        ' Only the device IDs are saved; StartLoad derives the device strings from them.
+        If u("waveinselected") IsNot Nothing Then unit.WaveInDeviceID = CStr(u("waveinselected"))
+        If u("waveoutselected") IsNot Nothing Then unit.WaveOutDeviceID = CStr(u("waveoutselected"))
         If u("daylightSaving") IsNot Nothing Then JsonConvert.PopulateObject(CStr(u("daylightSaving")), unit.dst)
         ReplaceList(u("axiaControlPorts"), unit.ControlPorts)
         ReplaceList(u("axiaStatusPorts"), unit.StatusPorts)
@@ -425,9 +425,6 @@ Partial Public Class Http
         Dim enc As New webencoder(unit._globalWaveFormat, CType(sortingoptions.defaultEncodingRate, LAMEPreset), sortingoptions.defaultEncodingRate)
         Dim handler As New EventHandler(Of NAudio.Wave.WaveInEventArgs)(AddressOf enc.AddSamples)
         If post Then AddHandler unit.DelayedAudio, handler Else AddHandler unit.LiveAudio, handler
-        SyncLock listeners
-            listeners.Add(enc)
-        End SyncLock
         Try
             WriteIcy(guid, e.Response)
             Dim base = GetBaseStream(e.Response)
@@ -438,9 +435,6 @@ Partial Public Class Http
             End While
         Finally
             If post Then RemoveHandler unit.DelayedAudio, handler Else RemoveHandler unit.LiveAudio, handler
-            SyncLock listeners
-                listeners.Remove(enc)
-            End SyncLock
             enc.Dispose()
             e.Response.Abort()
         End Try

@@ -52,7 +52,7 @@ End Class
 
 ''' <summary>
 ''' Reversible encryption (AES with a fixed per-product key and a random IV) for stored
-''' passwords: Decode gives back what Encode took, and "" for anything it cannot read.
+''' passwords: Decode gives back what Encode took, and throws for anything it cannot read.
 ''' </summary>
 Public Class PasswordHash
     Private Shared ReadOnly Key As Byte() = SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes("TimeZoneDelayService.PasswordHash"))
@@ -68,15 +68,11 @@ Public Class PasswordHash
     End Function
 
     Public Shared Function Decode(s As String) As String
-        Try
-            Dim data As Byte() = Convert.FromBase64String(s)
-            Using aes As Aes = Aes.Create()
-                aes.Key = Key
-                aes.IV = data.Take(16).ToArray()
-                Return Encoding.UTF8.GetString(aes.CreateDecryptor().TransformFinalBlock(data, 16, data.Length - 16))
-            End Using
-        Catch ex As Exception
-            Return ""
-        End Try
+        Dim data As Byte() = Convert.FromBase64String(s)
+        Using aes As Aes = Aes.Create()
+            aes.Key = Key
+            aes.IV = data.Take(16).ToArray()
+            Return Encoding.UTF8.GetString(aes.CreateDecryptor().TransformFinalBlock(data, 16, data.Length - 16))
+        End Using
     End Function
 End Class
