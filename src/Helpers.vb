@@ -94,12 +94,12 @@ Public Module Helpers
         Return licence.MyLicense.Quantity
     End Function
 
-    ''' <summary>Files in logs and its direct subfolders as "logs/..." paths, newest first.</summary>
+    ''' <summary>Files under logs (subfolders included) as "logs/..." paths, newest first.</summary>
     Public Function GetLogs() As List(Of String)
         Dim baseDir As String = AppDomain.CurrentDomain.BaseDirectory
         Dim logDir As New DirectoryInfo(Path.Combine(baseDir, "logs"))
         If Not logDir.Exists Then Return New List(Of String)
-        Dim files = logDir.GetFiles().Concat(logDir.GetDirectories().SelectMany(Function(d) d.GetFiles()))
+        Dim files = logDir.GetFiles("*", SearchOption.AllDirectories)
         Return files.OrderByDescending(Function(f) f.LastWriteTime).
             Select(Function(f) f.FullName.Substring(baseDir.TrimEnd(Path.DirectorySeparatorChar).Length + 1).Replace("\"c, "/"c)).ToList()
     End Function

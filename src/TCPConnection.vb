@@ -80,7 +80,7 @@ Public Class TCPConnection
             Fail(gen, ex.Message)
             Exit Sub
         End Try
-        RaiseEvent Connected(Me)
+        Notify(Sub() RaiseEvent Connected(Me))
         BeginRead(c, gen, buffer, decoder)
     End Sub
 
@@ -106,13 +106,13 @@ Public Class TCPConnection
                 _connected = False
                 CloseSocket()
             End SyncLock
-            RaiseEvent Disconnected(Me)
+            Notify(Sub() RaiseEvent Disconnected(Me))
             Exit Sub
         End If
         If gen <> generation Then Exit Sub
         Dim chars(decoder.GetCharCount(buffer, 0, count) - 1) As Char
         decoder.GetChars(buffer, 0, count, chars, 0)
-        RaiseEvent DataReceived(Me, New String(chars), count)
+        Notify(Sub() RaiseEvent DataReceived(Me, New String(chars), count))
         BeginRead(c, gen, buffer, decoder)
     End Sub
 
@@ -124,7 +124,15 @@ Public Class TCPConnection
             _connected = False
             CloseSocket()
         End SyncLock
-        RaiseEvent SockError(message, Me)
+        Notify(Sub() RaiseEvent SockError(message, Me))
+    End Sub
+
+    ''' <summary>Raises an event on an I/O thread, where a handler that throws would end the process.</summary>
+    Private Shared Sub Notify(raise As Action)
+        Try
+            raise()
+        Catch
+        End Try
     End Sub
 
     Private Sub CloseSocket()
