@@ -37,6 +37,7 @@ Public Class DelayBuffer2
     Private _flag3 As Boolean = False
     Private _flag4 As Boolean = False
     Private index As Integer
+    Private flushThread As Thread
 
     Public filestorage As String = ""
 
@@ -112,6 +113,11 @@ Public Class DelayBuffer2
     ''' </summary>
     Public Sub Dispose()
         If Not (circularBuffer Is Nothing) Then
+            ' The partly filled write half goes to disk after any flush still running, so the saved
+            ' position and time cover all audio taken in.
+            flushThread?.Join()
+            Dim tail(writememoryBuffer.BufferedBytes - 1) As Byte
+            circularBuffer.Write(tail, 0, writememoryBuffer.ReadActive(tail, 0, tail.Length))
             circularBuffer.dispose()
         End If
     End Sub
@@ -294,13 +300,13 @@ Public Class DelayBuffer2
 
             writememoryBuffer.ToggleBuffer()
 
-            Dim thread As New Thread(
+            flushThread = New Thread(
                 Sub()
                     writememoryBuffer.ReadInActive(writeBuf, 0, writeBuf.Length)
                     circularBuffer.Write(writeBuf, 0, writeBuf.Length)
 
                 End Sub)
-            thread.Start()
+            flushThread.Start()
         End If
         ' Every sample also enters the bypass ring so short delays never wait on disk.
         writememoryBufferbypass.AddSamples(buffer, offset, count)
@@ -417,7 +423,7 @@ Public Class DelayBuffer2
 
 
 
-        circularBuffer.dispose()
+        Dispose()
         circularBuffer = Nothing
 
         writememoryBuffer.ClearBuffer()

@@ -169,7 +169,7 @@ Public Class DordaTroDiskRingBuffer
             op = Nothing
 
         End If
-        ' Reached with no index file, fewer than two fields or a parse failure; writing then
+        ' Reached with no index file, fewer than two fields or any error restoring it; writing then
         ' starts at position 0.
         _indexostream = New FileStream(loc & "\" & index & "_index.bin", System.IO.FileMode.OpenOrCreate, IO.FileAccess.Write, IO.FileShare.Read)
         fileStreamOpen = True
@@ -195,7 +195,8 @@ Public Class DordaTroDiskRingBuffer
 
 
     Public Sub dispose()
-        ' Under the lock, so a flush running on another thread finishes before the streams close.
+        ' Under the lock, so a flush or refill running on another thread finishes before the streams
+        ' close.
         SyncLock lockObject
         fileStreamOpen = False
         ' The file is overwritten from the start but not truncated. The trailing '&' ends the
@@ -337,6 +338,7 @@ Public Class DordaTroDiskRingBuffer
     ''' the next file.
     ''' </summary>
     Public Sub SetReadPosition(ByVal newposition As ULong)
+        SyncLock lockObject
         Dim point As Long = iStream(readindex).Position
         readindex = GetIndex(newposition)
         point = GetPosition(newposition, readindex)
@@ -345,9 +347,11 @@ Public Class DordaTroDiskRingBuffer
 
         readPosition = newposition
         ResetReadCounter(readindex)
+        End SyncLock
     End Sub
 
     Public Sub SetWritePosition(ByVal newposition As ULong)
+        SyncLock lockObject
         Dim point As Long = oStream(writeindex).Position
         writeindex = GetIndex(newposition)
         point = GetPosition(newposition, writeindex)
@@ -356,6 +360,7 @@ Public Class DordaTroDiskRingBuffer
 
         writePosition = newposition
         ResetWriteCounter(writeindex)
+        End SyncLock
     End Sub
 
     Public Sub ReSizeBuffer(size As Integer)

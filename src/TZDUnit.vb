@@ -163,26 +163,37 @@ Partial Public Class TZDUnit
             Return New TimeSpan(0, delaybyhours, delaybymins, delaybyseconds, delaybymilliseconds) + _dstOffset
         End Get
         Set(value As TimeSpan)
-            If value < TimeSpan.Zero OrElse value >= bufferSize Then
-                log?.Warn("Delay Unit " & playerid & ": delay " & value.ToString & " rejected (buffer " & bufferSize.ToString & ")")
-                Return
-            End If
-            Dim base As TimeSpan = value - _dstOffset
+            SetDelay(value, _dstOffset)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Sets the delay in force with DST offset offset; False when the base would be negative or the
+    ''' ring cannot hold it (bufferSize ≥ delay + 30 s: 20 s prefetch + 10 s unflushed, audio.md §2).
+    ''' </summary>
+    Private Function SetDelay(value As TimeSpan, offset As TimeSpan) As Boolean
+        Dim base As TimeSpan = value - offset
+        If value < TimeSpan.Zero OrElse base < TimeSpan.Zero OrElse value > bufferSize - TimeSpan.FromSeconds(30) Then
+            log?.Warn("Delay Unit " & playerid & ": delay " & value.ToString & " (offset " & offset.ToString & ") rejected (buffer " & bufferSize.ToString & ")")
+            Return False
+        End If
+        ' Under the lock UpdateDriftServo reads them in.
+        SyncLock UnitsLock
+            _dstOffset = offset
             delaybyhours = CInt(Math.Truncate(base.TotalHours))
             delaybymins = base.Minutes
             delaybyseconds = base.Seconds
             delaybymilliseconds = base.Milliseconds
-            SyncLock UnitsLock
-                ApplyDelay(value)
-            End SyncLock
-            SyncLock commandQueue
-                For Each c In commandQueue
-                    If c.datatype <> CommandList.CommandType.TZD Then c.UpdateDelayTime(GetDelayTime())
-                Next
-            End SyncLock
-            RaiseEvent BroadcastMessage(StatusMessage("delaytime"))
-        End Set
-    End Property
+            ApplyDelay(value)
+        End SyncLock
+        SyncLock commandQueue
+            For Each c In commandQueue
+                If c.datatype <> CommandList.CommandType.TZD Then c.UpdateDelayTime(GetDelayTime())
+            Next
+        End SyncLock
+        RaiseEvent BroadcastMessage(StatusMessage("delaytime"))
+        Return True
+    End Function
 
     Public Function GetDelayTime() As Integer
         Return CInt(Math.Floor(DelayTime.TotalSeconds))
@@ -316,21 +327,12 @@ Partial Public Class TZDUnit
     ''' </summary>
     Friend Sub ApplyDstOffset(offset As String)
         Dim off As TimeSpan = ParseOffset(offset)
-        Dim base As TimeSpan = DelayTime - _dstOffset
-        If base + off < TimeSpan.Zero OrElse base + off >= bufferSize Then
-            log?.Warn("Delay Unit " & playerid & ": daylight saving offset " & offset & " out of range")
-            Return
-        End If
-        _dstOffset = off
-        SyncLock UnitsLock
-            ApplyDelay(base + off)
-        End SyncLock
+        If Not SetDelay(DelayTime - _dstOffset + off, off) Then Return
         Dim now As DateTime = DateTime.UtcNow
         If offset = dst.StartOffset AndAlso now >= CDate(dst.StartDate) Then dst.dstStart.hasRun = True
         If offset = dst.EndOffset AndAlso now >= CDate(dst.EndDate) Then dst.dstEnd.hasRun = True
         log?.Info("Delay Unit " & playerid & ": daylight saving offset " & offset & ", delay " & DelayTime.ToString)
         RaiseEvent SaveSettings()
-        RaiseEvent BroadcastMessage(StatusMessage("delaytime"))
     End Sub
 
     Private Shared Function ParseOffset(offset As String) As TimeSpan
@@ -352,7 +354,8 @@ Partial Public Class TZDUnit
         Dim endUtc As DateTime = dst.EndDate
         Dim now As DateTime = DateTime.UtcNow
         Dim inside As Boolean = If(startUtc <= endUtc, now >= startUtc AndAlso now < endUtc, now >= startUtc OrElse now < endUtc)
-        _dstOffset = ParseOffset(If(inside, dst.StartOffset, dst.EndOffset))
+        Dim off As TimeSpan = ParseOffset(If(inside, dst.StartOffset, dst.EndOffset))
+        SetDelay(DelayTime + off, off)
         For Each t In {New KeyValuePair(Of DateTime, String)(startUtc, dst.StartOffset), New KeyValuePair(Of DateTime, String)(endUtc, dst.EndOffset)}
             If t.Key > now Then
                 Dim cmd As New CommandList(CommandList.CommandType.TZD, New tzddata With {.offset = t.Value}, Nothing, 0)
@@ -586,8 +589,8 @@ Partial Public Class TZDUnit
                     msg.Subject = subject
                     msg.Body = New TextPart("plain") With {.Text = body}
                     Using client As New SmtpClient()
-                        Dim port As Integer = 25
-                        Integer.TryParse(server.port, port)
+                        Dim port As Integer
+                        If Not Integer.TryParse(server.port, port) Then port = 25
                         client.Connect(server.server, port, MailKit.Security.SecureSocketOptions.Auto)
                         If server.auth Then client.Authenticate(server.user, server.pass)
                         client.Send(msg)

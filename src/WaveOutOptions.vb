@@ -7,8 +7,8 @@ Public Class WaveOutOptions
 End Class
 
 ''' <summary>
-''' One pending "zero this output pair" request. It expires after two ASIO callbacks, so both
-''' halves of the driver's double buffer are silenced.
+''' One pending "zero this output pair" request. ccAsioOut zeroes the pair on three ASIO callbacks
+''' (it expires once counted twice), so both halves of the driver's double buffer are silenced.
 ''' </summary>
 Public Class AsioClearObject
     Public index As Integer

@@ -40,7 +40,7 @@ Public Class AudioTests
         Return "<configuration><TimeZoneDelay><DelayUnit><FriendlyName>Audio</FriendlyName><WaveinDeviceID>Input 3</WaveinDeviceID><WaveoutDeviceID>Output 3</WaveoutDeviceID>" &
             "<Settings><PlayerID>7</PlayerID><storageLocation>" & dir & "</storageLocation><delayByHours>0</delayByHours><delayByMins>0</delayByMins>" &
             "<delayBySeconds>" & seconds & "</delayBySeconds><delayByMilliseconds>0</delayByMilliseconds><fileStorageCount>2</fileStorageCount>" &
-            "<bufferSize>00:01:00</bufferSize><MinDb>-90</MinDb><MaxDb>3</MaxDb><wasapiLatencyMS>20</wasapiLatencyMS><commandListTrigger>True</commandListTrigger>" &
+            "<bufferSize>00:02:00</bufferSize><MinDb>-90</MinDb><MaxDb>3</MaxDb><wasapiLatencyMS>20</wasapiLatencyMS><commandListTrigger>True</commandListTrigger>" &
             "<waveOutputMode>ASIO</waveOutputMode><emailGroup>g1</emailGroup><advancedwaveOutLatency>150</advancedwaveOutLatency><advancedwaveOutBuffers>3</advancedwaveOutBuffers>" &
             dst & "</Settings></DelayUnit></TimeZoneDelay></configuration>"
     End Function
@@ -133,16 +133,18 @@ Public Class AudioTests
     <Fact>
     Public Sub StoppedUnitRestartsAtOnceWithRingIntact()
         Dim u = LoadUnit(21)
-        RunFor(36)
+        RunFor(26) ' the last 6 s are still in the write half (10 s blocks) at the stop
         Dim stoppedAt = Pos()
         StopUnit(u)
+        Dim split = Pos() + Buf ' input frames below were fed before the stop, the rest after the restart
         LoadUnit(21)
         Dim restartedAt = Pos()
-        RunFor(3)
+        RunFor(23)
         Dim after = Measure().Where(Function(f) f.Key > restartedAt + Buf).ToList
-        ' Audio recorded before the stop plays from the disk ring right after the restart.
-        Assert.True(after.Count > Rate, "no audio after restart")
-        Assert.True(after.All(Function(f) f.Value > 0 AndAlso f.Value < stoppedAt), "restart played audio not from the ring")
+        ' After the restart the disk ring replays the audio fed before the stop up to its last frame,
+        ' then the audio fed after the restart comes out exactly 21 s later.
+        Assert.True(after.Where(Function(f) f.Value < split).Max(Function(f) f.Value) >= stoppedAt, "audio fed before the stop lost")
+        AssertDelay(after.Where(Function(f) f.Value >= split), 21)
     End Sub
 
     <Fact>

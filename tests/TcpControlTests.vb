@@ -32,7 +32,7 @@ Public Class TcpControlTests
             "<txPort><datatype>1</datatype><address>127.0.0.1</address><port>{0}</port><init></init><name>s2</name><ctlid>2</ctlid><enabled>true</enabled><id>s{1}2</id></txPort></txPorts></port>"
         File.WriteAllText(settingsPath, "<configuration><TimeZoneDelay><DelayUnit><FriendlyName>Studio A</FriendlyName><WaveinDeviceID>0</WaveinDeviceID><WaveoutDeviceID>0</WaveoutDeviceID>" &
             "<Settings><PlayerID>" & Id & "</PlayerID><wasapiLatencyMS>100</wasapiLatencyMS><emailGroup></emailGroup><storageLocation>" & store & "</storageLocation>" &
-            "<fileStorageCount>1</fileStorageCount><bufferSize>00:00:20</bufferSize></Settings><dataPorts>" &
+            "<fileStorageCount>1</fileStorageCount><bufferSize>00:01:00</bufferSize></Settings><dataPorts>" &
             String.Format(ch, FreePort(), 1, "true") & String.Format(ch, FreePort(), 2, "false") & "</dataPorts></DelayUnit></TimeZoneDelay>" &
             "<globalSettings><tcpControl>" & controlPort & "</tcpControl><mailServer/><mailPort/><mailAuth/><mailUser/><mailPass/><mailFrom/><mailGroups/></globalSettings></configuration>")
         ' OnStart builds mailsettings before any unit loads; SaveSettings writes from it.
