@@ -115,7 +115,7 @@ Public Class DelayBuffer2
         If Not (circularBuffer Is Nothing) Then
             ' The partly filled write half goes to disk after any flush still running, so the saved
             ' position and time cover all audio taken in.
-            flushThread?.Join()
+            WaitForFlush()
             Dim tail(writememoryBuffer.BufferedBytes - 1) As Byte
             circularBuffer.Write(tail, 0, writememoryBuffer.ReadActive(tail, 0, tail.Length))
             circularBuffer.dispose()
@@ -182,6 +182,14 @@ Public Class DelayBuffer2
             circularBuffer._ReadPosition = value
         End Set
     End Property
+    ''' <summary>
+    ''' Waits for a running flush: while the full half is on its way to disk, _WritePosition
+    ''' counts it in neither place.
+    ''' </summary>
+    Public Sub WaitForFlush()
+        flushThread?.Join()
+    End Sub
+
     Public Property _WritePosition As Long
         Get
             If Not (circularBuffer Is Nothing) Then

@@ -233,6 +233,7 @@ Partial Public Class TZDUnit
         Dim wf = _globalWaveFormat
         db.delayBy = TimeSpan.FromTicks(CLng(Math.Round(frames * 10000000.0R / wf.SampleRate)))
         Dim total As Long = db._Size * db.filestoragecount
+        db.WaitForFlush()
         Dim pos As Long = (db._WritePosition - frames * wf.BlockAlign) Mod total
         If pos < 0 Then pos += total
         db.SetReadPosition(CULng(pos))

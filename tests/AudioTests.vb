@@ -102,7 +102,7 @@ Public Class AudioTests
 
     Private Shared Sub AssertDelay(frames As IEnumerable(Of KeyValuePair(Of Long, Long)), seconds As Double)
         Dim d = frames.Select(Function(f) f.Key - f.Value).ToList
-        Assert.True(d.Count > Rate, "too little delayed audio: " & d.Count)
+        Assert.True(d.Count > Rate, $"too little audio delayed {seconds} s: {d.Count} frames")
         Dim expected = CLng(seconds * Rate)
         Assert.True(d.All(Function(x) Math.Abs(x - expected) <= Buf), $"delay {d.Min}..{d.Max} frames, expected {expected}")
     End Sub
