@@ -114,7 +114,8 @@ Public Class GpioTests
 
             peer.Send("VER LWRP:1.3 DEVN:""xNode"" SYSV:2.0 NSRC:0 NDST:0 NGPI:8 NGPO:8")
             Dim sw = Diagnostics.Stopwatch.StartNew()
-            While svc.AxiaGpioObj.ngpo <> "8" AndAlso sw.ElapsedMilliseconds < 3000
+            ' sysv is the last VER value the service stores.
+            While svc.AxiaGpioObj.sysv <> "2.0" AndAlso sw.ElapsedMilliseconds < 3000
                 Thread.Sleep(20)
             End While
             Assert.Equal({"8", "8", "1.3", """xNode"""}, {svc.AxiaGpioObj.ngpo, svc.AxiaGpioObj.ngpi, svc.AxiaGpioObj.lwrp, svc.AxiaGpioObj.devn})
