@@ -63,6 +63,7 @@ Public Class LicenceLoggingTests
                 svc.wsheartbeat.Stop()
                 svc.logpurge.Stop()
                 svc.licencetimer.Stop()
+                svc._asioout?.StopAsio()
                 svc.db?.Dispose()
                 File.Delete(settingsFile)
             End Try
