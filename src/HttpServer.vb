@@ -208,6 +208,7 @@ Partial Public Class Http
                 Case "/addplayer"
                     RaiseEvent AddNewPlayer()
                 Case "/deleteplayer"
+                    result = sortingoptions.TZDUnits.Exists(Function(x) x.TZDUnitGuid.ToString = guid)
                     RaiseEvent DeletePlayer(guid)
                 Case "/savesettings"
                     reload = ApplySettings(Encoding.UTF8.GetString(ReadAllBytes(e.Request.InputStream)))

@@ -60,11 +60,14 @@ Public Class Logger4net
 
     ''' <summary>
     ''' The logger stops passing events to the root's console appenders, which every
-    ''' BasicConfigurator.Configure call adds again.
+    ''' BasicConfigurator.Configure call adds again. An appender of the same name and kind is
+    ''' replaced, so a restart's OnStart does not add its file appenders a second time.
     ''' </summary>
     Public Shared Sub AddAppender2(log As ILog, appender As IAppender)
         Dim l = CType(log.Logger, Logger)
         l.Additivity = False
+        Dim old = l.Appenders.Cast(Of IAppender).FirstOrDefault(Function(a) a.Name = appender.Name AndAlso a.GetType() Is appender.GetType())
+        If old IsNot Nothing Then RemoveAppender2(log, old)
         l.AddAppender(appender)
     End Sub
 

@@ -103,6 +103,7 @@ Partial Public Class TZDUnit
             _tcpServerDataList.Remove(server)
             _tcpDataServerPort.Remove(port)
         End SyncLock
+        StopDataClients(Function(x) x.TZDUnit Is Me AndAlso x.port = port)
         Return True
     End Function
 
@@ -157,15 +158,19 @@ Partial Public Class TZDUnit
             Next
             _tcpServerDataList.Clear()
         End SyncLock
-        ' The clients accepted on those ports would otherwise keep feeding this stopped unit.
-        Dim clients As List(Of tcpControlData)
-        SyncLock tcpControlData.AllConnectedClientList
-            clients = tcpControlData.AllConnectedClientList.FindAll(Function(x) x.TZDUnit Is Me)
-            tcpControlData.AllConnectedClientList.RemoveAll(Function(x) x.TZDUnit Is Me)
-        End SyncLock
-        clients.ForEach(Sub(x) x.stop_server())
+        StopDataClients(Function(x) x.TZDUnit Is Me)
         SyncLock commandQueue
             commandQueue.Clear()
         End SyncLock
+    End Sub
+
+    ''' <summary>Closes the accepted TCP data clients that match; they would otherwise keep relaying through this unit.</summary>
+    Private Sub StopDataClients(match As Predicate(Of tcpControlData))
+        Dim clients As List(Of tcpControlData)
+        SyncLock tcpControlData.AllConnectedClientList
+            clients = tcpControlData.AllConnectedClientList.FindAll(match)
+            tcpControlData.AllConnectedClientList.RemoveAll(match)
+        End SyncLock
+        clients.ForEach(Sub(x) x.stop_server())
     End Sub
 End Class

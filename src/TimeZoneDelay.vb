@@ -543,6 +543,12 @@ Public Class TimeZoneDelay
                 ' playerNodes holds only the single matching DelayUnit, so index 0 is that unit.
                 ' Reloading gives the unit a fresh guid (see LoadPlayerSettings).
                 LoadPlayerSettings(playerNodes, doc, 0)
+                ' As in LoadSettings and AddNewPlayer, the listed unit's channels are mapped.
+                If waveMode = TZDUnit.WaveOutputMode.ASIO Then
+                    If _asioout IsNot Nothing Then
+                        _asioout.LoadDelayUnits()
+                    End If
+                End If
                 result = True
             End If
         End If
@@ -772,6 +778,15 @@ Public Class TimeZoneDelay
             AxiaGPIOThread.Abort()
             AxiaGPIOThread = Nothing
         End If
+        ' OnStart reads the mail groups and blades again, and StartWS gives each blade a new connection.
+        wsheartbeat.Stop()
+        For Each kvp As KeyValuePair(Of WSServerGroup, TCPConnection) In wheatstoneblades
+            kvp.Value.Disconnect()
+            kvp.Value.Dispose()
+        Next
+        wheatstoneblades.Clear()
+        wsServerGroup.Clear()
+        mailGroups.Clear()
         TZDUnitThread.Abort()
         TZDUnitThread = Nothing
         TcpControlThread.Abort()

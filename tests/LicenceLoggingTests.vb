@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Reflection
 Imports log4net
 
 Public Class LicenceLoggingTests
@@ -68,6 +69,54 @@ Public Class LicenceLoggingTests
                 File.Delete(settingsFile)
             End Try
         End Using
+    End Sub
+
+    ''' <summary>/restart runs RestartThread: OnStop, then OnStart over the same Settings.xml.</summary>
+    <Fact>
+    Public Sub Restart_KeepsOneMailGroupBladeConnectionAndFileAppenderEach()
+        Dim svc = NewService()
+        Dim settingsFile = Path.Combine(svc._defaultLocations, "Settings.xml")
+        Dim blade As New TcpListener(IPAddress.Loopback, 55776)
+        blade.Start()
+        File.WriteAllText(settingsFile,
+            "<configuration><globalSettings><webPort>" & FreePort() & "</webPort><tcpControl>" & FreePort() & "</tcpControl>" &
+            "<mailServer/><mailPort>25</mailPort><mailAuth>false</mailAuth><mailUser/><mailPass/><mailFrom/>" &
+            "<mailGroups><mailGroup><name>ops</name><guid>m1</guid><addresss><address>ops@localhost</address></addresss></mailGroup></mailGroups>" &
+            "<wheatstoneBlade><blade><address>127.0.0.1</address><guid>b1</guid><name>blade</name></blade></wheatstoneBlade>" &
+            "</globalSettings><TimeZoneDelay/></configuration>")
+        Dim connections As New List(Of TcpClient)
+        Dim started = Sub()
+                          Dim c = blade.AcceptTcpClientAsync()
+                          Assert.True(c.Wait(10000), "the blade got no connection")
+                          connections.Add(c.Result)
+                          Assert.True(SpinWait.SpinUntil(Function() svc.http IsNot Nothing AndAlso svc.new_server IsNot Nothing, 10000))
+                      End Sub
+        Try
+            GetType(TimeZoneDelay).GetMethod("OnStart", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(svc, {New String() {}})
+            started()
+            svc.RestartThread()
+            started()
+            svc.RestartThread()
+            started()
+            ' The connections of the two earlier starts were closed: they read to their end.
+            For Each c In connections.Take(2)
+                c.ReceiveTimeout = 5000
+                While c.GetStream().Read(New Byte(1023) {}, 0, 1024) > 0
+                End While
+            Next
+            Assert.Single(svc.wheatstoneblades)
+            Assert.Single(svc.mailGroups)
+            For Each name In {"TimeDelayLogger", "AxiaLogger", "WheatstoneLogger"}
+                Assert.Single(CType(LogManager.GetLogger(name).Logger, Repository.Hierarchy.Logger).Appenders.OfType(Of Appender.RollingFileAppender))
+            Next
+        Finally
+            GetType(TimeZoneDelay).GetMethod("OnStop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(svc, Nothing)
+            svc.logpurge.Stop()
+            svc.licencetimer.Stop()
+            svc.db?.Dispose()
+            blade.Stop()
+            File.Delete(settingsFile)
+        End Try
     End Sub
 
     <Fact>

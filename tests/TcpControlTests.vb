@@ -130,9 +130,12 @@ Public Class TcpControlTests
                      Cmd("ADD DELAY_" & Id & ".TCPDATAPORT=" & dataPort & "," & dataPort))
         Assert.True(Listening(dataPort))
         Assert.Equal(CStr(dataPort), SavedUnit().SelectSingleNode("TcpDataControlPort/port").InnerText)
+        Dim dataClient As New TcpClient("127.0.0.1", dataPort) With {.ReceiveTimeout = 3000}
+        Assert.True(SpinWait.SpinUntil(Function() tcpControlData.AllConnectedClientList.ToArray().Any(Function(x) x.port = dataPort), 3000))
         Assert.Equal({"STATUS TCPDATAPORT " & dataPort & " DELETED", "STATUS TCPDATAPORT 1 DEL FAILED"},
                      Cmd("DEL DELAY_" & Id & ".TCPDATAPORT=" & dataPort & ",1"))
         Assert.False(Listening(dataPort))
+        Assert.Equal(0, dataClient.GetStream().Read(New Byte(0) {}, 0, 1)) ' its client was closed too
         Assert.Null(SavedUnit().SelectSingleNode("TcpDataControlPort/port"))
         Assert.Equal({"STATUS TCPCONTROLPORT " & controlPort & " DEL FAILED"}, Cmd("DEL DELAY_" & Id & ".TCPCONTROLPORT=" & controlPort))
         Assert.Equal({"ERROR IN COMMAND"}, Cmd("DEL DELAY_99.TCPDATAPORT=" & dataPort))

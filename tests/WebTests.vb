@@ -183,6 +183,8 @@ Public Class WebTests
             Dim mine = json.SelectTokens("$[*].DelayUnit[*]").First(Function(t) CStr(t("guid")) = guid)
             mine("TZDUnitName") = "Renamed"
             mine("delaysizeseconds") = 7
+            mine("waveinselected") = "Input 3"
+            mine("waveoutselected") = "Output 3"
             Assert.Equal(200, Req("POST", "/savesettings", session, json.ToString).Status)
             Assert.Equal(TimeSpan.FromSeconds(7), unit.DelayTime)
 
@@ -196,6 +198,7 @@ Public Class WebTests
             Dim reloaded = F.Svc.TZDUnits.Single(Function(u) u.playerid = unit.playerid)
             Assert.Equal("Renamed", reloaded.TZDUnitName)
             Assert.Equal(7, reloaded.delaybyseconds)
+            Assert.Equal({2, 2}, {reloaded.asioinputoffset, reloaded.asiooutputoffset})
 
             ' Meter frames: 57 bytes per unit, "<&" ... "&>".
             Dim frame = meters.ToArray().Last()
@@ -203,9 +206,11 @@ Public Class WebTests
             Assert.Equal("<&", Encoding.ASCII.GetString(frame, 0, 2))
             Assert.Equal("&>", Encoding.ASCII.GetString(frame, 55, 2))
 
-            Assert.Equal(200, Req("POST", "/deleteplayer?guid=" & reloaded.TZDUnitGuid.ToString, session).Status)
+            Dim delete = Function() CBool(Newtonsoft.Json.Linq.JObject.Parse(Req("POST", "/deleteplayer?guid=" & reloaded.TZDUnitGuid.ToString, session).Body)("result"))
+            Assert.True(delete())
             Assert.Equal(before, F.Svc.TZDUnits.Count)
             Assert.Null(SettingsXml().SelectSingleNode("//DelayUnit[FriendlyName='Renamed']"))
+            Assert.False(delete()) ' that guid is gone now
         End Using
     End Sub
 
