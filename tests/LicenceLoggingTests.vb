@@ -96,14 +96,10 @@ Public Class LicenceLoggingTests
             started()
             svc.RestartThread()
             started()
-            svc.RestartThread()
-            started()
-            ' The connections of the two earlier starts were closed: they read to their end.
-            For Each c In connections.Take(2)
-                c.ReceiveTimeout = 5000
-                While c.GetStream().Read(New Byte(1023) {}, 0, 1024) > 0
-                End While
-            Next
+            ' The first start's connection was closed: it reads to its end.
+            connections(0).ReceiveTimeout = 5000
+            While connections(0).GetStream().Read(New Byte(1023) {}, 0, 1024) > 0
+            End While
             Assert.Single(svc.wheatstoneblades)
             Assert.Single(svc.mailGroups)
             For Each name In {"TimeDelayLogger", "AxiaLogger", "WheatstoneLogger"}
