@@ -18,6 +18,7 @@ Public Class tcpControl
 
     Dim _client As TcpClient
     Dim data As Byte()
+    Dim pending As String = ""
     Public messageReceived, whoDisconnected, whoConnected As String
     Public whologgedin, whologgedin_dst, whologgedin_src, is_crlf As Boolean
 
@@ -38,8 +39,10 @@ Public Class tcpControl
         Me.log = log
         _client = client
         _clientIP = client.Client.RemoteEndPoint.ToString
-        tcpControl.AllConnectedClients.Add(_clientIP, Me)
-        tcpControl.AllConnectedClientList.Add(Me)
+        SyncLock AllConnectedClientList
+            tcpControl.AllConnectedClients.Add(_clientIP, Me)
+            tcpControl.AllConnectedClientList.Add(Me)
+        End SyncLock
         whoConnected = _clientIP
         whologgedin = False
     End Sub
@@ -59,23 +62,32 @@ Public Class tcpControl
                 Dim rec As Integer
                 'All access to _client.GetStream() will be now protected on the _client.GetStream() object
                 SyncLock (_client.GetStream())
-                    rec = _client.GetStream.EndRead(ar)
+                    Try
+                        rec = _client.GetStream.EndRead(ar)
+                    Catch ex As Exception
+                        rec = 0 ' a reset connection is closed as the peer's close is
+                    End Try
                 End SyncLock
                 If rec < 1 Then
                     _client.Close()
-                    AllConnectedClients.Remove(_clientIP)
-                    whoDisconnected = _clientIP
-                    For c = 0 To tcpControl.AllConnectedClientList.Count - 1
-                        If tcpControl.AllConnectedClientList(c)._clientIP = _clientIP Then
-                            tcpControl.AllConnectedClientList.RemoveAt(c)
-                            Exit For
-                        End If
-                    Next
+                    SyncLock AllConnectedClientList
+                        AllConnectedClients.Remove(_clientIP)
+                        whoDisconnected = _clientIP
+                        For c = 0 To tcpControl.AllConnectedClientList.Count - 1
+                            If tcpControl.AllConnectedClientList(c)._clientIP = _clientIP Then
+                                tcpControl.AllConnectedClientList.RemoveAt(c)
+                                Exit For
+                            End If
+                        Next
+                    End SyncLock
                     _clientIP = Nothing
                     RaiseEvent whodiscon(Me.whoDisconnected)
                     Exit Sub
                 End If
-                Dim str As String() = Split(Encoding.UTF8.GetString(data, 0, rec), vbCrLf)
+                Dim str As String() = Split(pending & Encoding.UTF8.GetString(data, 0, rec), vbCrLf)
+                ' A last line not yet ended (by CRLF or LF) waits for the read that ends it.
+                pending = If(str(str.Length - 1).EndsWith(vbLf, StringComparison.Ordinal), "", str(str.Length - 1))
+                If pending <> "" Then str(str.Length - 1) = ""
                 For Each line As String In str
                     line = line.Replace(vbCr, "")
                     line = line.Replace(vbLf, "")
@@ -116,54 +128,63 @@ Public Class tcpControl
 
 
     Public Sub purgeConnected4010Client()
-        For c = 0 To tcpControl.AllConnectedClientList.Count - 1
-            Dim device As tcpControl = tcpControl.AllConnectedClientList.Item(c)
-            Try
-                device._client.Close()
-                tcpControl.AllConnectedClients.Remove(device)
-                whoDisconnected = _clientIP
-                RaiseEvent whodiscon(Me.whoDisconnected)
-            Catch ex As Exception
-            End Try
-        Next
+        SyncLock AllConnectedClientList
+            For c = 0 To tcpControl.AllConnectedClientList.Count - 1
+                Dim device As tcpControl = tcpControl.AllConnectedClientList.Item(c)
+                Try
+                    device._client.Close()
+                    tcpControl.AllConnectedClients.Remove(device._clientIP)
+                    whoDisconnected = device._clientIP
+                    RaiseEvent whodiscon(Me.whoDisconnected)
+                Catch ex As Exception
+                End Try
+            Next
+            tcpControl.AllConnectedClientList.Clear()
+        End SyncLock
     End Sub
 
 
     Public Sub disconnectConnected4010Client(ByVal ip As String, ByVal port As String)
-        For c = 0 To tcpControl.AllConnectedClientList.Count - 1
-            Dim device As tcpControl = tcpControl.AllConnectedClientList.Item(c)
-            If (device.whoConnected = ip & ":" & port) Then
-                device._client.Close()
-                tcpControl.AllConnectedClients.Remove(ip & ":" & port)
-                AllConnectedClientList.RemoveAt(c)
-                whoDisconnected = _clientIP
-                RaiseEvent whodiscon(Me.whoDisconnected)
-                Exit For
-            End If
-        Next
+        SyncLock AllConnectedClientList
+            For c = 0 To tcpControl.AllConnectedClientList.Count - 1
+                Dim device As tcpControl = tcpControl.AllConnectedClientList.Item(c)
+                If (device.whoConnected = ip & ":" & port) Then
+                    device._client.Close()
+                    tcpControl.AllConnectedClients.Remove(ip & ":" & port)
+                    AllConnectedClientList.RemoveAt(c)
+                    whoDisconnected = device._clientIP
+                    RaiseEvent whodiscon(Me.whoDisconnected)
+                    Exit For
+                End If
+            Next
+        End SyncLock
     End Sub
 
     Shared Sub broadcastmessage(ByVal msg As String, Optional ByVal subclass As String = "")
-        For c = 0 To AllConnectedClientList.Count - 1
-            Try
-                Dim device As tcpControl = AllConnectedClientList(c)
-                If (subclass <> "") And (device.GetType().GetProperty(subclass) IsNot Nothing) Then
-                    Dim logged_on As Boolean = device.GetType().GetProperty(subclass).GetValue(device)
-                    If logged_on Then
-                        Dim ns As NetworkStream = device._client.GetStream
-                        Dim wrBuffer As Byte() = Encoding.ASCII.GetBytes(msg)
-                        ns.Write(wrBuffer, 0, wrBuffer.Length)
-                        ns.Flush()
-                    End If
-                Else
-                    Dim ns As NetworkStream = device._client.GetStream
-                    Dim wrBuffer As Byte() = Encoding.ASCII.GetBytes(msg)
-                    ns.Write(wrBuffer, 0, wrBuffer.Length)
-                    ns.Flush()
-                End If
-            Catch ex As Exception
-            End Try
-        Next
+        SyncLock AllConnectedClientList
+            For c = 0 To AllConnectedClientList.Count - 1
+                Try
+                    Dim device As tcpControl = AllConnectedClientList(c)
+                    SyncLock (device._client.GetStream)
+                        If (subclass <> "") And (device.GetType().GetProperty(subclass) IsNot Nothing) Then
+                            Dim logged_on As Boolean = device.GetType().GetProperty(subclass).GetValue(device)
+                            If logged_on Then
+                                Dim ns As NetworkStream = device._client.GetStream
+                                Dim wrBuffer As Byte() = Encoding.ASCII.GetBytes(msg)
+                                ns.Write(wrBuffer, 0, wrBuffer.Length)
+                                ns.Flush()
+                            End If
+                        Else
+                            Dim ns As NetworkStream = device._client.GetStream
+                            Dim wrBuffer As Byte() = Encoding.ASCII.GetBytes(msg)
+                            ns.Write(wrBuffer, 0, wrBuffer.Length)
+                            ns.Flush()
+                        End If
+                    End SyncLock
+                Catch ex As Exception
+                End Try
+            Next
+        End SyncLock
     End Sub
 
     Sub ProcessMessage(ByVal str As String, ByVal theIP As String, ByVal ip As String)
@@ -248,7 +269,10 @@ Public Class tcpControl
 
     Public Sub stop_server()
         _client.Close()
-        AllConnectedClients.Remove(_clientIP)
+        SyncLock AllConnectedClientList
+            AllConnectedClients.Remove(_clientIP)
+            AllConnectedClientList.Remove(Me)
+        End SyncLock
     End Sub
     Private Function GetTZDUnit(str As String) As TZDUnit
         Dim unit_no As String = Mid(str, str.IndexOf("DELAY_") + 7, str.IndexOf(".") - (str.IndexOf("DELAY_") + 6))

@@ -185,8 +185,8 @@ End Class
         _clientIP = client.Client.RemoteEndPoint.ToString
         Me.port = port
 
-        AllConnectedClients.Add(_clientIP, Me)
         SyncLock AllConnectedClientList
+            AllConnectedClients.Add(_clientIP, Me)
             AllConnectedClientList.Add(Me)
         End SyncLock
         whoConnected = _clientIP
@@ -205,16 +205,20 @@ End Class
             If _client.Connected Then
                 Dim bytesRead As Integer
                 SyncLock _client.GetStream()
-                    bytesRead = _client.GetStream().EndRead(ar)
+                    Try
+                        bytesRead = _client.GetStream().EndRead(ar)
+                    Catch
+                        bytesRead = 0 ' a reset connection is closed as the peer's close is
+                    End Try
                 End SyncLock
 
                 If (bytesRead < 1) Then
                     _client.Close()
 
-                    AllConnectedClients.Remove(_clientIP)
-                    whoDisconnected = _clientIP
-
                     SyncLock AllConnectedClientList
+                        AllConnectedClients.Remove(_clientIP)
+                        whoDisconnected = _clientIP
+
                         For i = 0 To AllConnectedClientList.Count - 1
                             If AllConnectedClientList.Item(i)._clientIP = _clientIP Then
                                 AllConnectedClientList.RemoveAt(i)
@@ -346,13 +350,14 @@ End Class
                 x = AllConnectedClientList.Item(i)
                 Try
                     x._client.Close()
-                    AllConnectedClients.Remove(x)
-                    whoDisconnected = _clientIP
+                    AllConnectedClients.Remove(x._clientIP)
+                    whoDisconnected = x._clientIP
                     RaiseEvent whodiscon(whoDisconnected)
                 Catch
 
                 End Try
             Next
+            AllConnectedClientList.Clear()
         End SyncLock
     End Sub
 
@@ -365,7 +370,7 @@ End Class
                     x._client.Close()
                     AllConnectedClients.Remove(ip + ":" + port)
                     AllConnectedClientList.RemoveAt(i)
-                    whoDisconnected = _clientIP
+                    whoDisconnected = x._clientIP
                     RaiseEvent whodiscon(whoDisconnected)
                     Exit For
                 End If
@@ -400,34 +405,39 @@ End Class
 
         SyncLock AllConnectedClientList
             AllConnectedClients.Remove(_clientIP)
+            AllConnectedClientList.Remove(Me)
         End SyncLock
 
     End Sub
 
     Public Shared Sub broadcastmessage(msg As String, Optional subclass As String = "")
-        For I = 0 To AllConnectedClientList.Count - 1
-            Try
-                Dim x As tcpControlData = AllConnectedClientList.Item(I)
-                If subclass <> "" And Not x.GetType.GetProperty(subclass) Is Nothing Then
-                    Dim closer As Boolean = x.GetType.GetProperty(subclass).GetValue(x)
+        SyncLock AllConnectedClientList
+            For I = 0 To AllConnectedClientList.Count - 1
+                Try
+                    Dim x As tcpControlData = AllConnectedClientList.Item(I)
+                    SyncLock x._client.GetStream()
+                        If subclass <> "" And Not x.GetType.GetProperty(subclass) Is Nothing Then
+                            Dim closer As Boolean = x.GetType.GetProperty(subclass).GetValue(x)
 
-                    If closer Then
-                        Dim stream As NetworkStream = x._client.GetStream
-                        Dim data = Encoding.ASCII.GetBytes(msg)
-                        stream.Write(data, 0, data.Length)
-                        stream.Flush()
-                    End If
+                            If closer Then
+                                Dim stream As NetworkStream = x._client.GetStream
+                                Dim data = Encoding.ASCII.GetBytes(msg)
+                                stream.Write(data, 0, data.Length)
+                                stream.Flush()
+                            End If
 
-                Else
-                    Dim stream As NetworkStream = x._client.GetStream
-                    Dim data = Encoding.ASCII.GetBytes(msg)
-                    stream.Write(data, 0, data.Length)
-                    stream.Flush()
-                End If
-            Catch
+                        Else
+                            Dim stream As NetworkStream = x._client.GetStream
+                            Dim data = Encoding.ASCII.GetBytes(msg)
+                            stream.Write(data, 0, data.Length)
+                            stream.Flush()
+                        End If
+                    End SyncLock
+                Catch
 
-            End Try
-        Next
+                End Try
+            Next
+        End SyncLock
     End Sub
 
     Private Sub InsertTickHandlerData(sender As Object, e As EventArgs)

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Collections
 Imports System.Reflection
 Imports System.Xml
 
@@ -146,6 +147,72 @@ Public Class TcpControlTests
         tcpControl.broadcastmessage("BUILD 1" & vbCrLf, "subtoBuild")
         tcpControl.broadcastmessage("EXIT 1" & vbCrLf, "subtoExit")
         Assert.Equal("EXIT 1", reader.ReadLine())
+    End Sub
+
+    ''' <summary>A raw client of port; its address as the server sees it is added to addresses once it is in list.</summary>
+    Private Shared Function Peer(port As Integer, list As IList, addresses As List(Of String)) As TcpClient
+        Dim c As New TcpClient("127.0.0.1", port)
+        addresses.Add(c.Client.LocalEndPoint.ToString())
+        Assert.True(SpinWait.SpinUntil(Function() Snapshot(list).Any(Function(x) x.whoConnected = addresses.Last()), 3000))
+        Return c
+    End Function
+
+    Private Shared Function Snapshot(list As IList) As Object()
+        SyncLock list
+            Return list.Cast(Of Object).ToArray()
+        End SyncLock
+    End Function
+
+    <Fact>
+    Public Sub ControlClients_SplitCommand_Disconnect_Purge()
+        Connect()
+        ' A command split across two reads is still one command.
+        Dim head = Text.Encoding.ASCII.GetBytes("GET DELAY_" & Id & ".OFF")
+        client.GetStream().Write(head, 0, head.Length)
+        Thread.Sleep(300)
+        Assert.Equal({"STATUS DELAY_" & Id & ".OFFSET=00:00:00"}, Cmd("SET"))
+
+        Dim gone As New Concurrent.ConcurrentQueue(Of String), addr As New List(Of String) From {client.Client.LocalEndPoint.ToString()}
+        Dim onGone As tcpControl.whodisconEventHandler = Sub(w) gone.Enqueue(w)
+        AddHandler tcpControl.whodiscon, onGone
+        Try
+            Dim list = tcpControl.AllConnectedClientList, others = {Peer(controlPort, list, addr), Peer(controlPort, list, addr)}
+            Dim mine As tcpControl = Snapshot(list).First(Function(x) x.whoConnected = addr(0))
+            ' Disconnect and purge report the clients they close, and empty both registries.
+            Dim ep = addr(1).Split(":"c)
+            mine.disconnectConnected4010Client(ep(0), ep(1))
+            Assert.Equal(addr(1), gone.Last())
+            mine.purgeConnected4010Client()
+            Assert.Contains(addr(2), gone)
+            Assert.Empty(list)
+            Assert.False(tcpControl.AllConnectedClients.ContainsKey(addr(2)))
+        Finally
+            RemoveHandler tcpControl.whodiscon, onGone
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DataClients_Disconnect_Purge()
+        Dim dataPort = FreePort()
+        Assert.True(unit.AddTcpDataPort(dataPort, Nothing))
+        Dim gone As New Concurrent.ConcurrentQueue(Of String), addr As New List(Of String)
+        Dim onGone As tcpControlData.whodisconEventHandler = Sub(w) gone.Enqueue(w)
+        AddHandler tcpControlData.whodiscon, onGone
+        Try
+            Dim list = tcpControlData.AllConnectedClientList
+            Dim peers = {Peer(dataPort, list, addr), Peer(dataPort, list, addr), Peer(dataPort, list, addr)}
+            Dim first As tcpControlData = Snapshot(list).First(Function(x) x.whoConnected = addr(0))
+            Dim ep = addr(1).Split(":"c)
+            first.disconnectConnected4010Client(ep(0), ep(1))
+            Assert.Equal(addr(1), gone.Last())
+            first.purgeConnected4010Client()
+            Assert.Contains(addr(2), gone)
+            Assert.Empty(list)
+            Assert.False(tcpControlData.AllConnectedClients.ContainsKey(addr(2)))
+        Finally
+            RemoveHandler tcpControlData.whodiscon, onGone
+            unit.DeleteTcpDataPort(dataPort) ' ends its accept loop, which xunit waits for
+        End Try
     End Sub
 
     <Fact>
