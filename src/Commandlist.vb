@@ -42,8 +42,8 @@ Public Class CommandList
     End Sub
     Sub UpdateData(ByVal t As Object, datatype As CommandType)
         Me.data = t
-        ' The short display text is rebuilt only for TCP and DATACLIENT payloads.
-        If datatype = CommandList.CommandType.TCP Then
+        ' The short display text is rebuilt only for TCP, UDP and DATACLIENT payloads.
+        If datatype = CommandList.CommandType.TCP Or datatype = CommandList.CommandType.UDP Then
             Dim length As Integer = Math.Min(t.length, 10)
             Dim shortbytes(10) As Byte
             Array.Copy(t.data, shortbytes, length)

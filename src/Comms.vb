@@ -29,8 +29,10 @@ Imports Newtonsoft.Json.Linq
         Me.port = port
         ' Hashtable.Add throws on a duplicate key, so a second connection arriving from the
         ' same remote "ip:port" fails here, before any read is started.
-        AllConnectedClients.Add(_clientIP, Me)
-        AllConnectedClientList.Add(Me)
+        SyncLock AllConnectedClientList
+            AllConnectedClients.Add(_clientIP, Me)
+            AllConnectedClientList.Add(Me)
+        End SyncLock
         ReDim data(_client.ReceiveBufferSize - 1)
         _client.GetStream.BeginRead(Me.data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
     End Sub
@@ -44,8 +46,10 @@ Imports Newtonsoft.Json.Linq
         _client = client
         _clientIP = client.Client.RemoteEndPoint.ToString
         Me.port = port
-        AllConnectedClients.Add(_clientIP, Me)
-        AllConnectedClientList.Add(Me)
+        SyncLock AllConnectedClientList
+            AllConnectedClients.Add(_clientIP, Me)
+            AllConnectedClientList.Add(Me)
+        End SyncLock
         ReDim data(_client.ReceiveBufferSize - 1)
         _client.GetStream.BeginRead(Me.data, 0, _client.ReceiveBufferSize, AddressOf ReceiveMessage, Nothing)
     End Sub
@@ -65,13 +69,15 @@ Imports Newtonsoft.Json.Linq
                 ' registries and no further read is queued, which ends this receive loop.
                 If bytesRead < 1 Then
                     _client.Close()
-                    AllConnectedClients.Remove(Me._clientIP)
-                    For I = 0 To AllConnectedClientList.Count - 1
-                        If AllConnectedClientList(I)._clientIP = Me._clientIP Then
-                            AllConnectedClientList.RemoveAt(I)
-                            Exit For
-                        End If
-                    Next
+                    SyncLock AllConnectedClientList
+                        AllConnectedClients.Remove(Me._clientIP)
+                        For I = 0 To AllConnectedClientList.Count - 1
+                            If AllConnectedClientList(I)._clientIP = Me._clientIP Then
+                                AllConnectedClientList.RemoveAt(I)
+                                Exit For
+                            End If
+                        Next
+                    End SyncLock
                     Me._clientIP = Nothing
                     Exit Sub
                 End If
@@ -101,7 +107,12 @@ Imports Newtonsoft.Json.Linq
                 End SyncLock
             End If
         Catch ex As Exception
-
+            ' A failed read, such as a reset by the peer, ends the client as a zero-byte read does.
+            _client.Close()
+            SyncLock AllConnectedClientList
+                AllConnectedClients.Remove(Me._clientIP)
+                AllConnectedClientList.Remove(Me)
+            End SyncLock
         End Try
     End Sub
 
@@ -126,28 +137,38 @@ Imports Newtonsoft.Json.Linq
     End Sub
 
     Public Sub purgeConnectedClients()
-        For I = 0 To AllConnectedClientList.Count - 1
-            Dim atcpclientserver = AllConnectedClientList(I)
-            ' A failure closing one client does not stop the others from being closed.
-            Try
-                atcpclientserver._client.Close()
-                AllConnectedClients.Remove(atcpclientserver._clientIP)
-            Catch ex As Exception
+        SyncLock AllConnectedClientList
+            For I = 0 To AllConnectedClientList.Count - 1
+                Dim atcpclientserver = AllConnectedClientList(I)
+                ' A failure closing one client does not stop the others from being closed.
+                Try
+                    atcpclientserver._client.Close()
+                    AllConnectedClients.Remove(atcpclientserver._clientIP)
+                Catch ex As Exception
 
-            End Try
-        Next
+                End Try
+            Next
+            AllConnectedClientList.Clear()
+        End SyncLock
     End Sub
     Public Sub disconnectConnectedClient(ip As String, port As String)
         ' The loop walks backwards so RemoveAt does not shift the indexes still to be visited.
-        For I = AllConnectedClientList.Count - 1 To 0 Step -1
-            AllConnectedClientList(I)._client.Close()
-            AllConnectedClients.Remove(ip & ":" & port)
-            AllConnectedClientList.RemoveAt(I)
-        Next
+        SyncLock AllConnectedClientList
+            For I = AllConnectedClientList.Count - 1 To 0 Step -1
+                If AllConnectedClientList(I)._clientIP = ip & ":" & port Then
+                    AllConnectedClientList(I)._client.Close()
+                    AllConnectedClients.Remove(ip & ":" & port)
+                    AllConnectedClientList.RemoveAt(I)
+                End If
+            Next
+        End SyncLock
     End Sub
     Public Sub stop_server()
         _client.Close()
-        AllConnectedClients.Remove(Me._clientIP)
+        ' _clientIP is Nothing once the remote side has closed; the client already left then.
+        SyncLock AllConnectedClientList
+            If Me._clientIP IsNot Nothing Then AllConnectedClients.Remove(Me._clientIP)
+        End SyncLock
     End Sub
 
 
@@ -311,11 +332,11 @@ End Class
         Me._SendAddress = txaddress
         Me.TZDUnit = form
         Me.ControlID = controlid
-        Me.log = LogManager.GetLogger("UDPAppender" & id)
+        Me.log = LogManager.GetLogger("UDPAppender" & Me.id)
         log4net.Config.BasicConfigurator.Configure()
-        Logger4net.SetLevel("UDPAppender" & id, "INFO")
+        Logger4net.SetLevel("UDPAppender" & Me.id, "INFO")
         ' There is one log file per RX port, TX address and TX port combination.
-        Dim appender = Logger4net.CreateFileAppender("UDPAppender_" & id, AppDomain.CurrentDomain.BaseDirectory & "\logs\udp\udpdataserver_" & rxport & "_" & txaddress & "_" & txport & ".log")
+        Dim appender = Logger4net.CreateFileAppender("UDPAppender_" & Me.id, AppDomain.CurrentDomain.BaseDirectory & "\logs\udp\udpdataserver_" & rxport & "_" & txaddress & "_" & txport & ".log")
         Logger4net.AddAppender2(Me.log, appender)
         If id IsNot Nothing Then Me.id = id
         Me.strDescription = "RX: " & CStr(Me._RXPORT) & " TX: " & txaddress & ":" & CStr(Me._TXPORT)
@@ -328,7 +349,8 @@ End Class
     Sub Start()
         Try
             Dim localEndPoint = New IPEndPoint(IPAddress.Any, _RXPORT)
-            ' start listening for messages
+            ' start listening for messages; a socket left from an earlier Start is closed first
+            If receivingUdpClient IsNot Nothing Then receivingUdpClient.Close()
             receivingUdpClient = New UdpClient()
             ' Both options must be set before Bind. They let more than one socket bind the
             ' same RX port.
@@ -337,9 +359,10 @@ End Class
             receivingUdpClient.Client.Bind(localEndPoint)
             receivingUdpClient.BeginReceive(AddressOf OnUdpData, receivingUdpClient)
         Catch ex As Exception
-            ' After a failed start both clients are closed and set to Nothing, so later sends
-            ' on this instance throw.
+            ' After a failed start both clients are closed and set to Nothing, and the failure
+            ' is passed on to the caller.
             Dispose()
+            Throw
         End Try
 
     End Sub
@@ -382,11 +405,15 @@ End Class
 
             TZDUnit.AddCommand(msg, CommandList.CommandType.UDP, Me)
             ' The next receive is queued only after the packet has been handed to AddCommand.
-            ' Any exception, including the one raised once the socket is closed, ends the
-            ' loop.
             socket.BeginReceive(AddressOf OnUdpData, socket)
 
         Catch ex As Exception
+            ' A failed receive or AddCommand does not end the loop; only a closed socket does,
+            ' since BeginReceive then throws too.
+            Try
+                CType(result.AsyncState, UdpClient).BeginReceive(AddressOf OnUdpData, result.AsyncState)
+            Catch
+            End Try
         End Try
 
     End Sub

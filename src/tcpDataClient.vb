@@ -219,6 +219,7 @@ Public Class tcpDataClient
     End Sub
 
     Public Sub connect() Implements dChannelReceive.connect
+        closeDown = False
         StartConnect()
     End Sub
 

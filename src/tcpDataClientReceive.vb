@@ -38,26 +38,27 @@ Public Class tcpDataClientReceive
         Me.TZDunit = form
         Me.controlid = controlid
         listener = New System.Net.Sockets.TcpListener(System.Net.IPAddress.Any, rxport)
-        ' Logger and appender names use the id argument, not Me.id, so instances created without
-        ' an id share one logger name.
-        log = log4net.LogManager.GetLogger("TCPClientAppender" & id)
+        log = log4net.LogManager.GetLogger("TCPClientAppender" & Me.id)
         log4net.Config.BasicConfigurator.Configure()
-        Logger4net.SetLevel("TCPClientAppender" & id, "INFO")
-        Dim app As log4net.Appender.IAppender = Logger4net.CreateFileAppender("TCPClientAppender_" & id, AppDomain.CurrentDomain.BaseDirectory & "\logs\tcp\tcpclientdataserver.log")
+        Logger4net.SetLevel("TCPClientAppender" & Me.id, "INFO")
+        Dim app As log4net.Appender.IAppender = Logger4net.CreateFileAppender("TCPClientAppender_" & Me.id, AppDomain.CurrentDomain.BaseDirectory & "\logs\tcp\tcpclientdataserver.log")
         Logger4net.AddAppender2(log, app)
 
     End Sub
 
 
     ''' <summary>
-    ''' Connected clients are not stopped here, and senders stay in txlist after closeConnect.
+    ''' Connected clients are stopped too, and the closed senders leave txlist.
     ''' </summary>
     Public Sub closeConnection()
         listener.Stop()
         listener = Nothing
+        connectedclients.ForEach(Sub(c) c.stop_server())
+        connectedclients.Clear()
         For i As Integer = 0 To txlist.Count - 1
             txlist(i).closeConnect()
         Next
+        txlist.Clear()
 
     End Sub
 
@@ -67,8 +68,8 @@ Public Class tcpDataClientReceive
 
         End Get
         Set(ByVal value As Integer)
-            ' Clients are stopped, the listener is rebound to the new port, and the setter then
-            ' blocks in ListenStart.
+            ' Clients are stopped, the listener is rebound to the new port, and ListenStart runs on
+            ' its own thread, so the setter returns at once.
             If (value <> _rxport) Then
                 _rxport = value
                 For i As Integer = 0 To connectedclients.Count - 1
@@ -77,7 +78,8 @@ Public Class tcpDataClientReceive
                 listener.Stop()
                 listener = Nothing
                 listener = New System.Net.Sockets.TcpListener(System.Net.IPAddress.Any, rxport)
-                ListenStart()
+                Dim t As New System.Threading.Thread(AddressOf ListenStart) With {.IsBackground = True}
+                t.Start()
 
             End If
         End Set
@@ -141,17 +143,18 @@ Public Class tcpDataClientReceive
     End Sub
 
     Public Sub sendMsg(data() As Byte)
-        ' Sends in txlist order; with no senders the message is only logged.
-        txlist.ForEach(Sub(x) x.sendData(data))
+        ' Sends in txlist order; each sender checks its own enabled flag. With no senders the
+        ' message is only logged.
+        txlist.ForEach(Sub(x) x.send(data))
 
     End Sub
 
     Public Sub addSend(send As tcpDataClientSend)
-        ' Duplicates are ignored, so StartConnect runs once per sender while that sender stays in
-        ' the list.
+        ' Duplicates are ignored, so connect runs once per sender while that sender stays in the
+        ' list.
         If Not txlist.Contains(send) Then
             txlist.Add(send)
-            send.StartConnect()
+            send.connect()
         End If
 
     End Sub

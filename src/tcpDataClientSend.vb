@@ -23,7 +23,7 @@ Public Class tcpDataClientSend
     Public sendInitMsg As Boolean
 
     ''' <summary>
-    ''' Once True, scheduled retries are skipped. Nothing in this class sets it back to False.
+    ''' Once True, scheduled retries are skipped. connect sets it back to False.
     ''' </summary>
     Public closeDown As Boolean
     Private _enabled As Boolean
@@ -224,6 +224,7 @@ Public Class tcpDataClientSend
     End Sub
 
     Public Sub connect() Implements dChannelSend.connect
+        closeDown = False
         StartConnect()
     End Sub
 

@@ -3,8 +3,8 @@ Imports System.Text
 Imports Newtonsoft.Json
 
 ''' <summary>
-''' Sends each payload as one UDP datagram to address:port. connect does nothing, and
-''' isConnected is always True.
+''' Sends each payload as one UDP datagram to address:port. connect only makes the socket again
+''' after disconnect, and isConnected is always True.
 ''' </summary>
 <Serializable>
 Public Class udpDataClientSend
@@ -142,7 +142,7 @@ Public Class udpDataClientSend
     End Property
 
     Public Sub connect() Implements dChannelSend.connect
-
+        If udpClient Is Nothing Then udpClient = New UdpClient()
     End Sub
 
     Property ctlid1 As Integer Implements dChannelSend.ctlid

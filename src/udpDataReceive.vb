@@ -50,11 +50,15 @@ Public Class udpDataReceive
                 RaiseEvent dataReceived(content, content.Length)
             End If
             ' Re-arming after each datagram keeps one receive pending. A datagram that fails
-            ' the access list still reaches this line. An exception before it skips the
-            ' re-arm, so reception stops until connect runs again.
+            ' the access list still reaches this line.
             b.BeginReceive(New AsyncCallback(AddressOf OnUdpData), b)
         Catch ex As Exception
-
+            ' A failed receive or a handler that throws does not stop reception; only a closed
+            ' socket does, since BeginReceive then throws too.
+            Try
+                CType(result.AsyncState, UdpClient).BeginReceive(New AsyncCallback(AddressOf OnUdpData), result.AsyncState)
+            Catch
+            End Try
         End Try
 
     End Sub
@@ -157,12 +161,15 @@ Public Class udpDataReceive
             Return _rxport
         End Get
         Set(value As Integer)
-            ' Only a real change closes the socket and binds again on the new port.
+            ' Only a real change of an open socket closes it and binds again on the new port; a
+            ' closed one binds the new port on the next connect.
             If Not value = _rxport Then
                 _rxport = value
-                receivingUdpClient.Close()
-                receivingUdpClient = Nothing
-                connect()
+                If receivingUdpClient IsNot Nothing Then
+                    receivingUdpClient.Close()
+                    receivingUdpClient = Nothing
+                    connect()
+                End If
             Else
                 _rxport = value
             End If
@@ -269,6 +276,8 @@ Public Class udpDataReceive
     End Property
 
     Public Sub connect() Implements dChannelReceive.connect
+        ' A socket left from an earlier connect, or from a failed Bind, is closed first.
+        closeConnection()
         Dim RxEndPoint As New IPEndPoint(IPAddress.Any, _rxport)
         receivingUdpClient = New UdpClient()
         ' Both options are set before Bind, so the socket can share the port with other

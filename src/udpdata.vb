@@ -17,7 +17,7 @@ Public Class udpdata
         ' Text escapes "\r", "\n" and "\t" are turned into real control characters, so the encoded
         ' bytes carry them.
         data = data.Replace("\r", vbCr).Replace("\n", vbLf).Replace("\t", vbTab)
-        Me.length = data.Length
+        Me.length = System.Text.Encoding.UTF8.GetByteCount(data)
         Me.data = System.Text.Encoding.UTF8.GetBytes(data)
         Dim props As String = System.Text.Encoding.UTF8.GetString(Me.data)
         datastring = props.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n")

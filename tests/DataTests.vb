@@ -3,6 +3,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Text
+Imports System.Threading.Tasks
 Imports System.Xml
 
 ''' <summary>
@@ -217,5 +218,94 @@ Public Class DataTests
         doc.Load(Path.Combine(f.Dir, "Settings.xml"))
         Assert.Equal(f.DataPortsXml, doc.SelectSingleNode("//DelayUnit/dataPorts").OuterXml)
         Assert.Equal(f.P & "," & f.P2, String.Join(",", doc.SelectNodes("//DelayUnit/TcpDataControlPort/port").Cast(Of XmlNode).Select(Function(n) n.InnerText)))
+    End Sub
+
+    ''' <summary>Find 6: disconnecting one client by address and port leaves the others connected.</summary>
+    <Fact>
+    Public Sub TcpClientServerDisconnectEndsOnlyThatClient()
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim port = CType(l.LocalEndpoint, IPEndPoint).Port
+        Using c1 As New TcpClient("127.0.0.1", port), c2 As New TcpClient("127.0.0.1", port)
+            Dim s1 As New tcpClientServer(l.AcceptTcpClient(), port), s2 As New tcpClientServer(l.AcceptTcpClient(), port)
+            Dim local = CType(c1.Client.LocalEndPoint, IPEndPoint)
+            s1.disconnectConnectedClient(local.Address.ToString, local.Port.ToString)
+            SyncLock tcpClientServer.AllConnectedClientList
+                Assert.DoesNotContain(s1, tcpClientServer.AllConnectedClientList)
+                Assert.Contains(s2, tcpClientServer.AllConnectedClientList)
+            End SyncLock
+            s2.stop_server()
+        End Using
+        l.Stop()
+    End Sub
+
+    ''' <summary>
+    ''' Finds 33, 40, 43, 46, 48 and 51: a TCP client receiver moves port without blocking, forwards only to
+    ''' enabled senders, and closeConnection closes its clients, also after another client left; tcp links
+    ''' retry again after disconnect/connect.
+    ''' </summary>
+    <Fact>
+    Public Sub TcpDataClientReceiveMovesForwardsAndCloses()
+        Dim onL As New TcpListener(IPAddress.Loopback, 0), offL As New TcpListener(IPAddress.Loopback, 0)
+        onL.Start() : offL.Start()
+        Dim onS As New tcpDataClientSend("127.0.0.1", CType(onL.LocalEndpoint, IPEndPoint).Port, "", "on", 1, Nothing, True, "")
+        Dim offS As New tcpDataClientSend("127.0.0.1", CType(offL.LocalEndpoint, IPEndPoint).Port, "", "off", 2, Nothing, False, "")
+        Dim rx As New tcpDataClientReceive(FreePort(), Nothing, 0)
+        rx.addSend(onS) : rx.addSend(offS)
+        Dim sOn = Sink.OnTcp(onL.AcceptTcpClient()), sOff = Sink.OnTcp(offL.AcceptTcpClient())
+        Call New Thread(AddressOf rx.ListenStart) With {.IsBackground = True}.Start()
+        Thread.Sleep(200)
+        Assert.True(Task.Run(Sub() rx.rxport = FreePort()).Wait(3000), "setting rxport did not return")
+        Thread.Sleep(300)
+        Call New TcpClient("127.0.0.1", rx.rxport).Close()
+        Using c As New TcpClient("127.0.0.1", rx.rxport)
+            Thread.Sleep(200)
+            c.GetStream().Write(Encoding.ASCII.GetBytes("fwd"), 0, 3)
+            Assert.True(sOn.WaitFor("fwd").HasValue, "the enabled sender got nothing")
+            Thread.Sleep(300)
+            Assert.Equal("", sOff.All())
+            rx.closeConnection()
+            rx.sendMsg(Encoding.ASCII.GetBytes("late"))
+            c.ReceiveTimeout = 3000
+            Assert.Equal(0, c.GetStream().Read(New Byte(0) {}, 0, 1))
+        End Using
+        Dim rc As New tcpDataClient("127.0.0.1", CType(onL.LocalEndpoint, IPEndPoint).Port, False, "rc", 3, Nothing, True, "")
+        rc.disconnect() : rc.connect() : onS.disconnect() : onS.connect()
+        Assert.False(rc.closeDown)
+        Assert.False(onS.closeDown)
+        rc.disconnect() : onS.disconnect()
+        sOn.Close() : sOff.Close() : onL.Stop() : offL.Stop()
+    End Sub
+
+    ''' <summary>Finds 11, 23 and 35: a UDP sender sends after disconnect/connect; a UDP receiver takes a port
+    ''' before connect and keeps receiving after a handler throws.</summary>
+    <Fact>
+    Public Sub UdpSenderAndReceiverKeepWorking()
+        Dim su = Sink.OnUdp()
+        Dim tx As New udpDataClientSend("127.0.0.1", su.Port, "", "u", 1, Nothing, True, "")
+        tx.disconnect() : tx.connect()
+        tx.send(Encoding.ASCII.GetBytes("again"))
+        Assert.True(su.WaitFor("again").HasValue, "nothing sent after disconnect and connect")
+        tx.disconnect() : su.Close()
+
+        Dim rx As New udpDataReceive(FreePort())
+        rx.port = FreePort()
+        Dim got As New List(Of String)
+        AddHandler rx.dataReceived, Sub(d, n)
+                                        SyncLock got : got.Add(Encoding.ASCII.GetString(d)) : End SyncLock
+                                        If got.Count = 1 Then Throw New InvalidOperationException("handler failed")
+                                    End Sub
+        rx.connect()
+        Using c As New UdpClient
+            c.Send(Encoding.ASCII.GetBytes("first"), 5, "127.0.0.1", rx.port)
+            Thread.Sleep(200)
+            c.Send(Encoding.ASCII.GetBytes("second"), 6, "127.0.0.1", rx.port)
+        End Using
+        Dim sw = Diagnostics.Stopwatch.StartNew()
+        Do Until sw.ElapsedMilliseconds > 3000 OrElse got.Contains("second")
+            Thread.Sleep(20)
+        Loop
+        rx.disconnect()
+        Assert.Equal({"first", "second"}, got.ToArray())
     End Sub
 End Class
