@@ -169,6 +169,9 @@ Public Class DelayBuffer2
                         Return circularBuffer._ReadPosition - intervalAsBytes * 2 + futureBufferLength - _Size * filestoragecount
 
                     End If
+                    If circularBuffer._ReadPosition - intervalAsBytes * 2 + futureBufferLength < 0 Then
+                        Return circularBuffer._ReadPosition - intervalAsBytes * 2 + futureBufferLength + _Size * filestoragecount
+                    End If
                     Return circularBuffer._ReadPosition - intervalAsBytes * 2 + futureBufferLength
 
 
@@ -364,12 +367,12 @@ Public Class DelayBuffer2
                 ' On the first call with a delay beyond the bypass ring, both read halves are
                 ' prefetched so playback does not wait for disk.
                 If delayBy.TotalSeconds > writememoryBufferbypass.BufferDuration.TotalSeconds Then
-                    Dim readCount As Long = LoadReadBuffer(readBuf, offset, count)
-                    readmemoryBuffer.AddSamplesActive(readBuf, offset, readCount)
+                    Dim readCount As Long = LoadReadBuffer(readBuf, 0, count)
+                    readmemoryBuffer.AddSamplesActive(readBuf, 0, readCount)
 
-                    readCount = LoadReadBuffer(readBuf, offset, count)
+                    readCount = LoadReadBuffer(readBuf, 0, count)
 
-                    readmemoryBuffer.AddSamplesInactive(readBuf, offset, readCount)
+                    readmemoryBuffer.AddSamplesInactive(readBuf, 0, readCount)
 
                 End If
 
@@ -398,7 +401,7 @@ Public Class DelayBuffer2
 
             totalBytesRead = writememoryBufferbypass.Read(buffer, testbuffer, count)
 
-            readmemoryBuffer.Read(buf, offset, count)
+            readmemoryBuffer.Read(buf, 0, count)
         End If
 
 
@@ -411,8 +414,8 @@ Public Class DelayBuffer2
               Sub()
 
 
-                  Dim readCount As Long = LoadReadBuffer(readBuf, offset, count)
-                  readmemoryBuffer.AddSamplesInactive(readBuf, offset, readCount)
+                  Dim readCount As Long = LoadReadBuffer(readBuf, 0, count)
+                  readmemoryBuffer.AddSamplesInactive(readBuf, 0, readCount)
 
 
               End Sub)

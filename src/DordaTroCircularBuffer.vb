@@ -46,7 +46,11 @@ Public Class DordaTroCircularBuffer
     End Function
 
     Public Sub ReSizeBuffer(size As Integer)
-        ReDim buffer(size - 1)
+        SyncLock (lockObject)
+            ReDim buffer(size - 1)
+            writePosition = writePosition Mod buffer.Length
+            readPosition = readPosition Mod buffer.Length
+        End SyncLock
     End Sub
 
 

@@ -340,6 +340,8 @@ Public Class DordaTroDiskRingBuffer
     Public Sub SetReadPosition(ByVal newposition As ULong)
         SyncLock lockObject
         Dim point As Long = iStream(readindex).Position
+        ' A position equal to the ring total is the ring start.
+        newposition = newposition Mod (FileStorageCount * size)
         readindex = GetIndex(newposition)
         point = GetPosition(newposition, readindex)
 
@@ -353,6 +355,8 @@ Public Class DordaTroDiskRingBuffer
     Public Sub SetWritePosition(ByVal newposition As ULong)
         SyncLock lockObject
         Dim point As Long = oStream(writeindex).Position
+        ' A position equal to the ring total (a write that ended at the ring end) is the ring start.
+        newposition = newposition Mod (FileStorageCount * size)
         writeindex = GetIndex(newposition)
         point = GetPosition(newposition, writeindex)
 
@@ -470,6 +474,8 @@ Public Class DordaTroDiskRingBuffer
         writePosition = 0
         writeindex = 0
         readindex = 0
+        oStream(0).Position = 0
+        iStream(0).Position = 0
     End Sub
 
 
@@ -508,7 +514,7 @@ Public Class DordaTroDiskRingBuffer
             Dim point As Long = iStream(readindex).Position
             Dim _index As Long
 
-            If readPosition + count > (size * FileStorageCount) Then
+            If readPosition + count >= (size * FileStorageCount) Then
                 _index = CInt((readPosition + count) - (size * FileStorageCount))
             Else
                 _index = CInt(readPosition + count)

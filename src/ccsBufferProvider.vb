@@ -76,9 +76,11 @@ Public Class ccsBufferProvider
     End Property
 
     ''' <summary>
-    ''' Stores what fits (never overwrites) and returns the number of bytes stored.
+    ''' Stores what fits (never overwrites) and returns the number of bytes stored; after StopAdd
+    ''' nothing is stored until StartAdd.
     ''' </summary>
     Public Function AddSamples(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) As Integer
+        If _stopadd Then Return 0
 
         If circularBuffer Is Nothing Then
             circularBuffer = New CircularBuffer3(Of Byte)(BufferLength)

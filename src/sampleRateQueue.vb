@@ -27,6 +27,10 @@ Public Class sampleRateQueue(Of T)
     End Property
     Public Function Enqueue(item As Integer) As Integer
         queue.Enqueue(item)
+        ' After the capacity was lowered, the extra oldest items drop out here too.
+        While queue.Count > Me.Capacity + 1
+            queue.Dequeue()
+        End While
         ' Returns the evicted oldest value, or 0 when nothing drops out.
         Return If(queue.Count > Me.Capacity, queue.Dequeue(), 0)
     End Function

@@ -140,7 +140,7 @@ Public Class writePingPongProviders
             ' On a partial write the remaining count - added bytes go into the other buffer, and
             ' that result is not checked. Example: count 1000 and added 600 send 400 bytes across.
             If (added <> count And added <> -1) Then 'we didn't add all the bytes available
-                circularBufferPong.AddSamples(buffer, added, count - added) 'add to other buffer
+                circularBufferPong.AddSamples(buffer, offset + added, count - added) 'add to other buffer
             End If
             If circularBufferPing.BufferedBytes = BufferLength Then 'Return True if the buffer is full
                 Return True
@@ -150,7 +150,7 @@ Public Class writePingPongProviders
             added = circularBufferPong.AddSamples(buffer, offset, count)
             If (added <> count And added <> -1) Then
 
-                circularBufferPing.AddSamples(buffer, added, count - added) 'add to other buffer
+                circularBufferPing.AddSamples(buffer, offset + added, count - added) 'add to other buffer
             End If
             If circularBufferPong.BufferedBytes = BufferLength Then 'Return True if the buffer is full
                 Return True

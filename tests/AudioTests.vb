@@ -131,6 +131,74 @@ Public Class AudioTests
     End Sub
 
     <Fact>
+    Public Sub MemoryBuffersStopResizeAndSpillFromOffset()
+        Dim wf As New NAudio.Wave.WaveFormat(8000, 16, 1)
+        Dim p As New ccsBufferProvider(wf)
+        p.StopAdd()
+        Assert.Equal(0, p.AddSamples(New Byte(9) {}, 0, 10))
+        p.StartAdd()
+        Assert.Equal(10, p.AddSamples(New Byte(9) {}, 0, 10))
+        ' A shrink below the write position leaves the ring usable.
+        Dim ring As New DordaTroCircularBuffer(100)
+        ring.Write(New Byte(89) {}, 0, 90)
+        ring.ReSizeBuffer(50)
+        Assert.Equal(10, ring.Write(New Byte(9) {}, 0, 10))
+        Assert.Equal(10, ring.Read(New Byte(9) {}, 0, 10, 10))
+        ' 1 ms halves hold 16 bytes: 20 bytes from offset 4 spill source bytes 20..23 into the other half.
+        Dim pp As New writePingPongProviders(wf, TimeSpan.FromMilliseconds(1))
+        Dim src = Enumerable.Range(0, 24).Select(Function(i) CByte(i)).ToArray
+        Assert.True(pp.AddSamples(src, 4, 20))
+        pp.ToggleBuffer()
+        Dim spilled(3) As Byte
+        Assert.Equal(4, pp.ReadActive(spilled, 0, 4))
+        Assert.Equal(New Byte() {20, 21, 22, 23}, spilled)
+    End Sub
+
+    <Fact>
+    Public Sub DiskRingResetsAndWrapsAtItsTotal()
+        Dim wf As New NAudio.Wave.WaveFormat(8000, 16, 1)
+        Dim ring As New DordaTroDiskRingBuffer(32000, 1, 2, wf, dir)
+        ring.Write(Enumerable.Repeat(CByte(1), 1000).ToArray, 0, 1000)
+        ring.Reset()
+        ring.Write(Enumerable.Repeat(CByte(2), 100).ToArray, 0, 100)
+        Dim got(99) As Byte
+        ring.Read(got, 0, 100)
+        Assert.Equal(Enumerable.Repeat(CByte(2), 100).ToArray, got)
+        ' A position equal to the ring total (2 files of 16000 bytes) is the ring start.
+        ring.JumpForward(31900)
+        Assert.Equal(0L, ring._ReadPosition)
+        ring.SetReadPosition(32000)
+        ring.Write(New Byte(31899) {}, 0, 31900)
+        Assert.Equal(32000L, ring._WritePosition)
+        ring.dispose()
+        ' The restart resumes from the saved position 32000, that is from the ring start.
+        ring = New DordaTroDiskRingBuffer(32000, 1, 2, wf, dir)
+        Assert.InRange(ring._WritePosition, 0L, 8000L)
+        ring.dispose()
+    End Sub
+
+    <Fact>
+    Public Sub DelayBufferReadsAtOffsetAndWrapsPlaybackPosition()
+        Dim wf As New NAudio.Wave.WaveFormat(8000, 16, 1)
+        Dim db As New DelayBuffer2(wf, 2, 2, TimeSpan.FromSeconds(60), dir)
+        ' Disk mode: playback 1000 bytes before the ring start reads as 1000 bytes before its end.
+        db.delayBy = TimeSpan.FromSeconds(30)
+        db.readmemoryBuffer.AddSamplesActive(New Byte(999) {}, 0, 1000)
+        Assert.Equal(db._Size * 2 - 1000, db._ReadPosition)
+        ' Reads at a caller offset, in disk mode from one 10 s block on disk, then in memory mode.
+        db.AddSamples(New Byte(159999) {}, 0, 160000)
+        db.WaitForFlush()
+        db.SetReadPosition(0)
+        db.firstScan = True
+        Dim out(103) As Byte
+        Dim player As NAudio.Wave.IWaveProvider = db
+        Assert.Equal(100, player.Read(out, 4, 100))
+        db.delayBy = TimeSpan.FromSeconds(1)
+        Assert.Equal(100, player.Read(out, 4, 100))
+        db.Dispose()
+    End Sub
+
+    <Fact>
     Public Sub StoppedUnitRestartsAtOnceWithRingIntact()
         Dim u = LoadUnit(21)
         RunFor(26) ' the last 6 s are still in the write half (10 s blocks) at the stop
