@@ -30,6 +30,11 @@ Public Class ccAsioOut
     Public _intervalSampleRate As Long
     Dim lastSamplerate As Integer = 48000
     Public _defaultLocations As String = ""
+    ' Set by StopPlaying, so the PlaybackStopped handler does not start the driver again; PlayAsio clears it.
+    Private _stopRequested As Boolean = False
+    ' The attached playback-state handlers, kept so that StopAsio removes these same delegates.
+    Private _onStopped As EventHandler(Of StoppedEventArgs)
+    Private _onStart, _onPaused As EventHandler
 
     ' ---- raw Asio-derived position data ----
     ' Updated every audio callback by CaptureAsioTime(). All fields are best-effort
@@ -111,18 +116,21 @@ Public Class ccAsioOut
             _asioout.InputChannelOffset = 0
             _asioout.InitRecordAndPlayback(Nothing, 2, _defaultsamplerate)
             AddHandler _asioout.AudioAvailable, AddressOf AsioDataAvailable
-            ' Any PlaybackStopped while at least one delay unit exists restarts playback. With an
-            ' empty unit list the driver stays stopped.
-            AddHandler _asioout.PlaybackStopped, Sub(sender, e)
-                                                     UpdateAsioPlayBackState(PlaybackState.Stopped)
-                                                     If _delayunits.Count > 0 Then _asioout.Play()
-                                                 End Sub
-            AddHandler _asioout.PlaybackStart, Sub(sender, e)
-                                                   UpdateAsioPlayBackState(PlaybackState.Playing)
-                                               End Sub
-            AddHandler _asioout.PlaybackPaused, Sub(sender, e)
-                                                    UpdateAsioPlayBackState(PlaybackState.Paused)
-                                                End Sub
+            ' A PlaybackStopped that StopPlaying did not ask for restarts playback while at least
+            ' one delay unit exists. With an empty unit list the driver stays stopped.
+            _onStopped = Sub(sender, e)
+                             UpdateAsioPlayBackState(PlaybackState.Stopped)
+                             If _delayunits.Count > 0 AndAlso Not _stopRequested Then _asioout.Play()
+                         End Sub
+            AddHandler _asioout.PlaybackStopped, _onStopped
+            _onStart = Sub(sender, e)
+                           UpdateAsioPlayBackState(PlaybackState.Playing)
+                       End Sub
+            AddHandler _asioout.PlaybackStart, _onStart
+            _onPaused = Sub(sender, e)
+                            UpdateAsioPlayBackState(PlaybackState.Paused)
+                        End Sub
+            AddHandler _asioout.PlaybackPaused, _onPaused
 
             ' 48 samples per ms at 48 kHz. With a 10-minute interval this is 600,000 × 48 =
             ' 28,800,000 samples.
@@ -148,24 +156,23 @@ Public Class ccAsioOut
 
     Public Sub StopPlaying()
         If _asioout IsNot Nothing Then
+            _stopRequested = True
             _asioout.Stop()
         End If
     End Sub
 
     Public Sub PlayAsio()
         If _asioout IsNot Nothing Then
+            _stopRequested = False
             _asioout.Play()
         End If
     End Sub
 
     Public Sub StopAsio()
         RemoveHandler _asioout.AudioAvailable, AddressOf AsioDataAvailable
-        RemoveHandler _asioout.PlaybackStopped, Sub()
-                                                End Sub
-        RemoveHandler _asioout.PlaybackStart, Sub()
-                                              End Sub
-        RemoveHandler _asioout.PlaybackPaused, Sub()
-                                               End Sub
+        RemoveHandler _asioout.PlaybackStopped, _onStopped
+        RemoveHandler _asioout.PlaybackStart, _onStart
+        RemoveHandler _asioout.PlaybackPaused, _onPaused
         _asioout.Stop()
         _asioout.Dispose()
     End Sub
@@ -332,6 +339,7 @@ Public Class ccAsioOut
                 Next
             Next
         Catch ex As Exception
+            log.Error(ex.ToString)
         End Try
     End Sub
 
@@ -495,8 +503,9 @@ Public Class readPingPongProviders
 
 
     ''' <summary>
-    ''' The active side is marked non-empty even if nothing was stored. The result is True for -1 or
-    ''' a short write, and False only when all count bytes went in.
+    ''' The active side is marked non-empty even if nothing was stored. On a short write the rest
+    ''' goes to the inactive side. The result is True for -1 or a short write, and False only when
+    ''' all count bytes went into the active side.
     ''' </summary>
     Public Function AddSamples(ByVal buffer() As Byte, ByVal offset As Integer, _
     ByVal count As Integer) As Boolean
@@ -513,7 +522,7 @@ Public Class readPingPongProviders
         If added = -1 Then
             Return True
         ElseIf (added <> count) Then
-            AddSamples(buffer, added, added)
+            AddSamplesInactive(buffer, offset + added, count - added)
             Return True
         End If
 

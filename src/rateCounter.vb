@@ -41,7 +41,7 @@ Public Class sampleRateInCounter
                 sampleRateRecordQueue.Enqueue(filestore.Item(i))
             Next
 
-            Dim amountOfExtraTimestamps As Integer = 1440 - filestore.Count
+            Dim amountOfExtraTimestamps As Integer = sampleRateRecordQueue.Limit - filestore.Count
 
             If amountOfExtraTimestamps > 0 Then
 
@@ -69,13 +69,15 @@ Public Class sampleRateInCounter
 
         Else
 
-            ' 192 = 48000 Hz * 2 channels * 2 bytes / 1000 ms, and 384 does the same with 4 bytes.
-            ' Only 16 and 32 bits per sample get a multiplier. The largest threshold, 600000 * 384
+            ' 192 = 48000 Hz * 2 channels * 2 bytes / 1000 ms, and 384 does the same with 4 bytes;
+            ' other sample sizes use their own byte count. The largest threshold, 600000 * 384
             ' = 230,400,000, still fits in an Integer.
             If waveformat.BitsPerSample = 16 Then
                 multipler = 192
             ElseIf waveformat.BitsPerSample = 32 Then
                 multipler = 384
+            Else
+                multipler = 48 * 2 * waveformat.BitsPerSample \ 8
             End If
 
         End If
@@ -126,6 +128,8 @@ Public Class sampleRateInCounter
                     entry = New sampleRateRecord(((globalcounter / 2) / 2 / milisecondsDifference) * 1000, (((globalcounter / 2) / 2) / milisecondsDifference) * 1000)
                 ElseIf _waveformat.BitsPerSample = 32 Then
                     entry = New sampleRateRecord(((globalcounter / 2) / 4 / milisecondsDifference) * 1000, (((globalcounter / 2) / 4) / milisecondsDifference) * 1000)
+                Else
+                    entry = New sampleRateRecord(((globalcounter / 2) / (_waveformat.BitsPerSample / 8) / milisecondsDifference) * 1000, (((globalcounter / 2) / (_waveformat.BitsPerSample / 8)) / milisecondsDifference) * 1000)
                 End If
             End If
 
@@ -187,6 +191,8 @@ Public Class sampleRateOutCounter
                 multipler = 192
             ElseIf WaveFormat.BitsPerSample = 32 Then
                 multipler = 384
+            Else
+                multipler = 48 * 2 * WaveFormat.BitsPerSample \ 8
             End If
 
         End If
@@ -225,6 +231,8 @@ Public Class sampleRateOutCounter
                     entry = New sampleRateRecord(((globalcounter / 2) / 2 / milisecondsDifference) * 1000, (((globalcounter / 2) / 2) / milisecondsDifference) * 1000)
                 ElseIf _waveformat.BitsPerSample = 32 Then
                     entry = New sampleRateRecord(((globalcounter / 2) / 4 / milisecondsDifference) * 1000, (((globalcounter / 2) / 4) / milisecondsDifference) * 1000)
+                Else
+                    entry = New sampleRateRecord(((globalcounter / 2) / (_waveformat.BitsPerSample / 8) / milisecondsDifference) * 1000, (((globalcounter / 2) / (_waveformat.BitsPerSample / 8)) / milisecondsDifference) * 1000)
                 End If
             End If
 

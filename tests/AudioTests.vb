@@ -213,4 +213,44 @@ Public Class AudioTests
         Catch ex As Exception
         End Try
     End Sub
+
+    <Fact>
+    Public Sub StopPlayingStopsTheDriverAndStopAsioDetachesItsHandlers()
+        LoadUnit(1)
+        Dim drv = svc._asioout._asioout
+        svc._asioout.StopPlaying()
+        Assert.Equal(NAudio.Wave.PlaybackState.Stopped, drv.PlaybackState)
+        svc._asioout.PlayAsio()
+        RunFor(0.5)
+        StopDriver()
+        For Each ev In {"AudioAvailableEvent", "PlaybackStoppedEvent", "PlaybackStartEvent", "PlaybackPausedEvent"}
+            Assert.Null(drv.GetType().GetField(ev, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(drv))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub PingPongShortWriteGoesOnInTheOtherHalf()
+        ' 1 ms of float stereo: 384 bytes per half.
+        Dim p As New readPingPongProviders(NAudio.Wave.WaveFormat.CreateIeeeFloatWaveFormat(Rate, 2), TimeSpan.FromMilliseconds(1))
+        Dim data = Enumerable.Range(0, 500).Select(Function(i) CByte(i Mod 251)).ToArray
+        p.AddSamples(data, 0, data.Length)
+        Dim back(data.Length - 1) As Byte
+        p.Read(back, 0, back.Length)
+        Assert.Equal(data, back)
+    End Sub
+
+    <Fact>
+    Public Sub RateCountersKeepStoredHistoryAndTakeAnySampleSize()
+        Dim log = TimeZoneDelay.logger
+        Dim stored = Enumerable.Range(1, 3).Select(Function(i) New sampleRateRecord(47000, 47000, DateTime.Now.AddMinutes(i * 10 - 40))).ToList
+        Dim c As New sampleRateInCounter(NAudio.Wave.WaveFormat.CreateIeeeFloatWaveFormat(Rate, 2), log, stored, True)
+        Assert.Equal(3, c.getSampleRate.Where(Function(r) r.sampleRate = 47000).Count)
+        Assert.Equal(144, c.getSampleRate.Count)
+        For Each bits In {8, 24}
+            Dim fmt As New NAudio.Wave.WaveFormat(Rate, bits, 2)
+            Assert.False(New sampleRateInCounter(fmt, log).addSamples(4096, 0))
+            Dim src As New NAudio.Wave.BufferedWaveProvider(fmt)
+            Assert.Equal(4096, New sampleRateOutCounter(src).Read(New Byte(4095) {}, 0, 4096))
+        Next
+    End Sub
 End Class
