@@ -55,8 +55,7 @@ Partial Public Class Http
                                            New JProperty("audioSend", EmailServerSettings.Server.sendAudio),
                                            New JProperty("server", EmailServerSettings.Server.server),
                                            New JProperty("serverport", EmailServerSettings.Server.port),
-                                           New JProperty("user", EmailServerSettings.Server.user),
-                                           New JProperty("password", Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(EmailServerSettings.Server.pass)))
+                                           New JProperty("user", EmailServerSettings.Server.user)
                                            ))
 
         For x As Integer = 0 To EmailServerSettings.emailGroups.Count - 1
@@ -143,10 +142,10 @@ Partial Public Class Http
                         If Me.TZDUnit(hj).dataPortList(jkl).senders.Count = 1 Then
                             newAddressString += Me.TZDUnit(hj).dataPortList(jkl).senders(ghj).name
                         Else
-                            If ghj = Me.TZDUnit(hj).dataPortList(jkl).senders.Count - 1 Then
+                            If newAddressString = "" Then
                                 newAddressString += Me.TZDUnit(hj).dataPortList(jkl).senders(ghj).name
                             Else
-                                newAddressString += Me.TZDUnit(hj).dataPortList(jkl).senders(ghj).name + ", "
+                                newAddressString += ", " + Me.TZDUnit(hj).dataPortList(jkl).senders(ghj).name
                             End If
                         End If
                     End If

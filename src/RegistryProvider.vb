@@ -247,7 +247,6 @@ Public Class RegistryProvider
                         tparm.Description = "delaytime"
                         controlnode.Children.Insert(tparm)
                         tparm.Value = New GlowValue(unit.DelayTime.ToString)
-                        dunit.Children.Insert(controlnode)
                     ElseIf path(2) = 2 Then
                         pnames = [Enum].GetValues(GetType(AxiaStatus.Status))
                         For i As Integer = 0 To pnames.Length - 1
@@ -267,7 +266,6 @@ Public Class RegistryProvider
                         tparm.Description = "delaytime"
                         statusnode.Children.Insert(tparm)
                         tparm.Value = New GlowValue(unit.DelayTime.ToString)
-                        dunit.Children.Insert(statusnode)
                     End If
 
                     root.Insert(node)
@@ -284,7 +282,7 @@ Public Class RegistryProvider
             Try
                 ' Only qualified parameters with a four-part path (root, unit playerid, branch,
                 ' parameter number) are handled. Any exception, including the cast failing when
-                ' the element is not a GlowQualifiedParameter, ends handling silently with no
+                ' the element is not a GlowQualifiedParameter, ends handling with a log line and no
                 ' reply to the client.
                 If CType(glow, GlowQualifiedParameter).Path.ToList.Count = 4 Then
                     Dim npath = CType(glow, GlowQualifiedParameter).Path(1)
@@ -377,7 +375,7 @@ Public Class RegistryProvider
                     End If
                 End If
             Catch ex As Exception
-
+                logger.Warn("Ember+ parameter not handled: " & ex.Message)
             End Try
 
 

@@ -126,8 +126,6 @@ Public Class tzdsocket
                 pos += 57
             Next
 
-            ' The timer is restarted here as well as in go.
-            metertimer.Start()
             Return superstate
         Catch ex As Exception
 
@@ -250,6 +248,7 @@ Public Class tzdsocket
     Protected Overrides Sub OnClose(ByVal e As CloseEventArgs)
         SendMeterMessage = False
         metertimer.Stop()
+        metertimer.Dispose()
 
     End Sub
 

@@ -115,8 +115,11 @@ Public Class EmberTests
             Dim controls = Child(Child(Child(client.LastWritten, 1), 7), 1)
             Assert.Equal("pulse1", CType(Child(controls, 2), GlowParameter).Description)
             Assert.Equal("delaytime", CType(Child(controls, 22), GlowParameter).Description)
+            ' Controls and Status once each under the unit.
+            Assert.Equal({1, 2}, CType(Child(Child(client.LastWritten, 1), 7), GlowNode).Children.OfType(Of GlowNode).Select(Function(n) n.Number))
             client.Receive(Command(32, {1, 7, 2}))
             Assert.Equal("pulse1", CType(Child(Child(Child(Child(client.LastWritten, 1), 7), 2), 2), GlowParameter).Description)
+            Assert.Equal({1, 2}, CType(Child(Child(client.LastWritten, 1), 7), GlowNode).Children.OfType(Of GlowNode).Select(Function(n) n.Number))
 
             ' Set of delaytime (leaf 22).
             Dim root = GlowRootElementCollection.CreateRoot()

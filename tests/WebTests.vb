@@ -153,6 +153,10 @@ Public Class WebTests
 
         Assert.Contains("frmLogin", Req("GET", "/logout", ok.Session).Body)
         Assert.Equal(401, Req("GET", "/settings", ok.Session).Status)
+
+        ' A password with &, + and % logs in as typed (form-encoded by the browser).
+        F.Svc.db.GetCollection(Of tzduser)("users").Insert(New tzduser With {.Username = "op", .Password = PasswordHash.Encode("a&b+c%d")})
+        Assert.NotNull(Req("POST", "/login", body:="member_name=op&member_password=" & Uri.EscapeDataString("a&b+c%d")).Session)
     End Sub
 
     <Fact>
@@ -179,7 +183,11 @@ Public Class WebTests
             Assert.NotNull(SettingsXml().SelectSingleNode("//DelayUnit[FriendlyName='" & unit.TZDUnitName & "']"))
 
             ' The page's round trip: /settings as sent, edited, posted back whole.
-            Dim json = Newtonsoft.Json.Linq.JArray.Parse(Req("GET", "/settings", session).Body)
+            ' The mail password is not sent, and the save keeps it.
+            F.Svc.http.EmailServerSettings.Server.pass = "mail-pass"
+            Dim body = Req("GET", "/settings", session).Body
+            Assert.DoesNotContain(Convert.ToBase64String(Encoding.UTF8.GetBytes("mail-pass")), body)
+            Dim json = Newtonsoft.Json.Linq.JArray.Parse(body)
             Dim mine = json.SelectTokens("$[*].DelayUnit[*]").First(Function(t) CStr(t("guid")) = guid)
             mine("TZDUnitName") = "Renamed"
             mine("delaysizeseconds") = 7
@@ -187,6 +195,7 @@ Public Class WebTests
             mine("waveoutselected") = "Output 3"
             Assert.Equal(200, Req("POST", "/savesettings", session, json.ToString).Status)
             Assert.Equal(TimeSpan.FromSeconds(7), unit.DelayTime)
+            Assert.Equal("mail-pass", F.Svc.http.EmailServerSettings.Server.pass)
 
             ' Reloading reads the unit back from Settings.xml and tells the console.
             Assert.Equal(200, Req("POST", "/reloadplayer?guid=" & guid, session).Status)
@@ -205,6 +214,15 @@ Public Class WebTests
             Assert.True(frame.Length > 0 AndAlso frame.Length Mod 57 = 0, "meter frame of " & frame.Length)
             Assert.Equal("<&", Encoding.ASCII.GetString(frame, 0, 2))
             Assert.Equal("&>", Encoding.ASCII.GetString(frame, 55, 2))
+            ' A frame that cannot be built (a level out of byte range) is skipped; frames go on after it.
+            reloaded.inLeftDB = -200
+            Thread.Sleep(500)
+            reloaded.inLeftDB = reloaded.MinDb
+            SyncLock messages
+                meters.Clear()
+            End SyncLock
+            Thread.Sleep(1000)
+            Assert.NotEmpty(meters.ToArray())
 
             Dim delete = Function() CBool(Newtonsoft.Json.Linq.JObject.Parse(Req("POST", "/deleteplayer?guid=" & reloaded.TZDUnitGuid.ToString, session).Body)("result"))
             Assert.True(delete())
