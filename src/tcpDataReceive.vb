@@ -67,9 +67,9 @@ Public Class tcpDataReceive
                 listener.Stop()
                 listener = Nothing
                 listener = New TcpListener(IPAddress.Any, port)
-                ' ListenStart blocks, so this setter does not return until the new listener fails
-                ' or is stopped.
-                ListenStart()
+                ' ListenStart runs on its own thread, so the setter returns at once.
+                Dim t As New System.Threading.Thread(AddressOf ListenStart) With {.IsBackground = True}
+                t.Start()
 
             End If
         End Set
