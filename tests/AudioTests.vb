@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports System.Xml
 
 ''' <summary>
-''' Delay unit audio (issue 3). Each test builds the service's ASIO path as LoadSettings does:
+''' Delay unit audio. Each test builds the service's ASIO path as LoadSettings does:
 ''' ccAsioOut over the ASIO stand-in (4 channels, 512-frame buffers, which do not divide the store's 10 s blocks, clock sped up, input "ramp":
 ''' frame n carries n/2^23, so an output sample decodes to the input frame it came from), units loaded by
 ''' TimeZoneDelay.LoadPlayerSettings from a Settings.xml DelayUnit (input "Input 3", output "Output 3"),

@@ -7,7 +7,7 @@ Imports System.Threading.Tasks
 Imports System.Xml
 
 ''' <summary>
-''' Delayed data (issue 4). Delay unit 1 (delay 2 s) is loaded from Settings.xml by
+''' Delayed data. Delay unit 1 (delay 2 s) is loaded from Settings.xml by
 ''' TimeZoneDelay.LoadPlayerSettings with three data ports and one unit TCP data port:
 ''' udp receiver UA -> UDP sender UT, TCP sender TT (init HELLO\r\n), disabled UDP sender UD;
 ''' tcp receiver TB -> UDP sender UB; tcpclient receiver (to the test's listener CL, init HI\r\n) ->

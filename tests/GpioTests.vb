@@ -5,7 +5,7 @@ Imports System.Reflection
 Imports System.Xml
 
 ''' <summary>
-''' GPIO through the delay (issue 7): a TcpListener on 127.0.0.1:93 plays the Axia node and one on
+''' GPIO through the delay: a TcpListener on 127.0.0.1:93 plays the Axia node and one on
 ''' 127.0.0.1:55776 the Wheatstone blade. Delay unit 1 (delay 2 s) is loaded from Settings.xml:
 ''' Axia GPO 5 = pulse1, latch1 (snake mode "Abc") -> GPI 6; blade SLIO 12 = latch2 -> SLIO 13.
 ''' </summary>

@@ -6,7 +6,7 @@ Imports System.Reflection
 Imports System.Xml
 
 ''' <summary>
-''' The TCP control protocol (issue 5): the service's own BeginTcpServer over a unit that
+''' The TCP control protocol: the service's own BeginTcpServer over a unit that
 ''' LoadPlayerSettings builds from a Settings.xml DelayUnit, driven by a TcpClient.
 ''' </summary>
 Public Class TcpControlTests

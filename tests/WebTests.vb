@@ -7,7 +7,7 @@ Imports System.Text
 Imports System.Xml
 
 ''' <summary>
-''' The web console (issue 6) as StartHttp builds it, over a real LiteDB file next to the service
+''' The web console as StartHttp builds it, over a real LiteDB file next to the service
 ''' assembly, one ASIO stand-in unit added through AddNewPlayer, and a free port.
 ''' </summary>
 Public Class WebFixture
