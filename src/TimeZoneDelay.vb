@@ -1036,17 +1036,17 @@ Public Class TimeZoneDelay
         Next
 
         For i = 0 To mailGroups.Count - 1
-            Dim newmPlaygroup As XmlNode = doc.CreateNode(XmlNodeType.Element, "mailGroup", "")
-            newmPlaygroup.AppendChild(CreateSetting("name", mailGroups(i).groupname, doc))
-            newmPlaygroup.AppendChild(CreateSetting("guid", mailGroups(i)._guid, doc))
+            Dim newMailGroup As XmlNode = doc.CreateNode(XmlNodeType.Element, "mailGroup", "")
+            newMailGroup.AppendChild(CreateSetting("name", mailGroups(i).groupname, doc))
+            newMailGroup.AppendChild(CreateSetting("guid", mailGroups(i)._guid, doc))
             ' The element name "addresss" is also used by GetMailGroups when reading; both names
             ' have to change together.
             Dim emailRoot As XmlNode = doc.CreateNode(XmlNodeType.Element, "addresss", "")
             For y = 0 To mailGroups(i).address.Count - 1
                 emailRoot.AppendChild(CreateSetting("address", mailGroups(i).address.Item(y), doc))
             Next
-            newmPlaygroup.AppendChild(emailRoot)
-            mailGroupRoot.AppendChild(newmPlaygroup)
+            newMailGroup.AppendChild(emailRoot)
+            mailGroupRoot.AppendChild(newMailGroup)
         Next
 
 
@@ -1064,8 +1064,8 @@ Public Class TimeZoneDelay
             Dim newFillScheduler As XmlNode = doc.CreateNode(XmlNodeType.Element, "FillScheduler", "")
             Dim newPlayerNodeTcpDataServerPort As XmlNode = doc.CreateNode(XmlNodeType.Element, "TcpDataControlPort", "")
             Dim newPlayerNodeUdpDataControlPort As XmlNode = doc.CreateNode(XmlNodeType.Element, "UdpDataControlPort", "")
-            Dim newPlayerControlPort As XmlNode = doc.CreateNode(XmlNodeType.Element, "axiaControlPorts", "")
-            Dim newPlayerStatusPort As XmlNode = doc.CreateNode(XmlNodeType.Element, "axiaStatusPorts", "")
+            Dim newAxiaControlPorts As XmlNode = doc.CreateNode(XmlNodeType.Element, "axiaControlPorts", "")
+            Dim newAxiaStatusPorts As XmlNode = doc.CreateNode(XmlNodeType.Element, "axiaStatusPorts", "")
             newPlayerRoot.AppendChild(CreateSetting("FriendlyName", TZDUnits(i).TZDUnitName, doc))
             newPlayerRoot.AppendChild(CreateSetting("WaveinDeviceID", TZDUnits(i).WaveInDeviceID, doc))
             newPlayerRoot.AppendChild(CreateSetting("WaveoutDeviceID", TZDUnits(i).WaveOutDeviceID, doc))
@@ -1121,7 +1121,7 @@ Public Class TimeZoneDelay
                 newControlPort.AppendChild(CreateSetting("pin3", [Enum].GetName(GetType(AxiaControl.ControlType), TZDUnits(i).ControlPorts(y)._pin3), doc))
                 newControlPort.AppendChild(CreateSetting("pin4", [Enum].GetName(GetType(AxiaControl.ControlType), TZDUnits(i).ControlPorts(y)._pin4), doc))
                 newControlPort.AppendChild(CreateSetting("pin5", [Enum].GetName(GetType(AxiaControl.ControlType), TZDUnits(i).ControlPorts(y)._pin5), doc))
-                newPlayerControlPort.AppendChild(newControlPort)
+                newAxiaControlPorts.AppendChild(newControlPort)
             Next
 
             For y = 0 To TZDUnits(i).StatusPorts.Count - 1
@@ -1132,25 +1132,25 @@ Public Class TimeZoneDelay
                 newStatusPort.AppendChild(CreateSetting("pin3", [Enum].GetName(GetType(AxiaStatus.Status), TZDUnits(i).StatusPorts(y)._pin3), doc))
                 newStatusPort.AppendChild(CreateSetting("pin4", [Enum].GetName(GetType(AxiaStatus.Status), TZDUnits(i).StatusPorts(y)._pin4), doc))
                 newStatusPort.AppendChild(CreateSetting("pin5", [Enum].GetName(GetType(AxiaStatus.Status), TZDUnits(i).StatusPorts(y)._pin5), doc))
-                newPlayerStatusPort.AppendChild(newStatusPort)
+                newAxiaStatusPorts.AppendChild(newStatusPort)
             Next
 
 
-            Dim newPlayerStatusPorts As XmlNode = doc.CreateNode(XmlNodeType.Element, "wheatstoneStatusPorts", "")
+            Dim newWheatstoneStatusPorts As XmlNode = doc.CreateNode(XmlNodeType.Element, "wheatstoneStatusPorts", "")
             For y = 0 To TZDUnits(i).WSStatusPorts.Count - 1
                 Dim newStatusPort As XmlNode = doc.CreateNode(XmlNodeType.Element, "statusPort", "")
                 newStatusPort.AppendChild(CreateSetting("port", TZDUnits(i).WSStatusPorts(y)._port, doc))
                 newStatusPort.AppendChild(CreateSetting("server", TZDUnits(i).WSStatusPorts(y).Server, doc))
                 newStatusPort.AppendChild(CreateSetting("status", [Enum].GetName(GetType(AxiaStatus.Status), TZDUnits(i).WSStatusPorts(y).type), doc))
-                newPlayerStatusPorts.AppendChild(newStatusPort)
+                newWheatstoneStatusPorts.AppendChild(newStatusPort)
             Next
-            Dim newPlayerControlPorts As XmlNode = doc.CreateNode(XmlNodeType.Element, "wheatstoneControlPorts", "")
+            Dim newWheatstoneControlPorts As XmlNode = doc.CreateNode(XmlNodeType.Element, "wheatstoneControlPorts", "")
             For y = 0 To TZDUnits(i).WSControlPorts.Count - 1
                 Dim newControlPort As XmlNode = doc.CreateNode(XmlNodeType.Element, "controlPort", "")
                 newControlPort.AppendChild(CreateSetting("port", TZDUnits(i).WSControlPorts(y)._port, doc))
                 newControlPort.AppendChild(CreateSetting("server", TZDUnits(i).WSControlPorts(y).Server, doc))
                 newControlPort.AppendChild(CreateSetting("control", [Enum].GetName(GetType(AxiaControl.ControlType), TZDUnits(i).WSControlPorts(y).type), doc))
-                newPlayerControlPorts.AppendChild(newControlPort)
+                newWheatstoneControlPorts.AppendChild(newControlPort)
             Next
 
             Dim newPlayerDataPorts As XmlNode = doc.CreateNode(XmlNodeType.Element, "dataPorts", "")
@@ -1194,10 +1194,10 @@ Public Class TimeZoneDelay
             ' LoadPlayerSettings finds these sections by name, so their order under DelayUnit does
             ' not matter. Only the order of children inside each port element does.
             newPlayerRoot.AppendChild(newPlayerDataPorts)
-            newPlayerRoot.AppendChild(newPlayerStatusPorts)
-            newPlayerRoot.AppendChild(newPlayerControlPorts)
-            newPlayerRoot.AppendChild(newPlayerStatusPort)
-            newPlayerRoot.AppendChild(newPlayerControlPort)
+            newPlayerRoot.AppendChild(newWheatstoneStatusPorts)
+            newPlayerRoot.AppendChild(newWheatstoneControlPorts)
+            newPlayerRoot.AppendChild(newAxiaStatusPorts)
+            newPlayerRoot.AppendChild(newAxiaControlPorts)
             newPlayerRoot.AppendChild(newPlayerNodeTcpDataServerPort)
             newPlayerRoot.AppendChild(newPlayerNodeUdpDataControlPort)
             newPlayerRoot.AppendChild(newFillScheduler)
