@@ -686,22 +686,22 @@ Public Class TimeZoneDelay
             Dim port As String = Left(msg, msg.IndexOf(" "))
             Dim state As String = Right(msg, 5)
             UpdateGlobalGPO(msg)
-            Dim getControlDevice As New List(Of TZDUnit)
+            Dim controlledUnits As New List(Of TZDUnit)
             For i = 0 To TZDUnits.Count - 1
                 If TZDUnits(i).ControlPorts.Find(Function(x) x._port = CInt(port)) IsNot Nothing Then
-                    getControlDevice.Add(TZDUnits(i))
+                    controlledUnits.Add(TZDUnits(i))
                 End If
             Next
-            For i = 0 To getControlDevice.Count - 1
+            For i = 0 To controlledUnits.Count - 1
                 For pin = 1 To 5
                     ' GetChar is 1-based, so pins 1 to 5 map to the five state characters. 76 and
                     ' 72 are the character codes of uppercase L and H. Only those two characters
                     ' trigger a delay control; other characters, lowercase included, are ignored.
                     pinstate = Asc(GetChar(state, pin))
                     If pinstate = 76 Or pinstate = 72 Then
-                        Dim ControlPorts = getControlDevice(i).ControlPorts.FindAll(Function(y) y._port = CInt(port))
+                        Dim ControlPorts = controlledUnits(i).ControlPorts.FindAll(Function(y) y._port = CInt(port))
                         If Not ControlPorts Is Nothing Then
-                            Helpers.ProcessDelayControl(getControlDevice(i), ControlPorts, pinstate, pin, False)
+                            Helpers.ProcessDelayControl(controlledUnits(i), ControlPorts, pinstate, pin, False)
                         End If
                     End If
                 Next
@@ -2233,18 +2233,18 @@ Public Class TimeZoneDelay
             ' are removed. IndexOf("|") is 3, so Mid(msg, 2, 2) gives "12". IndexOf("LVL:") is 4,
             ' and 4 + 5 = 9 is the 1-based position of "1", so CBool("1") is True.
             Dim gpiostate = CBool(Mid(msg, msg.IndexOf("LVL:") + 5, 1))
-            Dim getControlDevice = New List(Of TZDUnit)
+            Dim controlledUnits = New List(Of TZDUnit)
             For i = 0 To TZDUnits.Count - 1
                 Dim WSControlPort = TZDUnits(i).WSControlPorts.Find(Function(x) x.Server = server)
                 If WSControlPort IsNot Nothing Then
-                    getControlDevice.Add(TZDUnits(i))
+                    controlledUnits.Add(TZDUnits(i))
                 End If
             Next
-            For i = 0 To getControlDevice.Count - 1
+            For i = 0 To controlledUnits.Count - 1
 
-                Dim ControlPorts = getControlDevice(i).WSControlPorts.FindAll(Function(x) x._port = CInt(port) And x.Server = server)
+                Dim ControlPorts = controlledUnits(i).WSControlPorts.FindAll(Function(x) x._port = CInt(port) And x.Server = server)
                 If Not ControlPorts Is Nothing Then
-                    Helpers.ProcessWSDelayControl(getControlDevice(i), ControlPorts, gpiostate, CInt(port))
+                    Helpers.ProcessWSDelayControl(controlledUnits(i), ControlPorts, gpiostate, CInt(port))
                 End If
             Next
 
