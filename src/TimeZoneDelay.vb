@@ -1457,17 +1457,17 @@ Public Class TimeZoneDelay
     ''' with 14 days, a file created 14.5 days ago gives TotalDays 14.5 &gt; 14 and is deleted. A
     ''' failed delete is logged and the loop continues.
     ''' </summary>
-    Sub CheckLogPurgeDirectory(direct As String, keepForDays As Integer, str As String)
+    Sub CheckLogPurgeDirectory(folder As String, keepForDays As Integer, logPrefix As String)
         Try
-            Dim d As New System.IO.DirectoryInfo(direct)
-            For Each logFile In d.GetFiles
+            Dim logDir As New System.IO.DirectoryInfo(folder)
+            For Each logFile In logDir.GetFiles
                 Dim age = Now - logFile.CreationTime
                 If age.TotalDays > keepForDays Then
-                    logger.Info(str & " - Deleting " & logFile.Name)
+                    logger.Info(logPrefix & " - Deleting " & logFile.Name)
                     Try
                         logFile.Delete()
                     Catch ex As Exception
-                        logger.Info(str & " - Deleting " & logFile.Name & " error " & ex.ToString)
+                        logger.Info(logPrefix & " - Deleting " & logFile.Name & " error " & ex.ToString)
                     End Try
                 End If
             Next
@@ -1489,8 +1489,8 @@ Public Class TimeZoneDelay
 
             CheckLogPurgeDirectory(logPath, keepsLogsForDays, "Log Purge")
 
-            For Each direct As String In subdirs
-                CheckLogPurgeDirectory(direct, keepsLogsForDays, "Log Purge")
+            For Each subdir As String In subdirs
+                CheckLogPurgeDirectory(subdir, keepsLogsForDays, "Log Purge")
             Next
 
         Catch ex As Exception
