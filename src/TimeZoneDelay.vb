@@ -229,20 +229,20 @@ Public Class TimeZoneDelay
         Logger4net.SetLevel("TimeDelayLogger", "ALL")
         ' BaseDirectory already ends with a backslash, so the path contains a doubled separator,
         ' which Windows accepts.
-        Dim app1 As log4net.Appender.IAppender = Logger4net.CreateFileAppender("DelayLogger", System.AppDomain.CurrentDomain.BaseDirectory & "\logs\TimeZoneDelayService.log")
-        Logger4net.AddAppender2(logger, app1)
+        Dim delayFileAppender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("DelayLogger", System.AppDomain.CurrentDomain.BaseDirectory & "\logs\TimeZoneDelayService.log")
+        Logger4net.AddAppender2(logger, delayFileAppender)
 
         axialogger = LogManager.GetLogger("AxiaLogger")
         BasicConfigurator.Configure()
         Logger4net.SetLevel("AxiaLogger", "INFO")
-        Dim app2 As log4net.Appender.IAppender = Logger4net.CreateFileAppender("AxiaLogger", System.AppDomain.CurrentDomain.BaseDirectory & "\logs\externalcontrol\axia.log")
-        Logger4net.AddAppender2(axialogger, app2)
+        Dim axiaFileAppender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("AxiaLogger", System.AppDomain.CurrentDomain.BaseDirectory & "\logs\externalcontrol\axia.log")
+        Logger4net.AddAppender2(axialogger, axiaFileAppender)
 
         wslogger = LogManager.GetLogger("WheatstoneLogger")
         BasicConfigurator.Configure()
         Logger4net.SetLevel("WheatstoneLogger", "INFO")
-        Dim app3 As log4net.Appender.IAppender = Logger4net.CreateFileAppender("WheatstoneLogger", System.AppDomain.CurrentDomain.BaseDirectory & "\logs\externalcontrol\wheatstone.log")
-        Logger4net.AddAppender2(wslogger, app3)
+        Dim wheatstoneFileAppender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("WheatstoneLogger", System.AppDomain.CurrentDomain.BaseDirectory & "\logs\externalcontrol\wheatstone.log")
+        Logger4net.AddAppender2(wslogger, wheatstoneFileAppender)
 
         logger.Info("Starting Timzone Delay Service")
         logger.Info(System.Reflection.Assembly.GetExecutingAssembly.GetName.Version)
@@ -292,10 +292,10 @@ Public Class TimeZoneDelay
         ' EmailServerSettings copies the mail fields at this moment, so GetMailGroups must run
         ' first. Later changes made through the web console go to mailsettings.Server, and
         ' SaveSettings writes from there rather than from the mailServer fields.
-        Dim server As New EmailServerSettings With {.mailfrom = Me.mailFrom, .auth = Me.mailAuth, .pass = Me.mailPass, .port = Me.mailPort, .server = Me.mailServer, .user = Me.mailUser}
+        Dim serverSettings As New EmailServerSettings With {.mailfrom = Me.mailFrom, .auth = Me.mailAuth, .pass = Me.mailPass, .port = Me.mailPort, .server = Me.mailServer, .user = Me.mailUser}
         mailsettings = New EmailSettings With {
             .emailGroups = mailGroups,
-            .Server = server
+            .Server = serverSettings
         }
 
         AddHandler TZDUnits.OnAdd, AddressOf TZDUnits_OnAdd
@@ -1330,8 +1330,8 @@ Public Class TimeZoneDelay
                 Dim certPath As String = Me.sslCertPath
                 Dim activecert As sslcertificates = certs.FindOne(Function(x) x._guid.Equals(certPath))
                 If activecert IsNot Nothing Then
-                    Dim pat As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cert", activecert.Filename)
-                    cert = New Security.Cryptography.X509Certificates.X509Certificate2(pat, PasswordHash.Decode(activecert.Password))
+                    Dim certFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cert", activecert.Filename)
+                    cert = New Security.Cryptography.X509Certificates.X509Certificate2(certFile, PasswordHash.Decode(activecert.Password))
                     activecert.isActive = True
                     certs.Update(activecert)
                 End If
@@ -1634,9 +1634,9 @@ Public Class TimeZoneDelay
                 _serverTimeZone = doc.SelectSingleNode("/configuration/globalSettings/serverTimeZone").InnerText
             End If
 
-            Dim delayDriver As String = ""
+            Dim asioDriverName As String = ""
             If doc.SelectSingleNode("/configuration/globalSettings/asioDriver") IsNot Nothing Then
-                delayDriver = doc.SelectSingleNode("/configuration/globalSettings/asioDriver").InnerText
+                asioDriverName = doc.SelectSingleNode("/configuration/globalSettings/asioDriver").InnerText
             End If
 
             Dim delayNodes As XmlNodeList = doc.SelectNodes("/configuration/TimeZoneDelay/DelayUnit")
@@ -1656,7 +1656,7 @@ Public Class TimeZoneDelay
 
                     ' ccAsioOut receives the live TZDUnits list and the shared AsioClear queue.
                     ' Units are added to that list after this point.
-                    _asioout = New ccAsioOut(delayunits, AsioClear, logger, _defaultLocations, delayDriver)
+                    _asioout = New ccAsioOut(delayunits, AsioClear, logger, _defaultLocations, asioDriverName)
                 Else
                     logger.Info("Loading TZD in Wave mode")
                     waveMode = TZDUnit.WaveOutputMode.WAVEOUT
@@ -1982,18 +1982,18 @@ Public Class TimeZoneDelay
             Dim sendPorts As XmlNodeList = portNodes(x).SelectNodes("txPorts/txPort")
             For y = 0 To sendPorts.Count - 1
 
-                Dim laddress As String = sendPorts(y).SelectSingleNode("address").InnerText
-                Dim lport As String = sendPorts(y).SelectSingleNode("port").InnerText
+                Dim senderAddress As String = sendPorts(y).SelectSingleNode("address").InnerText
+                Dim senderPort As String = sendPorts(y).SelectSingleNode("port").InnerText
                 ' datatype 0 builds a TCP sender with the port as text, and 1 builds a UDP sender
                 ' with the port as Integer. Other values are skipped.
                 If CInt(sendPorts(y).SelectSingleNode("datatype").InnerText) = 0 Then
-                    Dim s As New tcpDataClientSend(laddress, lport, sendPorts(y).SelectSingleNode("init").InnerText, sendPorts(y).SelectSingleNode("name").InnerText, CInt(sendPorts(y).SelectSingleNode("ctlid").InnerText), newdataport.log, CBool(sendPorts(y).SelectSingleNode("enabled").InnerText), sendPorts(y).SelectSingleNode("id").InnerText)
+                    Dim s As New tcpDataClientSend(senderAddress, senderPort, sendPorts(y).SelectSingleNode("init").InnerText, sendPorts(y).SelectSingleNode("name").InnerText, CInt(sendPorts(y).SelectSingleNode("ctlid").InnerText), newdataport.log, CBool(sendPorts(y).SelectSingleNode("enabled").InnerText), sendPorts(y).SelectSingleNode("id").InnerText)
                     If Not sendPorts(y).SelectSingleNode("enabledlog") Is Nothing Then
                         s.loggingEnabled = CBool(sendPorts(y).SelectSingleNode("enabledlog").InnerText)
                     End If
                     newdataport.addSend(s)
                 ElseIf CInt(sendPorts(y).SelectSingleNode("datatype").InnerText) = 1 Then
-                    Dim s As New udpDataClientSend(laddress, CInt(lport), sendPorts(y).SelectSingleNode("init").InnerText, sendPorts(y).SelectSingleNode("name").InnerText, CInt(sendPorts(y).SelectSingleNode("ctlid").InnerText), newdataport.log, CBool(sendPorts(y).SelectSingleNode("enabled").InnerText), sendPorts(y).SelectSingleNode("id").InnerText)
+                    Dim s As New udpDataClientSend(senderAddress, CInt(senderPort), sendPorts(y).SelectSingleNode("init").InnerText, sendPorts(y).SelectSingleNode("name").InnerText, CInt(sendPorts(y).SelectSingleNode("ctlid").InnerText), newdataport.log, CBool(sendPorts(y).SelectSingleNode("enabled").InnerText), sendPorts(y).SelectSingleNode("id").InnerText)
                     If Not sendPorts(y).SelectSingleNode("enabledlog") Is Nothing Then
                         s.loggingEnabled = CBool(sendPorts(y).SelectSingleNode("enabledlog").InnerText)
                     End If
@@ -2137,12 +2137,12 @@ Public Class TimeZoneDelay
             Next
             For i = 0 To TZDUnits.Count - 1
                 Dim controls = TZDUnits(i).WSControlPorts.FindAll(Function(x) x.Server = server)
-                Dim statuss = TZDUnits(i).WSStatusPorts.FindAll(Function(x) x.Server = server)
+                Dim statuses = TZDUnits(i).WSStatusPorts.FindAll(Function(x) x.Server = server)
                 For x = 0 To controls.Count - 1
                     sender.SendData("<SLIOSUB:" & controls(x)._port & "|LVL:1>" & vbCrLf)
                 Next
-                For x = 0 To statuss.Count - 1
-                    sender.SendData("<SLIOSUB:" & statuss(x)._port & "|LVL:1>" & vbCrLf)
+                For x = 0 To statuses.Count - 1
+                    sender.SendData("<SLIOSUB:" & statuses(x)._port & "|LVL:1>" & vbCrLf)
                 Next
             Next
         Else
