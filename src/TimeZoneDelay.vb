@@ -525,10 +525,10 @@ Public Class TimeZoneDelay
 
     Public Function ReloadPlayer(guid As String)
         Dim result As Object = Nothing
-        Dim t = TZDUnits.Find(Function(x) x.TZDUnitGuid.ToString = guid)
-        If t IsNot Nothing Then
-            logger.Info("Reloading Player " & t.TZDUnitName)
-            Dim playerid As Integer = t.playerid
+        Dim unit = TZDUnits.Find(Function(x) x.TZDUnitGuid.ToString = guid)
+        If unit IsNot Nothing Then
+            logger.Info("Reloading Player " & unit.TZDUnitName)
+            Dim playerid As Integer = unit.playerid
             Dim doc As New XmlDocument
             doc.Load(My.Application.Info.DirectoryPath & "\Settings.xml")
             Dim playerNodes As XmlNodeList = doc.SelectNodes("//DelayUnit[Settings/PlayerID='" & playerid & "']")
@@ -538,8 +538,8 @@ Public Class TimeZoneDelay
                 Dim jarray As New JArray
                 jarray.Add(New JObject(New JProperty("msg", "{""guid"":""" & guid & """, ""status"":""reload""}")))
                 http.BroadcastMessage(jarray.ToString())
-                t.StopTZDUnit()
-                TZDUnits.Remove(t)
+                unit.StopTZDUnit()
+                TZDUnits.Remove(unit)
                 ' playerNodes holds only the single matching DelayUnit, so index 0 is that unit.
                 ' Reloading gives the unit a fresh guid (see LoadPlayerSettings).
                 LoadPlayerSettings(playerNodes, doc, 0)
@@ -885,11 +885,11 @@ Public Class TimeZoneDelay
     ''' </summary>
     Public Sub DeletePlayer(guid As String)
 
-        Dim t = TZDUnits.Find(Function(x) x.TZDUnitGuid.ToString = guid)
+        Dim unit = TZDUnits.Find(Function(x) x.TZDUnitGuid.ToString = guid)
 
-        If Not t Is Nothing Then
-            t.StopTZDUnit()
-            TZDUnits.Remove(t)
+        If Not unit Is Nothing Then
+            unit.StopTZDUnit()
+            TZDUnits.Remove(unit)
             SaveSettings()
         End If
 
