@@ -229,20 +229,20 @@ Public Class TimeZoneDelay
         Logger4net.SetLevel("TimeDelayLogger", "ALL")
         ' BaseDirectory already ends with a backslash, so the path contains a doubled separator,
         ' which Windows accepts.
-        Dim app1 As log4net.Appender.IAppender = Logger4net.CreateFileAppender("DelayLogger", System.AppDomain.CurrentDomain.BaseDirectory & "\logs\TimeZoneDelayService.log")
-        Logger4net.AddAppender2(logger, app1)
+        Dim delayFileAppender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("DelayLogger", System.AppDomain.CurrentDomain.BaseDirectory & "\logs\TimeZoneDelayService.log")
+        Logger4net.AddAppender2(logger, delayFileAppender)
 
         axialogger = LogManager.GetLogger("AxiaLogger")
         BasicConfigurator.Configure()
         Logger4net.SetLevel("AxiaLogger", "INFO")
-        Dim app2 As log4net.Appender.IAppender = Logger4net.CreateFileAppender("AxiaLogger", System.AppDomain.CurrentDomain.BaseDirectory & "\logs\externalcontrol\axia.log")
-        Logger4net.AddAppender2(axialogger, app2)
+        Dim axiaFileAppender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("AxiaLogger", System.AppDomain.CurrentDomain.BaseDirectory & "\logs\externalcontrol\axia.log")
+        Logger4net.AddAppender2(axialogger, axiaFileAppender)
 
         wslogger = LogManager.GetLogger("WheatstoneLogger")
         BasicConfigurator.Configure()
         Logger4net.SetLevel("WheatstoneLogger", "INFO")
-        Dim app3 As log4net.Appender.IAppender = Logger4net.CreateFileAppender("WheatstoneLogger", System.AppDomain.CurrentDomain.BaseDirectory & "\logs\externalcontrol\wheatstone.log")
-        Logger4net.AddAppender2(wslogger, app3)
+        Dim wheatstoneFileAppender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("WheatstoneLogger", System.AppDomain.CurrentDomain.BaseDirectory & "\logs\externalcontrol\wheatstone.log")
+        Logger4net.AddAppender2(wslogger, wheatstoneFileAppender)
 
         logger.Info("Starting Timzone Delay Service")
         logger.Info(System.Reflection.Assembly.GetExecutingAssembly.GetName.Version)
@@ -292,10 +292,10 @@ Public Class TimeZoneDelay
         ' EmailServerSettings copies the mail fields at this moment, so GetMailGroups must run
         ' first. Later changes made through the web console go to mailsettings.Server, and
         ' SaveSettings writes from there rather than from the mailServer fields.
-        Dim server As New EmailServerSettings With {.mailfrom = Me.mailFrom, .auth = Me.mailAuth, .pass = Me.mailPass, .port = Me.mailPort, .server = Me.mailServer, .user = Me.mailUser}
+        Dim serverSettings As New EmailServerSettings With {.mailfrom = Me.mailFrom, .auth = Me.mailAuth, .pass = Me.mailPass, .port = Me.mailPort, .server = Me.mailServer, .user = Me.mailUser}
         mailsettings = New EmailSettings With {
             .emailGroups = mailGroups,
-            .Server = server
+            .Server = serverSettings
         }
 
         AddHandler TZDUnits.OnAdd, AddressOf TZDUnits_OnAdd
@@ -525,10 +525,10 @@ Public Class TimeZoneDelay
 
     Public Function ReloadPlayer(guid As String)
         Dim result As Object = Nothing
-        Dim t = TZDUnits.Find(Function(x) x.TZDUnitGuid.ToString = guid)
-        If t IsNot Nothing Then
-            logger.Info("Reloading Player " & t.TZDUnitName)
-            Dim playerid As Integer = t.playerid
+        Dim unit = TZDUnits.Find(Function(x) x.TZDUnitGuid.ToString = guid)
+        If unit IsNot Nothing Then
+            logger.Info("Reloading Player " & unit.TZDUnitName)
+            Dim playerid As Integer = unit.playerid
             Dim doc As New XmlDocument
             doc.Load(My.Application.Info.DirectoryPath & "\Settings.xml")
             Dim playerNodes As XmlNodeList = doc.SelectNodes("//DelayUnit[Settings/PlayerID='" & playerid & "']")
@@ -538,8 +538,8 @@ Public Class TimeZoneDelay
                 Dim jarray As New JArray
                 jarray.Add(New JObject(New JProperty("msg", "{""guid"":""" & guid & """, ""status"":""reload""}")))
                 http.BroadcastMessage(jarray.ToString())
-                t.StopTZDUnit()
-                TZDUnits.Remove(t)
+                unit.StopTZDUnit()
+                TZDUnits.Remove(unit)
                 ' playerNodes holds only the single matching DelayUnit, so index 0 is that unit.
                 ' Reloading gives the unit a fresh guid (see LoadPlayerSettings).
                 LoadPlayerSettings(playerNodes, doc, 0)
@@ -686,22 +686,22 @@ Public Class TimeZoneDelay
             Dim port As String = Left(msg, msg.IndexOf(" "))
             Dim state As String = Right(msg, 5)
             UpdateGlobalGPO(msg)
-            Dim getControlDevice As New List(Of TZDUnit)
+            Dim controlledUnits As New List(Of TZDUnit)
             For i = 0 To TZDUnits.Count - 1
                 If TZDUnits(i).ControlPorts.Find(Function(x) x._port = CInt(port)) IsNot Nothing Then
-                    getControlDevice.Add(TZDUnits(i))
+                    controlledUnits.Add(TZDUnits(i))
                 End If
             Next
-            For i = 0 To getControlDevice.Count - 1
+            For i = 0 To controlledUnits.Count - 1
                 For pin = 1 To 5
                     ' GetChar is 1-based, so pins 1 to 5 map to the five state characters. 76 and
                     ' 72 are the character codes of uppercase L and H. Only those two characters
                     ' trigger a delay control; other characters, lowercase included, are ignored.
                     pinstate = Asc(GetChar(state, pin))
                     If pinstate = 76 Or pinstate = 72 Then
-                        Dim ControlPorts = getControlDevice(i).ControlPorts.FindAll(Function(y) y._port = CInt(port))
+                        Dim ControlPorts = controlledUnits(i).ControlPorts.FindAll(Function(y) y._port = CInt(port))
                         If Not ControlPorts Is Nothing Then
-                            Helpers.ProcessDelayControl(getControlDevice(i), ControlPorts, pinstate, pin, False)
+                            Helpers.ProcessDelayControl(controlledUnits(i), ControlPorts, pinstate, pin, False)
                         End If
                     End If
                 Next
@@ -885,11 +885,11 @@ Public Class TimeZoneDelay
     ''' </summary>
     Public Sub DeletePlayer(guid As String)
 
-        Dim t = TZDUnits.Find(Function(x) x.TZDUnitGuid.ToString = guid)
+        Dim unit = TZDUnits.Find(Function(x) x.TZDUnitGuid.ToString = guid)
 
-        If Not t Is Nothing Then
-            t.StopTZDUnit()
-            TZDUnits.Remove(t)
+        If Not unit Is Nothing Then
+            unit.StopTZDUnit()
+            TZDUnits.Remove(unit)
             SaveSettings()
         End If
 
@@ -1036,17 +1036,17 @@ Public Class TimeZoneDelay
         Next
 
         For i = 0 To mailGroups.Count - 1
-            Dim newmPlaygroup As XmlNode = doc.CreateNode(XmlNodeType.Element, "mailGroup", "")
-            newmPlaygroup.AppendChild(CreateSetting("name", mailGroups(i).groupname, doc))
-            newmPlaygroup.AppendChild(CreateSetting("guid", mailGroups(i)._guid, doc))
+            Dim newMailGroup As XmlNode = doc.CreateNode(XmlNodeType.Element, "mailGroup", "")
+            newMailGroup.AppendChild(CreateSetting("name", mailGroups(i).groupname, doc))
+            newMailGroup.AppendChild(CreateSetting("guid", mailGroups(i)._guid, doc))
             ' The element name "addresss" is also used by GetMailGroups when reading; both names
             ' have to change together.
             Dim emailRoot As XmlNode = doc.CreateNode(XmlNodeType.Element, "addresss", "")
             For y = 0 To mailGroups(i).address.Count - 1
                 emailRoot.AppendChild(CreateSetting("address", mailGroups(i).address.Item(y), doc))
             Next
-            newmPlaygroup.AppendChild(emailRoot)
-            mailGroupRoot.AppendChild(newmPlaygroup)
+            newMailGroup.AppendChild(emailRoot)
+            mailGroupRoot.AppendChild(newMailGroup)
         Next
 
 
@@ -1064,8 +1064,8 @@ Public Class TimeZoneDelay
             Dim newFillScheduler As XmlNode = doc.CreateNode(XmlNodeType.Element, "FillScheduler", "")
             Dim newPlayerNodeTcpDataServerPort As XmlNode = doc.CreateNode(XmlNodeType.Element, "TcpDataControlPort", "")
             Dim newPlayerNodeUdpDataControlPort As XmlNode = doc.CreateNode(XmlNodeType.Element, "UdpDataControlPort", "")
-            Dim newPlayerControlPort As XmlNode = doc.CreateNode(XmlNodeType.Element, "axiaControlPorts", "")
-            Dim newPlayerStatusPort As XmlNode = doc.CreateNode(XmlNodeType.Element, "axiaStatusPorts", "")
+            Dim newAxiaControlPorts As XmlNode = doc.CreateNode(XmlNodeType.Element, "axiaControlPorts", "")
+            Dim newAxiaStatusPorts As XmlNode = doc.CreateNode(XmlNodeType.Element, "axiaStatusPorts", "")
             newPlayerRoot.AppendChild(CreateSetting("FriendlyName", TZDUnits(i).TZDUnitName, doc))
             newPlayerRoot.AppendChild(CreateSetting("WaveinDeviceID", TZDUnits(i).WaveInDeviceID, doc))
             newPlayerRoot.AppendChild(CreateSetting("WaveoutDeviceID", TZDUnits(i).WaveOutDeviceID, doc))
@@ -1121,7 +1121,7 @@ Public Class TimeZoneDelay
                 newControlPort.AppendChild(CreateSetting("pin3", [Enum].GetName(GetType(AxiaControl.ControlType), TZDUnits(i).ControlPorts(y)._pin3), doc))
                 newControlPort.AppendChild(CreateSetting("pin4", [Enum].GetName(GetType(AxiaControl.ControlType), TZDUnits(i).ControlPorts(y)._pin4), doc))
                 newControlPort.AppendChild(CreateSetting("pin5", [Enum].GetName(GetType(AxiaControl.ControlType), TZDUnits(i).ControlPorts(y)._pin5), doc))
-                newPlayerControlPort.AppendChild(newControlPort)
+                newAxiaControlPorts.AppendChild(newControlPort)
             Next
 
             For y = 0 To TZDUnits(i).StatusPorts.Count - 1
@@ -1132,25 +1132,25 @@ Public Class TimeZoneDelay
                 newStatusPort.AppendChild(CreateSetting("pin3", [Enum].GetName(GetType(AxiaStatus.Status), TZDUnits(i).StatusPorts(y)._pin3), doc))
                 newStatusPort.AppendChild(CreateSetting("pin4", [Enum].GetName(GetType(AxiaStatus.Status), TZDUnits(i).StatusPorts(y)._pin4), doc))
                 newStatusPort.AppendChild(CreateSetting("pin5", [Enum].GetName(GetType(AxiaStatus.Status), TZDUnits(i).StatusPorts(y)._pin5), doc))
-                newPlayerStatusPort.AppendChild(newStatusPort)
+                newAxiaStatusPorts.AppendChild(newStatusPort)
             Next
 
 
-            Dim newPlayerStatusPorts As XmlNode = doc.CreateNode(XmlNodeType.Element, "wheatstoneStatusPorts", "")
+            Dim newWheatstoneStatusPorts As XmlNode = doc.CreateNode(XmlNodeType.Element, "wheatstoneStatusPorts", "")
             For y = 0 To TZDUnits(i).WSStatusPorts.Count - 1
                 Dim newStatusPort As XmlNode = doc.CreateNode(XmlNodeType.Element, "statusPort", "")
                 newStatusPort.AppendChild(CreateSetting("port", TZDUnits(i).WSStatusPorts(y)._port, doc))
                 newStatusPort.AppendChild(CreateSetting("server", TZDUnits(i).WSStatusPorts(y).Server, doc))
                 newStatusPort.AppendChild(CreateSetting("status", [Enum].GetName(GetType(AxiaStatus.Status), TZDUnits(i).WSStatusPorts(y).type), doc))
-                newPlayerStatusPorts.AppendChild(newStatusPort)
+                newWheatstoneStatusPorts.AppendChild(newStatusPort)
             Next
-            Dim newPlayerControlPorts As XmlNode = doc.CreateNode(XmlNodeType.Element, "wheatstoneControlPorts", "")
+            Dim newWheatstoneControlPorts As XmlNode = doc.CreateNode(XmlNodeType.Element, "wheatstoneControlPorts", "")
             For y = 0 To TZDUnits(i).WSControlPorts.Count - 1
                 Dim newControlPort As XmlNode = doc.CreateNode(XmlNodeType.Element, "controlPort", "")
                 newControlPort.AppendChild(CreateSetting("port", TZDUnits(i).WSControlPorts(y)._port, doc))
                 newControlPort.AppendChild(CreateSetting("server", TZDUnits(i).WSControlPorts(y).Server, doc))
                 newControlPort.AppendChild(CreateSetting("control", [Enum].GetName(GetType(AxiaControl.ControlType), TZDUnits(i).WSControlPorts(y).type), doc))
-                newPlayerControlPorts.AppendChild(newControlPort)
+                newWheatstoneControlPorts.AppendChild(newControlPort)
             Next
 
             Dim newPlayerDataPorts As XmlNode = doc.CreateNode(XmlNodeType.Element, "dataPorts", "")
@@ -1194,10 +1194,10 @@ Public Class TimeZoneDelay
             ' LoadPlayerSettings finds these sections by name, so their order under DelayUnit does
             ' not matter. Only the order of children inside each port element does.
             newPlayerRoot.AppendChild(newPlayerDataPorts)
-            newPlayerRoot.AppendChild(newPlayerStatusPorts)
-            newPlayerRoot.AppendChild(newPlayerControlPorts)
-            newPlayerRoot.AppendChild(newPlayerStatusPort)
-            newPlayerRoot.AppendChild(newPlayerControlPort)
+            newPlayerRoot.AppendChild(newWheatstoneStatusPorts)
+            newPlayerRoot.AppendChild(newWheatstoneControlPorts)
+            newPlayerRoot.AppendChild(newAxiaStatusPorts)
+            newPlayerRoot.AppendChild(newAxiaControlPorts)
             newPlayerRoot.AppendChild(newPlayerNodeTcpDataServerPort)
             newPlayerRoot.AppendChild(newPlayerNodeUdpDataControlPort)
             newPlayerRoot.AppendChild(newFillScheduler)
@@ -1330,8 +1330,8 @@ Public Class TimeZoneDelay
                 Dim certPath As String = Me.sslCertPath
                 Dim activecert As sslcertificates = certs.FindOne(Function(x) x._guid.Equals(certPath))
                 If activecert IsNot Nothing Then
-                    Dim pat As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cert", activecert.Filename)
-                    cert = New Security.Cryptography.X509Certificates.X509Certificate2(pat, PasswordHash.Decode(activecert.Password))
+                    Dim certFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cert", activecert.Filename)
+                    cert = New Security.Cryptography.X509Certificates.X509Certificate2(certFile, PasswordHash.Decode(activecert.Password))
                     activecert.isActive = True
                     certs.Update(activecert)
                 End If
@@ -1457,17 +1457,17 @@ Public Class TimeZoneDelay
     ''' with 14 days, a file created 14.5 days ago gives TotalDays 14.5 &gt; 14 and is deleted. A
     ''' failed delete is logged and the loop continues.
     ''' </summary>
-    Sub CheckLogPurgeDirectory(direct As String, keepForDays As Integer, str As String)
+    Sub CheckLogPurgeDirectory(folder As String, keepForDays As Integer, logPrefix As String)
         Try
-            Dim d As New System.IO.DirectoryInfo(direct)
-            For Each logFile In d.GetFiles
+            Dim logDir As New System.IO.DirectoryInfo(folder)
+            For Each logFile In logDir.GetFiles
                 Dim age = Now - logFile.CreationTime
                 If age.TotalDays > keepForDays Then
-                    logger.Info(str & " - Deleting " & logFile.Name)
+                    logger.Info(logPrefix & " - Deleting " & logFile.Name)
                     Try
                         logFile.Delete()
                     Catch ex As Exception
-                        logger.Info(str & " - Deleting " & logFile.Name & " error " & ex.ToString)
+                        logger.Info(logPrefix & " - Deleting " & logFile.Name & " error " & ex.ToString)
                     End Try
                 End If
             Next
@@ -1489,8 +1489,8 @@ Public Class TimeZoneDelay
 
             CheckLogPurgeDirectory(logPath, keepsLogsForDays, "Log Purge")
 
-            For Each direct As String In subdirs
-                CheckLogPurgeDirectory(direct, keepsLogsForDays, "Log Purge")
+            For Each subdir As String In subdirs
+                CheckLogPurgeDirectory(subdir, keepsLogsForDays, "Log Purge")
             Next
 
         Catch ex As Exception
@@ -1634,9 +1634,9 @@ Public Class TimeZoneDelay
                 _serverTimeZone = doc.SelectSingleNode("/configuration/globalSettings/serverTimeZone").InnerText
             End If
 
-            Dim delayDriver As String = ""
+            Dim asioDriverName As String = ""
             If doc.SelectSingleNode("/configuration/globalSettings/asioDriver") IsNot Nothing Then
-                delayDriver = doc.SelectSingleNode("/configuration/globalSettings/asioDriver").InnerText
+                asioDriverName = doc.SelectSingleNode("/configuration/globalSettings/asioDriver").InnerText
             End If
 
             Dim delayNodes As XmlNodeList = doc.SelectNodes("/configuration/TimeZoneDelay/DelayUnit")
@@ -1656,7 +1656,7 @@ Public Class TimeZoneDelay
 
                     ' ccAsioOut receives the live TZDUnits list and the shared AsioClear queue.
                     ' Units are added to that list after this point.
-                    _asioout = New ccAsioOut(delayunits, AsioClear, logger, _defaultLocations, delayDriver)
+                    _asioout = New ccAsioOut(delayunits, AsioClear, logger, _defaultLocations, asioDriverName)
                 Else
                     logger.Info("Loading TZD in Wave mode")
                     waveMode = TZDUnit.WaveOutputMode.WAVEOUT
@@ -1982,18 +1982,18 @@ Public Class TimeZoneDelay
             Dim sendPorts As XmlNodeList = portNodes(x).SelectNodes("txPorts/txPort")
             For y = 0 To sendPorts.Count - 1
 
-                Dim laddress As String = sendPorts(y).SelectSingleNode("address").InnerText
-                Dim lport As String = sendPorts(y).SelectSingleNode("port").InnerText
+                Dim senderAddress As String = sendPorts(y).SelectSingleNode("address").InnerText
+                Dim senderPort As String = sendPorts(y).SelectSingleNode("port").InnerText
                 ' datatype 0 builds a TCP sender with the port as text, and 1 builds a UDP sender
                 ' with the port as Integer. Other values are skipped.
                 If CInt(sendPorts(y).SelectSingleNode("datatype").InnerText) = 0 Then
-                    Dim s As New tcpDataClientSend(laddress, lport, sendPorts(y).SelectSingleNode("init").InnerText, sendPorts(y).SelectSingleNode("name").InnerText, CInt(sendPorts(y).SelectSingleNode("ctlid").InnerText), newdataport.log, CBool(sendPorts(y).SelectSingleNode("enabled").InnerText), sendPorts(y).SelectSingleNode("id").InnerText)
+                    Dim s As New tcpDataClientSend(senderAddress, senderPort, sendPorts(y).SelectSingleNode("init").InnerText, sendPorts(y).SelectSingleNode("name").InnerText, CInt(sendPorts(y).SelectSingleNode("ctlid").InnerText), newdataport.log, CBool(sendPorts(y).SelectSingleNode("enabled").InnerText), sendPorts(y).SelectSingleNode("id").InnerText)
                     If Not sendPorts(y).SelectSingleNode("enabledlog") Is Nothing Then
                         s.loggingEnabled = CBool(sendPorts(y).SelectSingleNode("enabledlog").InnerText)
                     End If
                     newdataport.addSend(s)
                 ElseIf CInt(sendPorts(y).SelectSingleNode("datatype").InnerText) = 1 Then
-                    Dim s As New udpDataClientSend(laddress, CInt(lport), sendPorts(y).SelectSingleNode("init").InnerText, sendPorts(y).SelectSingleNode("name").InnerText, CInt(sendPorts(y).SelectSingleNode("ctlid").InnerText), newdataport.log, CBool(sendPorts(y).SelectSingleNode("enabled").InnerText), sendPorts(y).SelectSingleNode("id").InnerText)
+                    Dim s As New udpDataClientSend(senderAddress, CInt(senderPort), sendPorts(y).SelectSingleNode("init").InnerText, sendPorts(y).SelectSingleNode("name").InnerText, CInt(sendPorts(y).SelectSingleNode("ctlid").InnerText), newdataport.log, CBool(sendPorts(y).SelectSingleNode("enabled").InnerText), sendPorts(y).SelectSingleNode("id").InnerText)
                     If Not sendPorts(y).SelectSingleNode("enabledlog") Is Nothing Then
                         s.loggingEnabled = CBool(sendPorts(y).SelectSingleNode("enabledlog").InnerText)
                     End If
@@ -2137,12 +2137,12 @@ Public Class TimeZoneDelay
             Next
             For i = 0 To TZDUnits.Count - 1
                 Dim controls = TZDUnits(i).WSControlPorts.FindAll(Function(x) x.Server = server)
-                Dim statuss = TZDUnits(i).WSStatusPorts.FindAll(Function(x) x.Server = server)
+                Dim statuses = TZDUnits(i).WSStatusPorts.FindAll(Function(x) x.Server = server)
                 For x = 0 To controls.Count - 1
                     sender.SendData("<SLIOSUB:" & controls(x)._port & "|LVL:1>" & vbCrLf)
                 Next
-                For x = 0 To statuss.Count - 1
-                    sender.SendData("<SLIOSUB:" & statuss(x)._port & "|LVL:1>" & vbCrLf)
+                For x = 0 To statuses.Count - 1
+                    sender.SendData("<SLIOSUB:" & statuses(x)._port & "|LVL:1>" & vbCrLf)
                 Next
             Next
         Else
@@ -2233,18 +2233,18 @@ Public Class TimeZoneDelay
             ' are removed. IndexOf("|") is 3, so Mid(msg, 2, 2) gives "12". IndexOf("LVL:") is 4,
             ' and 4 + 5 = 9 is the 1-based position of "1", so CBool("1") is True.
             Dim gpiostate = CBool(Mid(msg, msg.IndexOf("LVL:") + 5, 1))
-            Dim getControlDevice = New List(Of TZDUnit)
+            Dim controlledUnits = New List(Of TZDUnit)
             For i = 0 To TZDUnits.Count - 1
                 Dim WSControlPort = TZDUnits(i).WSControlPorts.Find(Function(x) x.Server = server)
                 If WSControlPort IsNot Nothing Then
-                    getControlDevice.Add(TZDUnits(i))
+                    controlledUnits.Add(TZDUnits(i))
                 End If
             Next
-            For i = 0 To getControlDevice.Count - 1
+            For i = 0 To controlledUnits.Count - 1
 
-                Dim ControlPorts = getControlDevice(i).WSControlPorts.FindAll(Function(x) x._port = CInt(port) And x.Server = server)
+                Dim ControlPorts = controlledUnits(i).WSControlPorts.FindAll(Function(x) x._port = CInt(port) And x.Server = server)
                 If Not ControlPorts Is Nothing Then
-                    Helpers.ProcessWSDelayControl(getControlDevice(i), ControlPorts, gpiostate, CInt(port))
+                    Helpers.ProcessWSDelayControl(controlledUnits(i), ControlPorts, gpiostate, CInt(port))
                 End If
             Next
 
