@@ -8,7 +8,7 @@ Imports TreeksLicensingLibrary2.EasyIntegration
 ''' </summary>
 Public Module Helpers
 
-    '--- audio (unit issue)
+    '--- audio
     Public Function TimeSpanToBytes(t As TimeSpan, wf As WaveFormat) As Long
         ' Whole frames only: a count that is not a multiple of BlockAlign shifts every later sample.
         Return CLng(Math.Round(t.TotalSeconds * wf.AverageBytesPerSecond / wf.BlockAlign)) * wf.BlockAlign
