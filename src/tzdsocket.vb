@@ -50,30 +50,30 @@ Public Class tzdsocket
                     rate = DelayUnits(index).DelayDivisor
                 End If
 
-                Dim BytesPerSecond As Double
-                ' Stereo bytes per millisecond, not per second. For example, 48000 × (16/8) × 2 /
+                Dim BytesPerMillisecond As Double
+                ' Stereo bytes per millisecond. For example, 48000 × (16/8) × 2 /
                 ' 1000 = 192.
-                BytesPerSecond = (rate * (DelayUnits(index)._globalWaveFormat.BitsPerSample / 8) * 2) / 1000
-                Dim DelayTimeBytes As Double = 0
+                BytesPerMillisecond = (rate * (DelayUnits(index)._globalWaveFormat.BitsPerSample / 8) * 2) / 1000
+                Dim BufferedMilliseconds As Double = 0
                 ' The write position has wrapped. The buffer spans _Size × filestoragecount bytes,
                 ' so the distance is total − read + write.
                 If DelayUnits(index)._WritePosition < DelayUnits(index)._ReadPosition Then
                     Try
-                        DelayTimeBytes = (((((DelayUnits(index)._Size * DelayUnits(index).filestoragecount) - DelayUnits(index)._ReadPosition) + DelayUnits(index)._WritePosition)) / BytesPerSecond)
+                        BufferedMilliseconds = (((((DelayUnits(index)._Size * DelayUnits(index).filestoragecount) - DelayUnits(index)._ReadPosition) + DelayUnits(index)._WritePosition)) / BytesPerMillisecond)
                     Catch ex As Exception
 
                     End Try
 
                 Else
-                    DelayTimeBytes = ((DelayUnits(index)._WritePosition - DelayUnits(index)._ReadPosition) / BytesPerSecond)
+                    BufferedMilliseconds = ((DelayUnits(index)._WritePosition - DelayUnits(index)._ReadPosition) / BytesPerMillisecond)
 
                 End If
 
 
-                ' DelayTimeBytes is in milliseconds, so 960000 buffered bytes at 192 per ms gives
+                ' For example, 960000 buffered bytes at 192 per ms gives
                 ' 5000 ms. The implicit Integer conversions round to whole milliseconds and then
                 ' whole seconds.
-                Dim timespan As New TimeSpan(0, 0, 0, 0, DelayTimeBytes)
+                Dim timespan As New TimeSpan(0, 0, 0, 0, BufferedMilliseconds)
                 Dim starttimespan As New TimeSpan(0, 0, 0, timespan.TotalSeconds, 0)
                 ' Only the first 8 bytes of this and each later string go into the frame. A string
                 ' shorter than 8 bytes throws, and the call returns Nothing.
