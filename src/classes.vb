@@ -418,9 +418,9 @@ Public Class webencoder
 
     End Sub
 
-    Sub UpdateEncoderBitrate(quality As Integer)
+    Sub UpdateEncoderBitrate(bitrate As Integer)
 
-        _lame.BitRate = quality
+        _lame.BitRate = bitrate
         _lame.InitParams()  'reinitialize;
 
     End Sub
