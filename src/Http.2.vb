@@ -127,9 +127,9 @@ Partial Public Class Http
             Dim selectedwaveout As String = Me.TZDUnit(hj)._waveoutDeviceString
 
 
-            Dim port As List(Of tcpServerData) = TZDUnit(hj).GetTcpDataPorts()
-            For i As Integer = 0 To port.Count - 1
-                dataportsArray.Add(New JObject(New JProperty("port", port(i).Port)))
+            Dim dataPorts As List(Of tcpServerData) = TZDUnit(hj).GetTcpDataPorts()
+            For i As Integer = 0 To dataPorts.Count - 1
+                dataportsArray.Add(New JObject(New JProperty("port", dataPorts(i).Port)))
 
             Next
             Dim dataPortList As List(Of dataChannel) = TZDUnit(hj).dataPortList
