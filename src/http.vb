@@ -75,12 +75,12 @@ Partial Public Class Http
 
             'get the user with the username above
 
-            Dim col As LiteCollection(Of tzduser) = db.GetCollection(Of tzduser)("users")
-            col.EnsureIndex(Function(x) x.Username)
-            Dim ed As IEnumerable(Of tzduser) = col.Find(Function(x) x.Username.Equals(username), 0, Integer.MaxValue)
+            Dim users As LiteCollection(Of tzduser) = db.GetCollection(Of tzduser)("users")
+            users.EnsureIndex(Function(x) x.Username)
+            Dim matchingUsers As IEnumerable(Of tzduser) = users.Find(Function(x) x.Username.Equals(username), 0, Integer.MaxValue)
 
-            mycookieuser = ed.ElementAtOrDefault(0)
-            If ed IsNot Nothing And ed.Count > 0 Then
+            mycookieuser = matchingUsers.ElementAtOrDefault(0)
+            If matchingUsers IsNot Nothing And matchingUsers.Count > 0 Then
                 mypasshash = PasswordHash.Decode(mycookieuser.Password)
                 If String.Equals(pass, mypasshash, StringComparison.Ordinal) Then
                     isloginsuccess = True
@@ -105,17 +105,17 @@ Partial Public Class Http
             Dim sessionIDHash As String = PasswordHash.Encode(sessionID)
 
             'we need to put in session and state of things.
-            Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+            Dim cookies As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
 
-            data2.EnsureIndex(Function(x) x.Username)
-            Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.Username.Equals(username) And x.isExpired = False, 0, Integer.MaxValue).ToList()
+            cookies.EnsureIndex(Function(x) x.Username)
+            Dim sessions As IEnumerable(Of RPCookie) = cookies.Find(Function(x) x.Username.Equals(username) And x.isExpired = False, 0, Integer.MaxValue).ToList()
 
-            If col2 IsNot Nothing And col2.Count > 0 Then
+            If sessions IsNot Nothing And sessions.Count > 0 Then
                 'expire existing sessions
-                For i As Integer = 0 To col2.Count - 1
-                    Dim c As RPCookie = col2.ElementAtOrDefault(i)
+                For i As Integer = 0 To sessions.Count - 1
+                    Dim c As RPCookie = sessions.ElementAtOrDefault(i)
                     c.isExpired = True
-                    data2.Update(c)
+                    cookies.Update(c)
                 Next
             End If
 
@@ -132,7 +132,7 @@ Partial Public Class Http
 
             'create a cookie referance for this session id
             Dim mynewcookie As New RPCookie With {.Username = username, .PasswordHash = passhash, .SelectorHash = sessionIDHash, .Expirey = t1.ToString("dd-MM-yyyy HH:mm:ss"), .SessionID = mysesid}
-            data2.Insert(mynewcookie)
+            cookies.Insert(mynewcookie)
 
             'add this user to holder
             header.rpuser = New CookieUser With {.cookie = mynewcookie}
@@ -145,14 +145,14 @@ Partial Public Class Http
     End Function
 
     Public Sub expireSession(header As ExtendedCookie)
-        Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+        Dim cookies As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
 
-        data2.EnsureIndex(Function(x) x.SessionID)
+        cookies.EnsureIndex(Function(x) x.SessionID)
         Dim sessionID As String = header.cookie("JSESSIONID").Value
-        Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.SessionID.Equals(sessionID), 0, Integer.MaxValue)
+        Dim sessions As IEnumerable(Of RPCookie) = cookies.Find(Function(x) x.SessionID.Equals(sessionID), 0, Integer.MaxValue)
 
-        If col2 IsNot Nothing And col2.Count > 0 Then
-            data2.Delete(col2.ElementAtOrDefault(0).Id)
+        If sessions IsNot Nothing And sessions.Count > 0 Then
+            cookies.Delete(sessions.ElementAtOrDefault(0).Id)
         End If
     End Sub
 
@@ -205,12 +205,12 @@ Partial Public Class Http
 
     Public Function expireSessionfromUsername(id As String)
 
-        Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
-        data2.EnsureIndex(Function(x) x.Username)
-        Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.Username.Equals(id), 0, Integer.MaxValue)
+        Dim cookies As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+        cookies.EnsureIndex(Function(x) x.Username)
+        Dim sessions As IEnumerable(Of RPCookie) = cookies.Find(Function(x) x.Username.Equals(id), 0, Integer.MaxValue)
 
-        If col2 IsNot Nothing And col2.Count > 0 Then
-            data2.Delete(col2.ElementAtOrDefault(0).Id)
+        If sessions IsNot Nothing And sessions.Count > 0 Then
+            cookies.Delete(sessions.ElementAtOrDefault(0).Id)
             Return True
         End If
 
@@ -219,13 +219,13 @@ Partial Public Class Http
 
     Public Function expireSessionfromID(id As String)
 
-        Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+        Dim cookies As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
 
-        data2.EnsureIndex(Function(x) x.SessionID)
-        Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.SessionID.Equals(id), 0, Integer.MaxValue)
+        cookies.EnsureIndex(Function(x) x.SessionID)
+        Dim sessions As IEnumerable(Of RPCookie) = cookies.Find(Function(x) x.SessionID.Equals(id), 0, Integer.MaxValue)
 
-        If col2 IsNot Nothing And col2.Count > 0 Then
-            data2.Delete(col2.ElementAtOrDefault(0).Id)
+        If sessions IsNot Nothing And sessions.Count > 0 Then
+            cookies.Delete(sessions.ElementAtOrDefault(0).Id)
             Return True
         End If
 
@@ -270,20 +270,20 @@ Partial Public Class Http
 
     Public Shared Function getUserFromSessionID(db As LiteDatabase, user As ExtendedCookie) As tzduser
         If user.cookie("JSESSIONID") IsNot Nothing Then
-            Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+            Dim cookies As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
 
-            data2.EnsureIndex(Function(x) x.SessionID)
+            cookies.EnsureIndex(Function(x) x.SessionID)
 
             Dim sessionID As String = user.cookie("JSESSIONID").Value
-            Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.SessionID.Equals(sessionID) And x.isExpired = False, 0, Integer.MaxValue)
-            If col2 IsNot Nothing And col2.Count > 0 Then
-                Dim colr As LiteCollection(Of tzduser) = db.GetCollection(Of tzduser)("users")
-                colr.EnsureIndex(Function(x) x.Username)
+            Dim sessions As IEnumerable(Of RPCookie) = cookies.Find(Function(x) x.SessionID.Equals(sessionID) And x.isExpired = False, 0, Integer.MaxValue)
+            If sessions IsNot Nothing And sessions.Count > 0 Then
+                Dim users As LiteCollection(Of tzduser) = db.GetCollection(Of tzduser)("users")
+                users.EnsureIndex(Function(x) x.Username)
 
-                Dim username As String = col2.ElementAtOrDefault(0).Username
-                Dim ed As IEnumerable(Of tzduser) = colr.Find(Function(x) x.Username.Equals(username), 0, Integer.MaxValue)
-                If ed IsNot Nothing And ed.Count > 0 Then
-                    Return ed.ElementAtOrDefault(0)
+                Dim username As String = sessions.ElementAtOrDefault(0).Username
+                Dim matchingUsers As IEnumerable(Of tzduser) = users.Find(Function(x) x.Username.Equals(username), 0, Integer.MaxValue)
+                If matchingUsers IsNot Nothing And matchingUsers.Count > 0 Then
+                    Return matchingUsers.ElementAtOrDefault(0)
                 End If
             End If
         End If
@@ -291,36 +291,36 @@ Partial Public Class Http
     End Function
 
     Public Function getUserFromCookie(user As String) As tzduser
-        Dim colr As LiteCollection(Of tzduser) = db.GetCollection(Of tzduser)("users")
-        colr.EnsureIndex(Function(x) x.Username)
+        Dim users As LiteCollection(Of tzduser) = db.GetCollection(Of tzduser)("users")
+        users.EnsureIndex(Function(x) x.Username)
 
-        Dim ed As IEnumerable(Of tzduser) = colr.Find(Function(x) x.Username.Equals(user), 0, Integer.MaxValue)
-        If ed IsNot Nothing And ed.Count > 0 Then
-            Return ed.ElementAtOrDefault(0)
+        Dim matchingUsers As IEnumerable(Of tzduser) = users.Find(Function(x) x.Username.Equals(user), 0, Integer.MaxValue)
+        If matchingUsers IsNot Nothing And matchingUsers.Count > 0 Then
+            Return matchingUsers.ElementAtOrDefault(0)
         End If
         Return Nothing
     End Function
 
     Public Function getTokenBySessionID(sessionsid As String) As RPCookie
-        Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+        Dim cookies As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
 
 
-        data2.EnsureIndex(Function(x) x.SessionID)
-        Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.SessionID.Equals(sessionsid), 0, Integer.MaxValue)
-        If col2 IsNot Nothing And col2.Count > 0 Then
-            Return col2.ElementAtOrDefault(0)
+        cookies.EnsureIndex(Function(x) x.SessionID)
+        Dim sessions As IEnumerable(Of RPCookie) = cookies.Find(Function(x) x.SessionID.Equals(sessionsid), 0, Integer.MaxValue)
+        If sessions IsNot Nothing And sessions.Count > 0 Then
+            Return sessions.ElementAtOrDefault(0)
         End If
         Return Nothing
     End Function
 
 
     Public Function getTokenByUsername(user As String) As RPCookie
-        Dim data2 As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
+        Dim cookies As LiteCollection(Of RPCookie) = db.GetCollection(Of RPCookie)("cookies")
 
-        data2.EnsureIndex(Function(x) x.Username)
-        Dim col2 As IEnumerable(Of RPCookie) = data2.Find(Function(x) x.Username.Equals(user) And x.isExpired = False, 0, Integer.MaxValue)
-        If col2 IsNot Nothing And col2.Count > 0 Then
-            Return col2.ElementAtOrDefault(0)
+        cookies.EnsureIndex(Function(x) x.Username)
+        Dim sessions As IEnumerable(Of RPCookie) = cookies.Find(Function(x) x.Username.Equals(user) And x.isExpired = False, 0, Integer.MaxValue)
+        If sessions IsNot Nothing And sessions.Count > 0 Then
+            Return sessions.ElementAtOrDefault(0)
         End If
         Return Nothing
     End Function
