@@ -193,7 +193,7 @@ Partial Public Class Http
             If route = "/login" Then
                 Dim body As String = Encoding.UTF8.GetString(ReadAllBytes(e.Request.InputStream))
                 Dim resp As New DordaTroHttpListnerResponse With {.httplisenter = e.Response}
-                Reply(e.Response, 200, "text/html; charset=utf-8", processintialGet(body, e.Response.OutputStream, resp))
+                Reply(e.Response, 200, "text/html; charset=utf-8", processLogin(body, e.Response.OutputStream, resp))
                 Return
             End If
             If Not checkIsLoggedInandAdmin(ec) Then

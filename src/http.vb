@@ -43,7 +43,7 @@ Partial Public Class Http
     End Sub
 
 
-    Public Function processintialGet(data As String, sw As Stream, header As DordaTroHttpListnerResponse) As String
+    Public Function processLogin(data As String, sw As Stream, header As DordaTroHttpListnerResponse) As String
 
 
         Dim username As String = ""
