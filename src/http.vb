@@ -241,11 +241,11 @@ Partial Public Class Http
         doc.Load(GetEmbeddedResource(".index.html"))
 
 
-        Dim tst As HtmlAgilityPack.HtmlNode = doc.DocumentNode.SelectSingleNode("//head/title")
-        tst.InnerHtml = System.Net.Dns.GetHostName
+        Dim node As HtmlAgilityPack.HtmlNode = doc.DocumentNode.SelectSingleNode("//head/title")
+        node.InnerHtml = System.Net.Dns.GetHostName
 
-        tst = doc.DocumentNode.SelectSingleNode("//button[@id='logout']")
-        tst.InnerHtml = "<i class=""fa fa-user"" aria-hidden=""true""></i> Logout<span class=""d-none d-sm-inline""></span>"
+        node = doc.DocumentNode.SelectSingleNode("//button[@id='logout']")
+        node.InnerHtml = "<i class=""fa fa-user"" aria-hidden=""true""></i> Logout<span class=""d-none d-sm-inline""></span>"
 
 
         Return doc.DocumentNode.OuterHtml
