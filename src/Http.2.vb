@@ -135,34 +135,34 @@ Partial Public Class Http
             Dim dataPortList As List(Of dataChannel) = TZDUnit(hj).dataPortList
             dataPortList.Sort(Function(z, y) z.controlid.CompareTo(y.controlid))
 
-            For jkl As Integer = 0 To Me.TZDUnit(hj).dataPortList.Count - 1
+            For channelIndex As Integer = 0 To Me.TZDUnit(hj).dataPortList.Count - 1
                 Dim newAddressString As String = ""
-                For ghj As Integer = 0 To Me.TZDUnit(hj).dataPortList(jkl).senders.Count - 1
-                    If Me.TZDUnit(hj).dataPortList(jkl).senders(ghj).enabled Then
-                        If Me.TZDUnit(hj).dataPortList(jkl).senders.Count = 1 Then
-                            newAddressString += Me.TZDUnit(hj).dataPortList(jkl).senders(ghj).name
+                For senderIndex As Integer = 0 To Me.TZDUnit(hj).dataPortList(channelIndex).senders.Count - 1
+                    If Me.TZDUnit(hj).dataPortList(channelIndex).senders(senderIndex).enabled Then
+                        If Me.TZDUnit(hj).dataPortList(channelIndex).senders.Count = 1 Then
+                            newAddressString += Me.TZDUnit(hj).dataPortList(channelIndex).senders(senderIndex).name
                         Else
                             If newAddressString = "" Then
-                                newAddressString += Me.TZDUnit(hj).dataPortList(jkl).senders(ghj).name
+                                newAddressString += Me.TZDUnit(hj).dataPortList(channelIndex).senders(senderIndex).name
                             Else
-                                newAddressString += ", " + Me.TZDUnit(hj).dataPortList(jkl).senders(ghj).name
+                                newAddressString += ", " + Me.TZDUnit(hj).dataPortList(channelIndex).senders(senderIndex).name
                             End If
                         End If
                     End If
                 Next
                 clientdataportsArray.Add(New JObject(
-                    New JProperty("id", Me.TZDUnit(hj).dataPortList(jkl).id),
-                                    New JProperty("controlid", Me.TZDUnit(hj).dataPortList(jkl).controlid),
-                        New JProperty("enable", Me.TZDUnit(hj).dataPortList(jkl).enabled),
-                        New JProperty("name", Me.TZDUnit(hj).dataPortList(jkl).name),
+                    New JProperty("id", Me.TZDUnit(hj).dataPortList(channelIndex).id),
+                                    New JProperty("controlid", Me.TZDUnit(hj).dataPortList(channelIndex).controlid),
+                        New JProperty("enable", Me.TZDUnit(hj).dataPortList(channelIndex).enabled),
+                        New JProperty("name", Me.TZDUnit(hj).dataPortList(channelIndex).name),
                         New JProperty("ipaddress",
-                        Me.TZDUnit(hj).dataPortList(jkl).receiver.address),
-                        New JProperty("port", Me.TZDUnit(hj).dataPortList(jkl).port),
-                        New JProperty("initMsg", Me.TZDUnit(hj).dataPortList(jkl).initMsg),
-                        New JProperty("sendInitMsg", Me.TZDUnit(hj).dataPortList(jkl).sendInitMsg),
-                        New JProperty("isConnected", Me.TZDUnit(hj).dataPortList(jkl).receiver.isConnected),
-                        New JProperty("datatype", Me.TZDUnit(hj).dataPortList(jkl).dataTypeString),
-                        New JProperty("loggingEnabled", Me.TZDUnit(hj).dataPortList(jkl).loggingEnabled),
+                        Me.TZDUnit(hj).dataPortList(channelIndex).receiver.address),
+                        New JProperty("port", Me.TZDUnit(hj).dataPortList(channelIndex).port),
+                        New JProperty("initMsg", Me.TZDUnit(hj).dataPortList(channelIndex).initMsg),
+                        New JProperty("sendInitMsg", Me.TZDUnit(hj).dataPortList(channelIndex).sendInitMsg),
+                        New JProperty("isConnected", Me.TZDUnit(hj).dataPortList(channelIndex).receiver.isConnected),
+                        New JProperty("datatype", Me.TZDUnit(hj).dataPortList(channelIndex).dataTypeString),
+                        New JProperty("loggingEnabled", Me.TZDUnit(hj).dataPortList(channelIndex).loggingEnabled),
                         New JProperty("address", newAddressString)
                         ))
 
