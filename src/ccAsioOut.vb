@@ -78,7 +78,7 @@ Public Class ccAsioOut
         Try
             '------- get valid asio driver -------
             Dim driverExists As Boolean = False
-            Dim asiorecord As List(Of sampleRateRecord)
+            Dim storedRates As List(Of sampleRateRecord)
             Me.log = log
             log.Info("Load Asio Driver")
             Me.AsioClear = AsioClear
@@ -109,9 +109,9 @@ Public Class ccAsioOut
 
             LoadIO()
 
-            asiorecord = LoadSampleRateData(filestorge)
+            storedRates = LoadSampleRateData(filestorge)
 
-            sampleRateIn = New sampleRateInCounter(NAudio.Wave.WaveFormat.CreateIeeeFloatWaveFormat(48000, 2), log, asiorecord, True)
+            sampleRateIn = New sampleRateInCounter(NAudio.Wave.WaveFormat.CreateIeeeFloatWaveFormat(48000, 2), log, storedRates, True)
             _asioout.ChannelOffset = 0
             _asioout.InputChannelOffset = 0
             _asioout.InitRecordAndPlayback(Nothing, 2, _defaultsamplerate)
@@ -293,16 +293,16 @@ Public Class ccAsioOut
             'need to clear silence tracking buffers
             For i As Integer = 0 To AsioClear.Count - 1
                 Dim silence As Single() = New Single(e.SamplesPerBuffer - 1) {}
-                Dim obj As AsioClearObject = AsioClear.Dequeue()
-                ' Silence is written as 32-bit floats to the pair at obj.index and obj.index + 1,
+                Dim clearRequest As AsioClearObject = AsioClear.Dequeue()
+                ' Silence is written as 32-bit floats to the pair at index and index + 1 of the request,
                 ' one Single per sample.
-                System.Runtime.InteropServices.Marshal.Copy(silence, 0, e.OutputBuffers(obj.index), silence.Length)
-                System.Runtime.InteropServices.Marshal.Copy(silence, 0, e.OutputBuffers(obj.index + 1), silence.Length)
+                System.Runtime.InteropServices.Marshal.Copy(silence, 0, e.OutputBuffers(clearRequest.index), silence.Length)
+                System.Runtime.InteropServices.Marshal.Copy(silence, 0, e.OutputBuffers(clearRequest.index + 1), silence.Length)
                 ' An entry stays queued until it reports expired, so its channel pair is zeroed on
                 ' every callback until then.
-                If Not obj.expired Then
-                    obj.IncrementCount()
-                    AsioClear.Enqueue(obj)
+                If Not clearRequest.expired Then
+                    clearRequest.IncrementCount()
+                    AsioClear.Enqueue(clearRequest)
                 End If
             Next
         End SyncLock
