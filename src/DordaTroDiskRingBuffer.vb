@@ -113,11 +113,11 @@ Public Class DordaTroDiskRingBuffer
         ' with silence from the saved position, keeping the ring aligned with elapsed time.
         If System.IO.File.Exists(loc & "\" & index & "_index.bin") Then
 
-            Dim op As String = My.Computer.FileSystem.ReadAllText(loc & "\" & index & "_index.bin", System.Text.Encoding.UTF8)
+            Dim indexText As String = My.Computer.FileSystem.ReadAllText(loc & "\" & index & "_index.bin", System.Text.Encoding.UTF8)
 
             Try
 
-                Dim bits As String() = op.Split("&")
+                Dim bits As String() = indexText.Split("&")
                 If bits.Length >= 2 Then
                     Dim filelengthdiff As Long = 0
                     'read the bytes and compare them too writeposition - now
@@ -132,8 +132,8 @@ Public Class DordaTroDiskRingBuffer
                     ' restored with no silence.
                     If timecomparison.TotalMinutes < 1440 Then
                         'less than a 24 hour gap
-                        Dim index_str_to_write_length As Long = Helpers.TimeSpanToBytes(timecomparison, waveFormat)
-                        Dim new_index_pos = indexbytepointer + index_str_to_write_length
+                        Dim gapLength As Long = Helpers.TimeSpanToBytes(timecomparison, waveFormat)
+                        Dim new_index_pos = indexbytepointer + gapLength
                         ' Both branches give the full gap. Total 1000, pointer 900, gap 300:
                         ' maxlength 999, length_to_write 201, diff 99 + 201 = 300. The wrap itself
                         ' happens inside Write.
@@ -166,7 +166,7 @@ Public Class DordaTroDiskRingBuffer
                 _indexostream?.Dispose()
                 SetWritePosition(0)
             End Try
-            op = Nothing
+            indexText = Nothing
 
         End If
         ' Reached with no index file, fewer than two fields or any error restoring it; writing then
@@ -237,12 +237,12 @@ Public Class DordaTroDiskRingBuffer
     ''' Converts a global position to a file number: size 1000 and position 2500 give file 2 and,
     ''' through GetPosition, offset 500.
     ''' </summary>
-    Public Function GetIndex(ByVal index As Long)
-        Return CInt(Fix(index / size))
+    Public Function GetIndex(ByVal position As Long)
+        Return CInt(Fix(position / size))
     End Function
 
-    Public Function GetPosition(ByVal readposition As Long, ByVal index As Long)
-        Return CLng(readposition - (index * size))
+    Public Function GetPosition(ByVal position As Long, ByVal fileIndex As Long)
+        Return CLng(position - (fileIndex * size))
     End Function
 
     Public Function Write(data() As Byte, offset As Integer, count As Integer) As Integer
@@ -383,10 +383,10 @@ Public Class DordaTroDiskRingBuffer
 
 
 
-            Dim towrite As Integer = Math.Min(size - iStream(readindex).Position, count)
+            Dim toRead As Integer = Math.Min(size - iStream(readindex).Position, count)
 
-            bytesRead = br(readindex).Read(data, offset, towrite)
-            incrementReadPointer(towrite)
+            bytesRead = br(readindex).Read(data, offset, toRead)
+            incrementReadPointer(toRead)
 
 
             While bytesRead < count
@@ -401,11 +401,11 @@ Public Class DordaTroDiskRingBuffer
 
                 iStream(readindex).Position = 0
 
-                towrite = Math.Min(size - iStream(readindex).Position, count - bytesRead)
+                toRead = Math.Min(size - iStream(readindex).Position, count - bytesRead)
 
-                bytesRead += br(readindex).Read(data, offset + bytesRead, towrite)
+                bytesRead += br(readindex).Read(data, offset + bytesRead, toRead)
 
-                incrementReadPointer(towrite)
+                incrementReadPointer(toRead)
 
             End While
 
@@ -512,19 +512,19 @@ Public Class DordaTroDiskRingBuffer
     Public Sub JumpForward(count As Integer)
         SyncLock (lockObject)
             Dim point As Long = iStream(readindex).Position
-            Dim _index As Long
+            Dim newPosition As Long
 
             If readPosition + count >= (size * FileStorageCount) Then
-                _index = CInt((readPosition + count) - (size * FileStorageCount))
+                newPosition = CInt((readPosition + count) - (size * FileStorageCount))
             Else
-                _index = CInt(readPosition + count)
+                newPosition = CInt(readPosition + count)
             End If
 
-            readindex = GetIndex(_index)
-            point = GetPosition(_index, readindex)
+            readindex = GetIndex(newPosition)
+            point = GetPosition(newPosition, readindex)
             iStream(readindex).Position = point
 
-            readPosition = _index
+            readPosition = newPosition
             ResetReadCounter(readindex)
         End SyncLock
 
@@ -555,18 +555,18 @@ Public Class DordaTroDiskRingBuffer
         SyncLock (lockObject)
             Dim point As Long = iStream(readindex).Position
 
-            Dim _index As Long = point - count
+            Dim newPosition As Long = point - count
             If readPosition - count < 0 Then
-                _index = CInt((size * FileStorageCount) - (count - readPosition))
+                newPosition = CInt((size * FileStorageCount) - (count - readPosition))
             Else
-                _index = CInt(readPosition - count)
+                newPosition = CInt(readPosition - count)
             End If
 
-            readindex = GetIndex(_index)
-            point = GetPosition(_index, readindex)
+            readindex = GetIndex(newPosition)
+            point = GetPosition(newPosition, readindex)
             iStream(readindex).Position = point
 
-            readPosition = _index
+            readPosition = newPosition
             ResetReadCounter(readindex)
         End SyncLock
 
