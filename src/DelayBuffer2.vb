@@ -381,9 +381,9 @@ Public Class DelayBuffer2
         End If
 
 
-        Dim testbuffer As Long
-        testbuffer = 0
-        testbuffer = TimeSpanToBytes(delayBy)
+        Dim delayBytes As Long
+        delayBytes = 0
+        delayBytes = TimeSpanToBytes(delayBy)
 
 
         Dim buf As Byte() = New Byte(0 To count - 1) {}
@@ -399,7 +399,7 @@ Public Class DelayBuffer2
 
         Else
 
-            totalBytesRead = writememoryBufferbypass.Read(buffer, testbuffer, count)
+            totalBytesRead = writememoryBufferbypass.Read(buffer, delayBytes, count)
 
             readmemoryBuffer.Read(buf, 0, count)
         End If
