@@ -99,14 +99,14 @@ Public Class sampleRateInCounter
 
     End Sub
 
-    Public Function addSamples(inter As Integer, write As Long) As Boolean
+    Public Function addSamples(count As Integer, write As Long) As Boolean
         Dim dateTimeNow As DateTime = DateTime.UtcNow
         If globalcounter = 0 Then
             start = dateTimeNow
             _startTicks = Stopwatch.GetTimestamp()
         End If
 
-        globalcounter += inter
+        globalcounter += count
 
         If globalcounter >= (interval * multipler) Then
 
