@@ -216,14 +216,14 @@ Public Class ccAsioOut
 
         ' SamplePosition and SystemTime are split into hi/lo UInt32 halves.
         ' Combine into signed Long so positions can be subtracted.
-        Dim samplePos As Long = (CType(timeInfo.samplePosition.hi, Long) << 32) Or CType(timeInfo.samplePosition.lo, UInt32)
-        Dim sysTimeNs As Long = (CType(timeInfo.systemTime.hi, Long) << 32) Or CType(timeInfo.systemTime.lo, UInt32)
+        Dim samplePos As Long = (CType(timeInfo.samplePosition.hi, Long) << 32) Or timeInfo.samplePosition.lo
+        Dim sysTimeNs As Long = (CType(timeInfo.systemTime.hi, Long) << 32) Or timeInfo.systemTime.lo
 
         asioSamplePos = samplePos
         asioSystemTimeNs = sysTimeNs
         asioReportedRate = timeInfo.sampleRate
         asioSpeed = timeInfo.speed
-        asioFlags = CInt(timeInfo.flags)
+        asioFlags = timeInfo.flags
 
         ' Capture transition timestamps for SampleRateChanged (bit 4) and
         ' ClockSourceChanged (bit 5). The service compares against UtcNow.
