@@ -87,8 +87,7 @@ Public Class ccsBufferProvider
             circularBuffer.AllowOverwrite = False
         End If
 
-        Dim written As Integer = circularBuffer.Put(buffer, offset, count)
-        Return written
+        Return circularBuffer.Put(buffer, offset, count)
 
 
     End Function
