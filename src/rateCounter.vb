@@ -33,21 +33,21 @@ Public Class sampleRateInCounter
 
     Public log As log4net.ILog
 
-    Public Sub New(waveformat As WaveFormat, ByRef log As log4net.ILog, Optional filestore As List(Of sampleRateRecord) = Nothing, Optional samples As Boolean = False)
+    Public Sub New(waveformat As WaveFormat, ByRef log As log4net.ILog, Optional storedRecords As List(Of sampleRateRecord) = Nothing, Optional samples As Boolean = False)
         Me.log = log
-        If filestore IsNot Nothing AndAlso filestore.Count > 0 Then
+        If storedRecords IsNot Nothing AndAlso storedRecords.Count > 0 Then
 
-            For i = 0 To filestore.Count - 1
-                sampleRateRecordQueue.Enqueue(filestore.Item(i))
+            For i = 0 To storedRecords.Count - 1
+                sampleRateRecordQueue.Enqueue(storedRecords.Item(i))
             Next
 
-            Dim amountOfExtraTimestamps As Integer = sampleRateRecordQueue.Limit - filestore.Count
+            Dim amountOfExtraTimestamps As Integer = sampleRateRecordQueue.Limit - storedRecords.Count
 
             If amountOfExtraTimestamps > 0 Then
 
                 ' Padding continues in 10-minute steps after the last stored record, with 48000 as
                 ' the default rate.
-                Dim dtstart As DateTime = filestore.Item(filestore.Count - 1).recordedTime.Add(New TimeSpan(0, 10, 0))
+                Dim dtstart As DateTime = storedRecords.Item(storedRecords.Count - 1).recordedTime.Add(New TimeSpan(0, 10, 0))
                 For i = 0 To amountOfExtraTimestamps - 1
                     sampleRateRecordQueue.Enqueue(New sampleRateRecord(48000, 48000, dtstart))
                     dtstart = dtstart.Add(New TimeSpan(0, 10, 0))
