@@ -177,15 +177,15 @@ Public Class DordaTroDiskRingBuffer
     End Sub
 
     Sub writeSilence(count As Long, waveformat As NAudio.Wave.WaveFormat)
-        Dim totallenwriten As Long = 0
+        Dim totalWritten As Long = 0
         ' Zero-filled silence goes out in one-second blocks, so 2.5 seconds' worth is written as 1
         ' s, 1 s, then 0.5 s.
         Dim secondslength As Long = Helpers.TimeSpanToBytes(New TimeSpan(0, 0, 1), waveformat)
-        Dim Silencedat(secondslength - 1) As Byte
-        While totallenwriten < count
-            Dim n As Long = Math.Min(secondslength, count - totallenwriten)
-            Write(Silencedat, 0, n)
-            totallenwriten += n
+        Dim silence(secondslength - 1) As Byte
+        While totalWritten < count
+            Dim n As Long = Math.Min(secondslength, count - totalWritten)
+            Write(silence, 0, n)
+            totalWritten += n
 
         End While
 
