@@ -74,7 +74,7 @@ Public Class ccAsioOut
     ' Derived-rate averaging window (~1s).
     Private Const ASIO_DERIVED_WINDOW_NS As Long = 1000000000
 
-    Public Sub New(ByRef delayunits As List(Of TZDUnit), ByRef AsioClear As Queue(Of AsioClearObject), ByVal log As log4net.ILog, Optional ByVal filestorge As String = "", Optional ByVal asioDriver As String = "")
+    Public Sub New(ByRef delayunits As List(Of TZDUnit), ByRef AsioClear As Queue(Of AsioClearObject), ByVal log As log4net.ILog, Optional ByVal filestorage As String = "", Optional ByVal asioDriver As String = "")
         Try
             '------- get valid asio driver -------
             Dim driverExists As Boolean = False
@@ -109,7 +109,7 @@ Public Class ccAsioOut
 
             LoadIO()
 
-            storedRates = LoadSampleRateData(filestorge)
+            storedRates = LoadSampleRateData(filestorage)
 
             sampleRateIn = New sampleRateInCounter(NAudio.Wave.WaveFormat.CreateIeeeFloatWaveFormat(48000, 2), log, storedRates, True)
             _asioout.ChannelOffset = 0
@@ -143,10 +143,10 @@ Public Class ccAsioOut
         End Try
     End Sub
 
-    Public Function LoadSampleRateData(filestorge As String) As List(Of sampleRateRecord)
+    Public Function LoadSampleRateData(filestorage As String) As List(Of sampleRateRecord)
         Dim sampleRates As New List(Of sampleRateRecord)
-        If IO.File.Exists(filestorge & "\samplerate.bin") Then
-            sampleRates = Helpers.ReadFromBinaryFile(Of List(Of sampleRateRecord))(filestorge & "\samplerate.bin")
+        If IO.File.Exists(filestorage & "\samplerate.bin") Then
+            sampleRates = Helpers.ReadFromBinaryFile(Of List(Of sampleRateRecord))(filestorage & "\samplerate.bin")
             ' Only records less than one day old are kept. A missing file returns Nothing rather
             ' than an empty list, and that Nothing is passed on to sampleRateInCounter.
             Return sampleRates.FindAll(Function(x) DateTime.UtcNow.Subtract(x.recordedTimeUTC).TotalDays < 1)
