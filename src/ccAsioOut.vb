@@ -74,11 +74,11 @@ Public Class ccAsioOut
     ' Derived-rate averaging window (~1s).
     Private Const ASIO_DERIVED_WINDOW_NS As Long = 1000000000
 
-    Public Sub New(ByRef delayunits As List(Of TZDUnit), ByRef AsioClear As Queue(Of AsioClearObject), ByVal log As log4net.ILog, Optional ByVal filestorge As String = "", Optional ByVal asioDriver As String = "")
+    Public Sub New(ByRef delayunits As List(Of TZDUnit), ByRef AsioClear As Queue(Of AsioClearObject), ByVal log As log4net.ILog, Optional ByVal filestorage As String = "", Optional ByVal asioDriver As String = "")
         Try
             '------- get valid asio driver -------
             Dim driverExists As Boolean = False
-            Dim asiorecord As List(Of sampleRateRecord)
+            Dim storedRates As List(Of sampleRateRecord)
             Me.log = log
             log.Info("Load Asio Driver")
             Me.AsioClear = AsioClear
@@ -109,9 +109,9 @@ Public Class ccAsioOut
 
             LoadIO()
 
-            asiorecord = LoadSampleRateData(filestorge)
+            storedRates = LoadSampleRateData(filestorage)
 
-            sampleRateIn = New sampleRateInCounter(NAudio.Wave.WaveFormat.CreateIeeeFloatWaveFormat(48000, 2), log, asiorecord, True)
+            sampleRateIn = New sampleRateInCounter(NAudio.Wave.WaveFormat.CreateIeeeFloatWaveFormat(48000, 2), log, storedRates, True)
             _asioout.ChannelOffset = 0
             _asioout.InputChannelOffset = 0
             _asioout.InitRecordAndPlayback(Nothing, 2, _defaultsamplerate)
@@ -143,10 +143,10 @@ Public Class ccAsioOut
         End Try
     End Sub
 
-    Public Function LoadSampleRateData(filestorge As String) As List(Of sampleRateRecord)
+    Public Function LoadSampleRateData(filestorage As String) As List(Of sampleRateRecord)
         Dim sampleRates As New List(Of sampleRateRecord)
-        If IO.File.Exists(filestorge & "\samplerate.bin") Then
-            sampleRates = Helpers.ReadFromBinaryFile(Of List(Of sampleRateRecord))(filestorge & "\samplerate.bin")
+        If IO.File.Exists(filestorage & "\samplerate.bin") Then
+            sampleRates = Helpers.ReadFromBinaryFile(Of List(Of sampleRateRecord))(filestorage & "\samplerate.bin")
             ' Only records less than one day old are kept. A missing file returns Nothing rather
             ' than an empty list, and that Nothing is passed on to sampleRateInCounter.
             Return sampleRates.FindAll(Function(x) DateTime.UtcNow.Subtract(x.recordedTimeUTC).TotalDays < 1)
@@ -216,14 +216,14 @@ Public Class ccAsioOut
 
         ' SamplePosition and SystemTime are split into hi/lo UInt32 halves.
         ' Combine into signed Long so positions can be subtracted.
-        Dim samplePos As Long = (CType(timeInfo.samplePosition.hi, Long) << 32) Or CType(timeInfo.samplePosition.lo, UInt32)
-        Dim sysTimeNs As Long = (CType(timeInfo.systemTime.hi, Long) << 32) Or CType(timeInfo.systemTime.lo, UInt32)
+        Dim samplePos As Long = (CType(timeInfo.samplePosition.hi, Long) << 32) Or timeInfo.samplePosition.lo
+        Dim sysTimeNs As Long = (CType(timeInfo.systemTime.hi, Long) << 32) Or timeInfo.systemTime.lo
 
         asioSamplePos = samplePos
         asioSystemTimeNs = sysTimeNs
         asioReportedRate = timeInfo.sampleRate
         asioSpeed = timeInfo.speed
-        asioFlags = CInt(timeInfo.flags)
+        asioFlags = timeInfo.flags
 
         ' Capture transition timestamps for SampleRateChanged (bit 4) and
         ' ClockSourceChanged (bit 5). The service compares against UtcNow.
@@ -293,16 +293,16 @@ Public Class ccAsioOut
             'need to clear silence tracking buffers
             For i As Integer = 0 To AsioClear.Count - 1
                 Dim silence As Single() = New Single(e.SamplesPerBuffer - 1) {}
-                Dim obj As AsioClearObject = AsioClear.Dequeue()
-                ' Silence is written as 32-bit floats to the pair at obj.index and obj.index + 1,
+                Dim clearRequest As AsioClearObject = AsioClear.Dequeue()
+                ' Silence is written as 32-bit floats to the pair at index and index + 1 of the request,
                 ' one Single per sample.
-                System.Runtime.InteropServices.Marshal.Copy(silence, 0, e.OutputBuffers(obj.index), silence.Length)
-                System.Runtime.InteropServices.Marshal.Copy(silence, 0, e.OutputBuffers(obj.index + 1), silence.Length)
+                System.Runtime.InteropServices.Marshal.Copy(silence, 0, e.OutputBuffers(clearRequest.index), silence.Length)
+                System.Runtime.InteropServices.Marshal.Copy(silence, 0, e.OutputBuffers(clearRequest.index + 1), silence.Length)
                 ' An entry stays queued until it reports expired, so its channel pair is zeroed on
                 ' every callback until then.
-                If Not obj.expired Then
-                    obj.IncrementCount()
-                    AsioClear.Enqueue(obj)
+                If Not clearRequest.expired Then
+                    clearRequest.IncrementCount()
+                    AsioClear.Enqueue(clearRequest)
                 End If
             Next
         End SyncLock
