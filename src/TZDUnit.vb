@@ -169,7 +169,7 @@ Partial Public Class TZDUnit
 
     ''' <summary>
     ''' Sets the delay in force with DST offset offset; False when the base would be negative or the
-    ''' ring cannot hold it (bufferSize ≥ delay + 30 s: 20 s prefetch + 10 s unflushed, audio.md §2).
+    ''' ring cannot hold it (bufferSize ≥ delay + 30 s: 20 s prefetch + 10 s unflushed).
     ''' </summary>
     Private Function SetDelay(value As TimeSpan, offset As TimeSpan) As Boolean
         Dim base As TimeSpan = value - offset
@@ -221,7 +221,7 @@ Partial Public Class TZDUnit
     '--- audio path
 
     ''' <summary>
-    ''' Sets the store to play delay behind the writer (audio.md §2 steps 3, 4 and 7). Callers hold the units lock.
+    ''' Sets the store to play delay behind the writer. Callers hold the units lock.
     ''' </summary>
     Private Sub ApplyDelay(delay As TimeSpan)
         SetDistance(CLng(Math.Round(delay.TotalSeconds * _globalWaveFormat.SampleRate)))
