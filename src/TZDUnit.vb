@@ -259,21 +259,21 @@ Partial Public Class TZDUnit
     Private Sub MeasureLevels(buffer As Byte(), count As Integer, ByRef left As Integer, ByRef right As Integer)
         Dim wf = _globalWaveFormat
         Dim peakL As Double = 0, peakR As Double = 0
-        Dim step1 As Integer = wf.BlockAlign
-        Dim bytesPer As Integer = wf.BitsPerSample \ 8
+        Dim blockAlign As Integer = wf.BlockAlign
+        Dim bytesPerSample As Integer = wf.BitsPerSample \ 8
         Dim i As Integer = 0
-        While i + step1 <= count
+        While i + blockAlign <= count
             Dim l As Double, r As Double
             If wf.Encoding = WaveFormatEncoding.IeeeFloat Then
                 l = BitConverter.ToSingle(buffer, i)
-                r = If(wf.Channels > 1, BitConverter.ToSingle(buffer, i + bytesPer), l)
+                r = If(wf.Channels > 1, BitConverter.ToSingle(buffer, i + bytesPerSample), l)
             Else
                 l = BitConverter.ToInt16(buffer, i) / 32768.0R
-                r = If(wf.Channels > 1, BitConverter.ToInt16(buffer, i + bytesPer) / 32768.0R, l)
+                r = If(wf.Channels > 1, BitConverter.ToInt16(buffer, i + bytesPerSample) / 32768.0R, l)
             End If
             peakL = Math.Max(peakL, Math.Abs(l))
             peakR = Math.Max(peakR, Math.Abs(r))
-            i += step1
+            i += blockAlign
         End While
         left = ToDb(peakL)
         right = ToDb(peakR)
@@ -308,8 +308,8 @@ Partial Public Class TZDUnit
             End If
             Dim tmp As Byte() = buffer
             If offset <> 0 Then tmp = New Byte(count - 1) {}
-            Dim n As Integer = CType(db, IWaveProvider).Read(tmp, 0, count)
-            If n < count Then Array.Clear(tmp, n, count - n)
+            Dim bytesRead As Integer = CType(db, IWaveProvider).Read(tmp, 0, count)
+            If bytesRead < count Then Array.Clear(tmp, bytesRead, count - bytesRead)
             If offset <> 0 Then System.Buffer.BlockCopy(tmp, 0, buffer, offset, count)
             unit.MeasureLevels(tmp, count, unit.outLeftDB, unit.outRightDB)
             unit.RaiseDelayedAudio(tmp, count)
@@ -357,10 +357,10 @@ Partial Public Class TZDUnit
         Dim inside As Boolean = If(startUtc <= endUtc, now >= startUtc AndAlso now < endUtc, now >= startUtc OrElse now < endUtc)
         Dim off As TimeSpan = ParseOffset(If(inside, dst.StartOffset, dst.EndOffset))
         SetDelay(DelayTime + off, off)
-        For Each t In {New KeyValuePair(Of DateTime, String)(startUtc, dst.StartOffset), New KeyValuePair(Of DateTime, String)(endUtc, dst.EndOffset)}
-            If t.Key > now Then
-                Dim cmd As New CommandList(CommandList.CommandType.TZD, New tzddata With {.offset = t.Value}, Nothing, 0)
-                cmd.UpdateExecutionTime(DateTime.SpecifyKind(t.Key, DateTimeKind.Utc).ToLocalTime.ToString("s"), TimeSpan.Zero)
+        For Each transition In {New KeyValuePair(Of DateTime, String)(startUtc, dst.StartOffset), New KeyValuePair(Of DateTime, String)(endUtc, dst.EndOffset)}
+            If transition.Key > now Then
+                Dim cmd As New CommandList(CommandList.CommandType.TZD, New tzddata With {.offset = transition.Value}, Nothing, 0)
+                cmd.UpdateExecutionTime(DateTime.SpecifyKind(transition.Key, DateTimeKind.Utc).ToLocalTime.ToString("s"), TimeSpan.Zero)
                 SyncLock commandQueue
                     commandQueue.Add(cmd)
                 End SyncLock
@@ -435,9 +435,9 @@ Partial Public Class TZDUnit
         If list Is Nothing OrElse String.IsNullOrEmpty(id) Then Return If(id, "")
         Dim byName = list.Find(Function(x) x.FriendlyName = id)
         If byName IsNot Nothing Then Return byName.FriendlyName
-        Dim n As Integer
-        If Integer.TryParse(id, n) Then
-            Dim byId = list.Find(Function(x) x.ID = n)
+        Dim number As Integer
+        If Integer.TryParse(id, number) Then
+            Dim byId = list.Find(Function(x) x.ID = number)
             If byId IsNot Nothing Then Return byId.FriendlyName
         End If
         Return id
@@ -456,10 +456,10 @@ Partial Public Class TZDUnit
     End Sub
 
     Private Shared Function DeviceIndex(list As List(Of WaveOutOptions), id As String) As Integer
-        Dim n As Integer
-        If Integer.TryParse(id, n) Then Return n
-        Dim d = list?.Find(Function(x) x.FriendlyName = id)
-        Return If(d Is Nothing, 0, d.ID)
+        Dim number As Integer
+        If Integer.TryParse(id, number) Then Return number
+        Dim device = list?.Find(Function(x) x.FriendlyName = id)
+        Return If(device Is Nothing, 0, device.ID)
     End Function
 
     Public Sub StopDelayUnit()
@@ -526,36 +526,36 @@ Partial Public Class TZDUnit
     ''' </summary>
     Public Sub UpdateDriftServo()
         If parent Is Nothing OrElse parent._asioout Is Nothing OrElse delayBuffer Is Nothing Then Return
-        Dim a As ccAsioOut = parent._asioout
-        Dim rate As Double = a.asioDerivedRate
+        Dim asio As ccAsioOut = parent._asioout
+        Dim rate As Double = asio.asioDerivedRate
         Dim now As DateTime = DateTime.UtcNow
         Dim nominal As Integer = _globalWaveFormat.SampleRate
         ' Hold: no fresh measurement, a rate/clock change in the last 5 s, or a rate no clock drift explains.
-        If rate <= 0 OrElse (now - a.asioLastDerivedAt).TotalSeconds > 5 OrElse
-           (now - a.asioSampleRateChangeUtc).TotalSeconds < 5 OrElse (now - a.asioClockSourceChangeUtc).TotalSeconds < 5 OrElse
+        If rate <= 0 OrElse (now - asio.asioLastDerivedAt).TotalSeconds > 5 OrElse
+           (now - asio.asioSampleRateChangeUtc).TotalSeconds < 5 OrElse (now - asio.asioClockSourceChangeUtc).TotalSeconds < 5 OrElse
            Math.Abs(rate - nominal) > nominal * 0.01 Then
             _anchorPos = -1
             Return
         End If
         ' The rate that counts is the long-run one (frames per wall second since an anchor): one 1 s
         ' window jitters with the callback timing. Act only after observing at least max(30 s, delay).
-        If _anchorPos < 0 OrElse a.asioSamplePos < _anchorPos OrElse a.asioSystemTimeNs <= _anchorNs Then
-            _anchorPos = a.asioSamplePos
-            _anchorNs = a.asioSystemTimeNs
+        If _anchorPos < 0 OrElse asio.asioSamplePos < _anchorPos OrElse asio.asioSystemTimeNs <= _anchorNs Then
+            _anchorPos = asio.asioSamplePos
+            _anchorNs = asio.asioSystemTimeNs
             Return
         End If
-        Dim elapsed As Double = (a.asioSystemTimeNs - _anchorNs) / 1000000000.0R
+        Dim elapsed As Double = (asio.asioSystemTimeNs - _anchorNs) / 1000000000.0R
         If elapsed < Math.Max(30, DelayTime.TotalSeconds) Then Return
-        rate = (a.asioSamplePos - _anchorPos) / elapsed
+        rate = (asio.asioSamplePos - _anchorPos) / elapsed
         Dim target As Long = CLng(Math.Round(DelayTime.TotalSeconds * rate))
         Dim correction As Long = target - _appliedFrames
         If Math.Abs(correction) > _bufferFrames Then
             SetDistance(target)
-            RaiseEvent BroadcastPllMessage(PllMessage(rate, correction, a.asioSamplePos))
+            RaiseEvent BroadcastPllMessage(PllMessage(rate, correction, asio.asioSamplePos))
             If Math.Abs(correction) > nominal Then SendCatchupMail(correction / CDbl(nominal))
         ElseIf (now - _lastPll).TotalSeconds >= 1 Then
             _lastPll = now
-            RaiseEvent BroadcastPllMessage(PllMessage(rate, correction, a.asioSamplePos))
+            RaiseEvent BroadcastPllMessage(PllMessage(rate, correction, asio.asioSamplePos))
         End If
     End Sub
 
