@@ -552,7 +552,7 @@ Partial Public Class TZDUnit
         If Math.Abs(correction) > _bufferFrames Then
             SetDistance(target)
             RaiseEvent BroadcastPllMessage(PllMessage(rate, correction, asio.asioSamplePos))
-            If Math.Abs(correction) > nominal Then SendCatchupMail(correction / CDbl(nominal))
+            If Math.Abs(correction) > nominal Then SendCatchupMail(correction / nominal)
         ElseIf (now - _lastPll).TotalSeconds >= 1 Then
             _lastPll = now
             RaiseEvent BroadcastPllMessage(PllMessage(rate, correction, asio.asioSamplePos))
