@@ -112,10 +112,10 @@ Partial Public Class TZDUnit
         Return False
     End Function
 
-    ''' <summary>A controlid not used in list: one above the highest, 1 for an empty list.</summary>
-    Public Function GetNextIDUDP(list As List(Of dataChannel)) As Integer
+    ''' <summary>A controlid not used in channels: one above the highest, 1 for an empty list.</summary>
+    Public Function GetNextIDUDP(channels As List(Of dataChannel)) As Integer
         Dim highest As Integer = 0
-        For Each channel As dataChannel In list
+        For Each channel As dataChannel In channels
             highest = Math.Max(highest, channel.controlid)
         Next
         Return highest + 1
