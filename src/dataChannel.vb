@@ -117,7 +117,7 @@ Public Class dataChannel
 
     End Sub
 
-    Public Sub renmoveSend(send As dChannelSend)
+    Public Sub removeSend(send As dChannelSend)
         If senders.Contains(send) Then
             send.disconnect()
             senders.Remove(send)
