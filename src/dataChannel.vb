@@ -48,8 +48,8 @@ Public Class dataChannel
         Me.log = log4net.LogManager.GetLogger("DataPortAppender" & id)
         log4net.Config.BasicConfigurator.Configure()
         Logger4net.SetLevel("DataPortAppender" & id, "INFO")
-        Dim dplogger As log4net.Appender.IAppender = Logger4net.CreateFileAppender("DataPortAppender_" & id, AppDomain.CurrentDomain.BaseDirectory & "\logs\dataports\Delay_" & TZDunit.playerid & "\rxdataserver.log")
-        Logger4net.AddAppender2(Me.log, dplogger)
+        Dim appender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("DataPortAppender_" & id, AppDomain.CurrentDomain.BaseDirectory & "\logs\dataports\Delay_" & TZDunit.playerid & "\rxdataserver.log")
+        Logger4net.AddAppender2(Me.log, appender)
 
     End Sub
 
