@@ -16,8 +16,8 @@ Public Class CommandList
     Private _delaytime As Integer = 0
     Private _shortdatastring As String = ""
     Public returnhandle 'the TCP/UDP/WS connection that the reply should be sent too
-    Sub UpdateReturnHandle(ByVal t)
-        Me.returnhandle = t
+    Sub UpdateReturnHandle(ByVal handle)
+        Me.returnhandle = handle
     End Sub
     Sub New(ByVal datatype As CommandType, ByVal data As Object, ByVal returnhandle As Object, ByVal delaytime As Integer)
         ' Arrival times are set before DelayTime because its setter derives the scheduled times
@@ -40,18 +40,18 @@ Public Class CommandList
             _shortdatastring = System.Text.Encoding.UTF8.GetString(shortbytes)
         End If
     End Sub
-    Sub UpdateData(ByVal t As Object, datatype As CommandType)
-        Me.data = t
+    Sub UpdateData(ByVal newData As Object, datatype As CommandType)
+        Me.data = newData
         ' The short display text is rebuilt only for TCP, UDP and DATACLIENT payloads.
         If datatype = CommandList.CommandType.TCP Or datatype = CommandList.CommandType.UDP Then
-            Dim length As Integer = Math.Min(t.length, 10)
+            Dim length As Integer = Math.Min(newData.length, 10)
             Dim shortbytes(10) As Byte
-            Array.Copy(t.data, shortbytes, length)
+            Array.Copy(newData.data, shortbytes, length)
             _shortdatastring = System.Text.Encoding.UTF8.GetString(shortbytes)
         ElseIf datatype = CommandList.CommandType.DATACLIENT Then
-            Dim length As Integer = Math.Min(t.length, 10)
+            Dim length As Integer = Math.Min(newData.length, 10)
             Dim shortbytes(10) As Byte
-            Array.Copy(t.data, shortbytes, length)
+            Array.Copy(newData.data, shortbytes, length)
             _shortdatastring = System.Text.Encoding.UTF8.GetString(shortbytes)
         End If
     End Sub
