@@ -62,7 +62,7 @@ Public Class CommandList
     ''' </summary>
     Sub UpdateExecutionTime(ByVal time As String, offset As TimeSpan)
         If datatype = CommandList.CommandType.TZD Then
-            offset = New TimeSpan(0, 0, 0, 0)
+            offset = TimeSpan.Zero
         End If
         Dim localspecificTimeWithOutOffset As Date = Date.Parse(time)
         Dim localspecificTimeInOtherWithOffset As Date = localspecificTimeWithOutOffset.Subtract(offset)
