@@ -259,18 +259,18 @@ Public Class dstTime
     ''' </summary>
     Public Function getDateTime() As DateTime
 
-        Dim dt As DateTime = FindDay(DateTime.Now.Year, month, day, interval)
+        Dim occurrenceDate As DateTime = FindDay(DateTime.Now.Year, month, day, interval)
         ' "H:m" accepts "2:00" or "02:00" but not seconds. Any other format throws
         ' FormatException.
-        Dim d1 As DateTime = DateTime.ParseExact(timestring, "H:m", Nothing)
-        Dim DateTimeOfOccurance As New DateTime(dt.Year, dt.Month, dt.Day, d1.Hour, d1.Minute, 0)
+        Dim clockTime As DateTime = DateTime.ParseExact(timestring, "H:m", Nothing)
+        Dim DateTimeOfOccurance As New DateTime(occurrenceDate.Year, occurrenceDate.Month, occurrenceDate.Day, clockTime.Hour, clockTime.Minute, 0)
         Return DateTimeOfOccurance
 
     End Function
     Public Function getDateTimeUTC() As DateTime
 
-        Dim dt As DateTime = FindDay(DateTime.Now.Year, month, day, interval)
-        Dim d1 As DateTime = DateTime.ParseExact(timestring, "H:m", Nothing)
+        Dim occurrenceDate As DateTime = FindDay(DateTime.Now.Year, month, day, interval)
+        Dim clockTime As DateTime = DateTime.ParseExact(timestring, "H:m", Nothing)
         Dim timeToAdd As New TimeSpan
 
         ' Local time minus the offset gives UTC. For example, "+02:00" turns 03:00 into 01:00.
@@ -284,7 +284,7 @@ Public Class dstTime
         End If
 
 
-        Dim DateTimeOfOccurance As New DateTime(dt.Year, dt.Month, dt.Day, d1.Hour, d1.Minute, 0)
+        Dim DateTimeOfOccurance As New DateTime(occurrenceDate.Year, occurrenceDate.Month, occurrenceDate.Day, clockTime.Hour, clockTime.Minute, 0)
 
 
         Return DateTimeOfOccurance.Add(timeToAdd)
@@ -297,8 +297,8 @@ Public Class dstTime
     ''' </summary>
     Public Function TestDateTime(_month, _day, _interval, _timestring) As String
         Try
-            Dim dt As DateTime = FindDay(DateTime.Now.Year, _month, _day, _interval)
-            Dim d1 As DateTime = DateTime.ParseExact(_timestring, "H:m", Nothing)
+            Dim occurrenceDate As DateTime = FindDay(DateTime.Now.Year, _month, _day, _interval)
+            Dim clockTime As DateTime = DateTime.ParseExact(_timestring, "H:m", Nothing)
         Catch ex As Exception
             Return ex.Message.ToString
         End Try
@@ -315,12 +315,12 @@ Public Class dstTime
         End If
 
 
-        Dim dt As New DateTime(year, month, 1)
+        Dim firstOfMonth As New DateTime(year, month, 1)
 
 
         ' Suppose the month starts on a Friday (5) and Sunday (0) is wanted. Then iAdd = -5 + 7 =
         ' 2, the first Sunday is day 3, and the second is day 10.
-        Dim iAdd As Integer = CInt(Day) - CInt(dt.DayOfWeek)
+        Dim iAdd As Integer = CInt(Day) - CInt(firstOfMonth.DayOfWeek)
         If iAdd < 0 Then iAdd += 7
 
 
@@ -328,7 +328,7 @@ Public Class dstTime
 
 
         ' A fifth occurrence throws in months that contain only four of that weekday.
-        If iDay > (dt.AddMonths(1) - dt).Days Then
+        If iDay > (firstOfMonth.AddMonths(1) - firstOfMonth).Days Then
             Throw New Exception(String.Format("No {0} occurance(s) of {1} in the required month", occurance, Day.ToString()))
         End If
 
