@@ -263,8 +263,7 @@ Public Class dstTime
         ' "H:m" accepts "2:00" or "02:00" but not seconds. Any other format throws
         ' FormatException.
         Dim clockTime As DateTime = DateTime.ParseExact(timestring, "H:m", Nothing)
-        Dim DateTimeOfOccurance As New DateTime(occurrenceDate.Year, occurrenceDate.Month, occurrenceDate.Day, clockTime.Hour, clockTime.Minute, 0)
-        Return DateTimeOfOccurance
+        Return New DateTime(occurrenceDate.Year, occurrenceDate.Month, occurrenceDate.Day, clockTime.Hour, clockTime.Minute, 0)
 
     End Function
     Public Function getDateTimeUTC() As DateTime
