@@ -64,10 +64,10 @@ Public Class CommandList
         If datatype = CommandList.CommandType.TZD Then
             offset = TimeSpan.Zero
         End If
-        Dim localspecificTimeWithOutOffset As Date = Date.Parse(time)
-        Dim localspecificTimeInOtherWithOffset As Date = localspecificTimeWithOutOffset.Subtract(offset)
-        Me.localtime = localspecificTimeInOtherWithOffset
-        Me.scheduledlocaltime = localspecificTimeWithOutOffset
+        Dim scheduledLocal As Date = Date.Parse(time)
+        Dim arrivalLocal As Date = scheduledLocal.Subtract(offset)
+        Me.localtime = arrivalLocal
+        Me.scheduledlocaltime = scheduledLocal
         ' ToUniversalTime treats the Unspecified kind from Date.Parse as local time.
         Me.utctime = Me.localtime.ToUniversalTime
         Me.scheduledutctime = Me.scheduledlocaltime.ToUniversalTime
