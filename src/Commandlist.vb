@@ -114,7 +114,7 @@ Public Class CommandList
 
     ReadOnly Property DataString
         Get
-            Dim dataprocess
+            Dim displayText
             Select Case datatype
                 Case CommandType.AXIA
                     ' All three console types name their control through AxiaControl.ControlType.
@@ -126,7 +126,7 @@ Public Class CommandList
                         Case 11, 12, 13, 14, 15, 16, 17, 18, 19, 20
                             eq = " -" & Chr(data.type)
                     End Select
-                    dataprocess = commandtypetext & eq
+                    displayText = commandtypetext & eq
                 Case CommandType.WS
                     Dim commandtypetext As String = [Enum].GetName(GetType(AxiaControl.ControlType), data.wscontrol)
                     Dim eq As String = ""
@@ -135,7 +135,7 @@ Public Class CommandList
                         Case 11, 12, 13, 14, 15, 16, 17, 18, 19, 20
                             eq = " -" & If(data.type.ToString.ToLower = "true", "1", "0")
                     End Select
-                    dataprocess = commandtypetext & eq
+                    displayText = commandtypetext & eq
                 Case CommandType.EMBER
                     Dim commandtypetext As String = [Enum].GetName(GetType(AxiaControl.ControlType), data.emberpluscontrol)
                     Dim eq As String = ""
@@ -145,55 +145,55 @@ Public Class CommandList
                             ' Only a type of "76" shows True.
                             eq = " -" & If(data.type = "76", "True", "False")
                     End Select
-                    dataprocess = commandtypetext & eq
+                    displayText = commandtypetext & eq
                 Case CommandType.TCP
                     If ShortDataString IsNot Nothing Then
                         ' Holds at most the first 10 bytes; "..." is appended whatever the real
                         ' length.
-                        dataprocess = ShortDataString.ToString.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n") & "..."
+                        displayText = ShortDataString.ToString.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n") & "..."
                     Else
-                        dataprocess = "..."
+                        displayText = "..."
                     End If
                 Case CommandType.UDP
                     If ShortDataString IsNot Nothing Then
-                        dataprocess = ShortDataString.ToString.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n") & "..."
+                        displayText = ShortDataString.ToString.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n") & "..."
                     Else
-                        dataprocess = "..."
+                        displayText = "..."
                     End If
                 Case CommandType.DATACLIENT
                     If ShortDataString IsNot Nothing Then
-                        dataprocess = ShortDataString.ToString.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n") & "..."
+                        displayText = ShortDataString.ToString.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n") & "..."
                     Else
-                        dataprocess = "..."
+                        displayText = "..."
                     End If
                 Case CommandType.TZD
-                    dataprocess = data.offset
+                    displayText = data.offset
             End Select
-            Return dataprocess
+            Return displayText
         End Get
     End Property
     ReadOnly Property DataTypeString
         Get
-            Dim dataprocess
+            Dim displayText
             Select Case datatype
                 Case CommandType.AXIA
-                    dataprocess = [Enum].GetName(GetType(CommandType), datatype)
+                    displayText = [Enum].GetName(GetType(CommandType), datatype)
                 Case CommandType.TCP
                     ' TCP shows the handle's port, UDP its _RXPORT and DATACLIENT its name, so
                     ' returnhandle must carry that member.
-                    dataprocess = [Enum].GetName(GetType(CommandType), datatype) & " " & returnhandle.port
+                    displayText = [Enum].GetName(GetType(CommandType), datatype) & " " & returnhandle.port
                 Case CommandType.UDP
-                    dataprocess = [Enum].GetName(GetType(CommandType), datatype) & " " & returnhandle._RXPORT
+                    displayText = [Enum].GetName(GetType(CommandType), datatype) & " " & returnhandle._RXPORT
                 Case CommandType.DATACLIENT
-                    dataprocess = [Enum].GetName(GetType(CommandType), datatype) & " " & returnhandle.name
+                    displayText = [Enum].GetName(GetType(CommandType), datatype) & " " & returnhandle.name
                 Case CommandType.TZD
-                    dataprocess = "DelayChange"
+                    displayText = "DelayChange"
                 Case CommandType.WS
-                    dataprocess = "WheatStone"
+                    displayText = "WheatStone"
                 Case CommandType.EMBER
-                    dataprocess = "Ember+"
+                    displayText = "Ember+"
             End Select
-            Return dataprocess
+            Return displayText
         End Get
     End Property
 
