@@ -183,8 +183,8 @@ Public Class tcpDataClient
         ' Incoming data arrives as a string and is re-encoded as UTF-8 bytes. The length
         ' argument is the event's byte count, which dataChannel.dataReceived does not use; it
         ' reads the array's own length.
-        AddHandler tcpCtx.DataReceived, Sub(s, e, f)
-                                            RaiseEvent dChannelReceive_dataReceived(Encoding.UTF8.GetBytes(e), f)
+        AddHandler tcpCtx.DataReceived, Sub(sender, text, count)
+                                            RaiseEvent dChannelReceive_dataReceived(Encoding.UTF8.GetBytes(text), count)
                                         End Sub
         tcpCtx.Connect()
     End Sub
@@ -210,7 +210,7 @@ Public Class tcpDataClient
         End If
     End Sub
 
-    Public Sub SocketError(sender As String, sen As TCPConnection)
+    Public Sub SocketError(message As String, sender As TCPConnection)
         isConnected = False
         If Not closeDown Then
             Execute(AddressOf StartConnect, 15000)

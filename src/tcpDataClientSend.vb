@@ -216,7 +216,7 @@ Public Class tcpDataClientSend
         End If
     End Sub
 
-    Public Sub SocketError(sender As String, sen As TCPConnection)
+    Public Sub SocketError(message As String, sender As TCPConnection)
         isConnected = False
         If Not closeDown Then
             Execute(AddressOf StartConnect, 15000)
