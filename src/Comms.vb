@@ -87,16 +87,16 @@ Imports Newtonsoft.Json.Linq
                     ' Only the bytes actually read are passed on. For example, a 12-byte
                     ' message gives a 12-element array, and the shared buffer is free for the
                     ' next read.
-                    Dim data2(bytesRead - 1) As Byte
-                    Array.Copy(data, data2, bytesRead)
-                    Dim theServeripAddress As IPEndPoint = CType(_client.Client.LocalEndPoint, IPEndPoint)
-                    Dim TCPconnectedip As String = theServeripAddress.Address.ToString()
-                    Dim address As IPAddress = IPAddress.Parse(TCPconnectedip)
+                    Dim received(bytesRead - 1) As Byte
+                    Array.Copy(data, received, bytesRead)
+                    Dim localEndPoint As IPEndPoint = CType(_client.Client.LocalEndPoint, IPEndPoint)
+                    Dim localIP As String = localEndPoint.Address.ToString()
+                    Dim localAddress As IPAddress = IPAddress.Parse(localIP)
 
                     If Me.log IsNot Nothing Then
-                        log.Info("[TCP RX]:" & _client.Client.RemoteEndPoint.ToString & " - " & System.Text.Encoding.UTF8.GetString(Helpers.ConvertNonAscii(data2), 0, bytesRead))
+                        log.Info("[TCP RX]:" & _client.Client.RemoteEndPoint.ToString & " - " & System.Text.Encoding.UTF8.GetString(Helpers.ConvertNonAscii(received), 0, bytesRead))
                     End If
-                    RaiseEvent dataReceived(data2, bytesRead)
+                    RaiseEvent dataReceived(received, bytesRead)
                 Catch ex As Exception
                 End Try
 
@@ -118,17 +118,17 @@ Imports Newtonsoft.Json.Linq
 
     Public Sub SendMessage(ByVal message As String)
         Try
-            Dim str As NetworkStream
+            Dim stream As NetworkStream
             Dim data() As Byte
 
             SyncLock _client.GetStream
-                str = _client.GetStream
+                stream = _client.GetStream
                 ' ASCII encoding turns any character above 127 into "?".
                 data = System.Text.Encoding.ASCII.GetBytes(message)
                 If _client.Connected Then
                     If Not log Is Nothing Then log.Info("[TCP TX] - " & _client.Client.RemoteEndPoint.ToString & " - " & System.Text.Encoding.UTF8.GetString(Helpers.ConvertNonAscii(data), 0, data.Length))
-                    str.Write(data, 0, data.Length)
-                    str.Flush()
+                    stream.Write(data, 0, data.Length)
+                    stream.Flush()
                 End If
             End SyncLock
         Catch ex As Exception
@@ -139,11 +139,11 @@ Imports Newtonsoft.Json.Linq
     Public Sub purgeConnectedClients()
         SyncLock AllConnectedClientList
             For I = 0 To AllConnectedClientList.Count - 1
-                Dim atcpclientserver = AllConnectedClientList(I)
+                Dim client = AllConnectedClientList(I)
                 ' A failure closing one client does not stop the others from being closed.
                 Try
-                    atcpclientserver._client.Close()
-                    AllConnectedClients.Remove(atcpclientserver._clientIP)
+                    client._client.Close()
+                    AllConnectedClients.Remove(client._clientIP)
                 Catch ex As Exception
 
                 End Try
@@ -457,11 +457,11 @@ End Class
 #End Region
 
     Private Sub InsertTickHandlerData(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim timerdataobj As InsertTimerData = sender
-        SendMsg(timerdataobj.msg & vbCrLf)
+        Dim timer As InsertTimerData = sender
+        SendMsg(timer.msg & vbCrLf)
 
         ' Each InsertTimerData sends its message once and then disposes itself.
-        timerdataobj.Dispose()
+        timer.Dispose()
 
     End Sub
 
