@@ -32,10 +32,10 @@ Public Class tcpControl
     Public port As Integer
     Public EPLicence As Licence
     Public datalogger, log As ILog
-    Sub New(ByVal client As TcpClient, ByVal form As List(Of TZDUnit), ByVal port As Integer, ByVal log As ILog)
+    Sub New(ByVal client As TcpClient, ByVal units As List(Of TZDUnit), ByVal port As Integer, ByVal log As ILog)
         id = Guid.NewGuid().ToString()
         Me.port = port
-        Me.TZDUnits = form
+        Me.TZDUnits = units
         Me.log = log
         _client = client
         _clientIP = client.Client.RemoteEndPoint.ToString

@@ -28,14 +28,14 @@ Public Class tcpDataClientReceive
     <Newtonsoft.Json.JsonIgnore()>
         Public TZDunit As TZDUnit
 
-    Public Sub New(rxport As Integer, form As TZDUnit, controlid As Integer, Optional id As String = "")
+    Public Sub New(rxport As Integer, unit As TZDUnit, controlid As Integer, Optional id As String = "")
         If (id = "") Then
             Me.id = System.Guid.NewGuid.ToString
         Else
             Me.id = id
         End If
         Me._rxport = rxport
-        Me.TZDunit = form
+        Me.TZDunit = unit
         Me.controlid = controlid
         listener = New System.Net.Sockets.TcpListener(System.Net.IPAddress.Any, rxport)
         log = log4net.LogManager.GetLogger("TCPClientAppender" & Me.id)

@@ -22,9 +22,9 @@ Public Class tcpServer
     Public Event WebsocketSend(Str As String)
     Public Event RestartService()
 
-    Public Sub New(Port As Integer, Form As List(Of TZDUnit))
+    Public Sub New(Port As Integer, Units As List(Of TZDUnit))
         Me.Port = Port
-        Me.DelayUnits = Form
+        Me.DelayUnits = Units
         Log = log4net.LogManager.GetLogger("TCPControlAppender" & Id)
         log4net.Config.BasicConfigurator.Configure()
         Logger4net.SetLevel("TCPControlAppender" & Id, "INFO")
@@ -176,10 +176,10 @@ End Class
 
     End Sub
 
-    Public Sub New(client As TcpClient, form As TZDUnit, port As Integer, log As log4net.ILog)
+    Public Sub New(client As TcpClient, unit As TZDUnit, port As Integer, log As log4net.ILog)
 
         MyBase.New
-        Me.TZDUnit = form
+        Me.TZDUnit = unit
         Me.log = log
         _client = client
         _clientIP = client.Client.RemoteEndPoint.ToString
