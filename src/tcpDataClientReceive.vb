@@ -41,8 +41,8 @@ Public Class tcpDataClientReceive
         log = log4net.LogManager.GetLogger("TCPClientAppender" & Me.id)
         log4net.Config.BasicConfigurator.Configure()
         Logger4net.SetLevel("TCPClientAppender" & Me.id, "INFO")
-        Dim app As log4net.Appender.IAppender = Logger4net.CreateFileAppender("TCPClientAppender_" & Me.id, AppDomain.CurrentDomain.BaseDirectory & "\logs\tcp\tcpclientdataserver.log")
-        Logger4net.AddAppender2(log, app)
+        Dim appender As log4net.Appender.IAppender = Logger4net.CreateFileAppender("TCPClientAppender_" & Me.id, AppDomain.CurrentDomain.BaseDirectory & "\logs\tcp\tcpclientdataserver.log")
+        Logger4net.AddAppender2(log, appender)
 
     End Sub
 
@@ -122,9 +122,9 @@ Public Class tcpDataClientReceive
 
             listener.Start()
             While True
-                Dim tcpclient As New tcpClientServer(listener.AcceptTcpClient(), rxport, log)
-                AddHandler tcpclient.dataReceived, AddressOf processMessage
-                connectedclients.Add(tcpclient)
+                Dim client As New tcpClientServer(listener.AcceptTcpClient(), rxport, log)
+                AddHandler client.dataReceived, AddressOf processMessage
+                connectedclients.Add(client)
             End While
         Catch ex As Exception
 

@@ -202,9 +202,9 @@ Public Class tcpDataReceive
             While True
                 ' Each client's messages are raised again as this object's dataReceived; the
                 ' handlers are never removed.
-                Dim tcpclient As New tcpClientServer(listener.AcceptTcpClient(), port, New tcpClientServer.dataReceivedEventHandler(
+                Dim client As New tcpClientServer(listener.AcceptTcpClient(), port, New tcpClientServer.dataReceivedEventHandler(
                                 Sub(data, length) RaiseEvent dataReceived(data, length)))
-                connectedclients.Add(tcpclient)
+                connectedclients.Add(client)
             End While
         Catch ex As Exception
 

@@ -42,16 +42,16 @@ Public Class udpDataReceive
     ''' </summary>
     Public Sub OnUdpData(result As IAsyncResult)
         Try
-            Dim b As UdpClient
-            b = TryCast(result.AsyncState, UdpClient)
+            Dim socket As UdpClient
+            socket = TryCast(result.AsyncState, UdpClient)
             Dim remote As IPEndPoint = New IPEndPoint(0, 0)
-            Dim content As Byte() = b.EndReceive(result, remote)
+            Dim content As Byte() = socket.EndReceive(result, remote)
             If isPermitted(remote.Address) Then
                 RaiseEvent dataReceived(content, content.Length)
             End If
             ' Re-arming after each datagram keeps one receive pending. A datagram that fails
             ' the access list still reaches this line.
-            b.BeginReceive(New AsyncCallback(AddressOf OnUdpData), b)
+            socket.BeginReceive(New AsyncCallback(AddressOf OnUdpData), socket)
         Catch ex As Exception
             ' A failed receive or a handler that throws does not stop reception; only a closed
             ' socket does, since BeginReceive then throws too.
