@@ -10,8 +10,8 @@ Public Class tcpdata
     ''' </summary>
     Sub New(ByVal data As Byte())
         Me.data = data
-        Dim props As String = System.Text.Encoding.UTF8.GetString(data)
-        datastring = props.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n")
+        Dim text As String = System.Text.Encoding.UTF8.GetString(data)
+        datastring = text.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n")
     End Sub
 
     Sub New(ByVal data As String)
@@ -20,8 +20,8 @@ Public Class tcpdata
         ' Counts characters after unescaping, not UTF-8 bytes.
         Me.length = data.Length
         Me.data = System.Text.Encoding.UTF8.GetBytes(data)
-        Dim props As String = System.Text.Encoding.UTF8.GetString(Me.data)
-        datastring = props.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n")
+        Dim text As String = System.Text.Encoding.UTF8.GetString(Me.data)
+        datastring = text.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n")
     End Sub
 
     Sub New()

@@ -9,8 +9,8 @@ Public Class udpdata
     ''' </summary>
     Sub New(ByVal data As Byte())
         Me.data = data
-        Dim props As String = System.Text.Encoding.UTF8.GetString(data)
-        datastring = props.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n")
+        Dim text As String = System.Text.Encoding.UTF8.GetString(data)
+        datastring = text.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n")
     End Sub
 
     Sub New(ByVal data As String)
@@ -19,8 +19,8 @@ Public Class udpdata
         data = data.Replace("\r", vbCr).Replace("\n", vbLf).Replace("\t", vbTab)
         Me.length = System.Text.Encoding.UTF8.GetByteCount(data)
         Me.data = System.Text.Encoding.UTF8.GetBytes(data)
-        Dim props As String = System.Text.Encoding.UTF8.GetString(Me.data)
-        datastring = props.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n")
+        Dim text As String = System.Text.Encoding.UTF8.GetString(Me.data)
+        datastring = text.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r").Replace(vbLf, "\n")
     End Sub
 
     Sub New()
