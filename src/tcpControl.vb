@@ -84,19 +84,19 @@ Public Class tcpControl
                     RaiseEvent whodiscon(Me.whoDisconnected)
                     Exit Sub
                 End If
-                Dim str As String() = Split(pending & Encoding.UTF8.GetString(data, 0, rec), vbCrLf)
+                Dim lines As String() = Split(pending & Encoding.UTF8.GetString(data, 0, rec), vbCrLf)
                 ' A last line not yet ended (by CRLF or LF) waits for the read that ends it.
-                pending = If(str(str.Length - 1).EndsWith(vbLf, StringComparison.Ordinal), "", str(str.Length - 1))
-                If pending <> "" Then str(str.Length - 1) = ""
-                For Each line As String In str
+                pending = If(lines(lines.Length - 1).EndsWith(vbLf, StringComparison.Ordinal), "", lines(lines.Length - 1))
+                If pending <> "" Then lines(lines.Length - 1) = ""
+                For Each line As String In lines
                     line = line.Replace(vbCr, "")
                     line = line.Replace(vbLf, "")
                     If line <> "" Then
                         is_crlf = True
                     End If
                     Try
-                        Dim reflectSocketIPAddress As IPAddress = IPAddress.Parse(CType(_client.Client.LocalEndPoint(), System.Net.IPEndPoint).Address.ToString)
-                        ProcessMessage(line, _clientIP, reflectSocketIPAddress.ToString())
+                        Dim localAddress As IPAddress = IPAddress.Parse(CType(_client.Client.LocalEndPoint(), System.Net.IPEndPoint).Address.ToString)
+                        ProcessMessage(line, _clientIP, localAddress.ToString())
                     Catch ex As Exception
                     End Try
                 Next
