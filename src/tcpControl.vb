@@ -299,22 +299,22 @@ Public Class tcpControl
         Dim del_message As String = If(getstr.Contains("="), Left(getstr, getstr.IndexOf("=")).Trim(), getstr)
 
         If del_message = "TCPCONTROLPORT" Then
-            Dim tcpcontrolport() As String = Split(GetSetState(getstr, "TCPCONTROLPORT"), ",")
-            For Ctrl As Integer = 0 To tcpcontrolport.Count - 1
-                If found1.DeleteTcpControlPort(CInt(tcpcontrolport(Ctrl).Trim())) Then
-                    SendMessage("STATUS TCPCONTROLPORT " & tcpcontrolport(Ctrl) & " DELETED" & vbCrLf)
+            Dim ports() As String = Split(GetSetState(getstr, "TCPCONTROLPORT"), ",")
+            For i As Integer = 0 To ports.Count - 1
+                If found1.DeleteTcpControlPort(CInt(ports(i).Trim())) Then
+                    SendMessage("STATUS TCPCONTROLPORT " & ports(i) & " DELETED" & vbCrLf)
                 Else
-                    SendMessage("STATUS TCPCONTROLPORT " & tcpcontrolport(Ctrl) & " DEL FAILED" & vbCrLf)
+                    SendMessage("STATUS TCPCONTROLPORT " & ports(i) & " DEL FAILED" & vbCrLf)
                 End If
             Next
             process_messages = True
         ElseIf del_message = "TCPDATAPORT" Then
-            Dim tcpcontrolport() As String = Split(GetSetState(getstr, "TCPDATAPORT"), ",")
-            For Ctrl As Integer = 0 To tcpcontrolport.Count - 1
-                If found1.DeleteTcpDataPort(CInt(tcpcontrolport(Ctrl).Trim())) Then
-                    SendMessage("STATUS TCPDATAPORT " & tcpcontrolport(Ctrl) & " DELETED" & vbCrLf)
+            Dim ports() As String = Split(GetSetState(getstr, "TCPDATAPORT"), ",")
+            For i As Integer = 0 To ports.Count - 1
+                If found1.DeleteTcpDataPort(CInt(ports(i).Trim())) Then
+                    SendMessage("STATUS TCPDATAPORT " & ports(i) & " DELETED" & vbCrLf)
                 Else
-                    SendMessage("STATUS TCPDATAPORT " & tcpcontrolport(Ctrl) & " DEL FAILED" & vbCrLf)
+                    SendMessage("STATUS TCPDATAPORT " & ports(i) & " DEL FAILED" & vbCrLf)
                 End If
             Next
             process_messages = True
@@ -342,12 +342,12 @@ Public Class tcpControl
         getstr = str.Replace("ADD DELAY_" & found1.playerid & ".", "").Trim
         Dim add_message As String = If(getstr.Contains("="), Left(getstr, getstr.IndexOf("=")).Trim(), getstr)
         If add_message = "TCPDATAPORT" Then
-            Dim tcpcontrolport() As String = Split(GetSetState(getstr, "TCPDATAPORT"), ",")
-            For Ctrl As Integer = 0 To tcpcontrolport.Count - 1
-                If found1.AddTcpDataPort(CInt(tcpcontrolport(Ctrl).Trim()), Nothing) Then
-                    SendMessage("STATUS TCPDATAPORT " & tcpcontrolport(Ctrl) & " ADDED" & vbCrLf)
+            Dim ports() As String = Split(GetSetState(getstr, "TCPDATAPORT"), ",")
+            For i As Integer = 0 To ports.Count - 1
+                If found1.AddTcpDataPort(CInt(ports(i).Trim()), Nothing) Then
+                    SendMessage("STATUS TCPDATAPORT " & ports(i) & " ADDED" & vbCrLf)
                 Else
-                    SendMessage("STATUS TCPDATAPORT " & tcpcontrolport(Ctrl) & " FAILED" & vbCrLf)
+                    SendMessage("STATUS TCPDATAPORT " & ports(i) & " FAILED" & vbCrLf)
                 End If
             Next
             process_messages = True
