@@ -232,15 +232,15 @@ End Class
 
                     Exit Sub
                 Else
-                    Dim singleLine(bytesRead - 1) As Byte
+                    Dim received(bytesRead - 1) As Byte
 
-                    Array.Copy(data, singleLine, bytesRead)
+                    Array.Copy(data, received, bytesRead)
                     Dim sender = _client.Client.RemoteEndPoint.ToString
 
 
-                    log.Info("[TCP RX]:" & _client.Client.RemoteEndPoint.ToString & " - " & System.Text.Encoding.UTF8.GetString(Helpers.ConvertNonAscii(singleLine), 0, bytesRead))
+                    log.Info("[TCP RX]:" & _client.Client.RemoteEndPoint.ToString & " - " & System.Text.Encoding.UTF8.GetString(Helpers.ConvertNonAscii(received), 0, bytesRead))
                     Dim tcpinput As New tcpdata With {
-                        .data = singleLine,
+                        .data = received,
                         .length = bytesRead,
                         .sender = sender
                     }
@@ -286,12 +286,12 @@ End Class
                         Dim x As tcpControlData = AllConnectedClientList.Item(i)
                         If Not x.whoConnected = sender Then
                             If subclass <> "" And Not x.GetType.GetProperty(subclass) Is Nothing Then
-                                Dim closer As Boolean = x.GetType.GetProperty(subclass).GetValue(x)
+                                Dim subscribed As Boolean = x.GetType.GetProperty(subclass).GetValue(x)
 
-                                If closer Then
-                                    Dim stream2 As TcpClient = x._client
-                                    If (stream2.Client.Connected) Then
-                                        Dim stream As NetworkStream = stream2.GetStream
+                                If subscribed Then
+                                    Dim peer As TcpClient = x._client
+                                    If (peer.Client.Connected) Then
+                                        Dim stream As NetworkStream = peer.GetStream
                                         If stream.CanRead Then
                                             stream.Write(msg, 0, msg.Length)
                                             x.log.Info("[TCP TX] - " & x._client.Client.RemoteEndPoint.ToString & " - " & System.Text.Encoding.UTF8.GetString(Helpers.ConvertNonAscii(msg), 0, msg.Length))
@@ -301,9 +301,9 @@ End Class
 
                                 End If
                             Else
-                                Dim stream2 As TcpClient = x._client
-                                If (stream2.Client.Connected) Then
-                                    Dim stream As NetworkStream = stream2.GetStream
+                                Dim peer As TcpClient = x._client
+                                If (peer.Client.Connected) Then
+                                    Dim stream As NetworkStream = peer.GetStream
                                     If stream.CanRead Then
                                         x.log.Info("[TCP TX] - " & x._client.Client.RemoteEndPoint.ToString & " - " & System.Text.Encoding.UTF8.GetString(Helpers.ConvertNonAscii(msg), 0, msg.Length))
                                         stream.Write(msg, 0, msg.Length)
@@ -417,9 +417,9 @@ End Class
                     Dim x As tcpControlData = AllConnectedClientList.Item(I)
                     SyncLock x._client.GetStream()
                         If subclass <> "" And Not x.GetType.GetProperty(subclass) Is Nothing Then
-                            Dim closer As Boolean = x.GetType.GetProperty(subclass).GetValue(x)
+                            Dim subscribed As Boolean = x.GetType.GetProperty(subclass).GetValue(x)
 
-                            If closer Then
+                            If subscribed Then
                                 Dim stream As NetworkStream = x._client.GetStream
                                 Dim data = Encoding.ASCII.GetBytes(msg)
                                 stream.Write(data, 0, data.Length)
