@@ -384,21 +384,21 @@ Public Class tcpControl
 
             ElseIf datacommands(element).Contains("DATAPORT.") Then
                 If datacommands(element).Contains(".TX.") Then
-                    Dim matrixdata() As String = datacommands(element).Split(".")
-                    Dim matrixtorp As String = GetSetState(datacommands(element), "ENABLE")
-                    Dim dChannel As dataChannel = found1.dataPortList.Find(Function(x) x.controlid = CInt(matrixdata(1)))
+                    Dim parts() As String = datacommands(element).Split(".")
+                    Dim enableState As String = GetSetState(datacommands(element), "ENABLE")
+                    Dim dChannel As dataChannel = found1.dataPortList.Find(Function(x) x.controlid = CInt(parts(1)))
                     If Not dChannel Is Nothing Then
-                        If matrixtorp.Contains("&") Then
+                        If enableState.Contains("&") Then
                             For index2 As Integer = 0 To dChannel.senders.Count - 1
-                                If matrixtorp.Contains("TRUE") Then
-                                    If dChannel.senders(index2).ctlid = CInt(matrixdata(3)) Then
+                                If enableState.Contains("TRUE") Then
+                                    If dChannel.senders(index2).ctlid = CInt(parts(3)) Then
                                         dChannel.senders(index2).enabled = True
                                     Else
                                         dChannel.senders(index2).enabled = False
                                     End If
                                     process_messages = True
-                                ElseIf matrixtorp.Contains("FALSE") Then
-                                    If dChannel.senders(index2).ctlid = CInt(matrixdata(3)) Then
+                                ElseIf enableState.Contains("FALSE") Then
+                                    If dChannel.senders(index2).ctlid = CInt(parts(3)) Then
                                         dChannel.senders(index2).enabled = False
                                     Else
                                         dChannel.senders(index2).enabled = True
@@ -408,27 +408,27 @@ Public Class tcpControl
                             Next
 
                         Else
-                            Dim customSender As List(Of dChannelSend) = dChannel.senders.FindAll(Function(x) x.ctlid = CInt(matrixdata(3)))
+                            Dim customSender As List(Of dChannelSend) = dChannel.senders.FindAll(Function(x) x.ctlid = CInt(parts(3)))
                             If Not customSender Is Nothing Then
-                                customSender.ForEach(Sub(x) x.enabled = matrixtorp)
+                                customSender.ForEach(Sub(x) x.enabled = enableState)
                                 process_messages = True
                             End If
                         End If
                     End If
                 Else
-                    Dim matrixdata() As String = datacommands(element).Split(".")
-                    Dim matrixenable As String = GetSetState(datacommands(element), "ENABLE")
-                    If matrixenable.Contains("&") Then
+                    Dim parts() As String = datacommands(element).Split(".")
+                    Dim enableState As String = GetSetState(datacommands(element), "ENABLE")
+                    If enableState.Contains("&") Then
                         For index2 As Integer = 0 To found1.dataPortList.Count - 1
-                            If matrixenable.Contains("TRUE") Then
-                                If found1.dataPortList(index2).controlid = Int(matrixdata(1)) Then
+                            If enableState.Contains("TRUE") Then
+                                If found1.dataPortList(index2).controlid = Int(parts(1)) Then
                                     found1.dataPortList(index2).enabled = True
                                 Else
                                     found1.dataPortList(index2).enabled = False
                                 End If
                                 process_messages = True
-                            ElseIf matrixenable.Contains("FALSE") Then
-                                If found1.dataPortList(index2).controlid = Int(matrixdata(1)) Then
+                            ElseIf enableState.Contains("FALSE") Then
+                                If found1.dataPortList(index2).controlid = Int(parts(1)) Then
                                     found1.dataPortList(index2).enabled = False
                                 Else
                                     found1.dataPortList(index2).enabled = True
@@ -437,9 +437,9 @@ Public Class tcpControl
                             End If
                         Next
                     Else
-                        Dim customreceiver As List(Of dataChannel) = found1.dataPortList.FindAll(Function(x) x.controlid = CInt(matrixdata(1)))
+                        Dim customreceiver As List(Of dataChannel) = found1.dataPortList.FindAll(Function(x) x.controlid = CInt(parts(1)))
                         If Not customreceiver Is Nothing Then
-                            customreceiver.ForEach(Sub(x) x.enabled = matrixenable)
+                            customreceiver.ForEach(Sub(x) x.enabled = enableState)
                             process_messages = True
                         End If
                     End If
