@@ -32,10 +32,10 @@ Public Class tcpControl
     Public port As Integer
     Public EPLicence As Licence
     Public datalogger, log As ILog
-    Sub New(ByVal client As TcpClient, ByVal form As List(Of TZDUnit), ByVal port As Integer, ByVal log As ILog)
+    Sub New(ByVal client As TcpClient, ByVal units As List(Of TZDUnit), ByVal port As Integer, ByVal log As ILog)
         id = Guid.NewGuid().ToString()
         Me.port = port
-        Me.TZDUnits = form
+        Me.TZDUnits = units
         Me.log = log
         _client = client
         _clientIP = client.Client.RemoteEndPoint.ToString
@@ -84,19 +84,19 @@ Public Class tcpControl
                     RaiseEvent whodiscon(Me.whoDisconnected)
                     Exit Sub
                 End If
-                Dim str As String() = Split(pending & Encoding.UTF8.GetString(data, 0, rec), vbCrLf)
+                Dim lines As String() = Split(pending & Encoding.UTF8.GetString(data, 0, rec), vbCrLf)
                 ' A last line not yet ended (by CRLF or LF) waits for the read that ends it.
-                pending = If(str(str.Length - 1).EndsWith(vbLf, StringComparison.Ordinal), "", str(str.Length - 1))
-                If pending <> "" Then str(str.Length - 1) = ""
-                For Each line As String In str
+                pending = If(lines(lines.Length - 1).EndsWith(vbLf, StringComparison.Ordinal), "", lines(lines.Length - 1))
+                If pending <> "" Then lines(lines.Length - 1) = ""
+                For Each line As String In lines
                     line = line.Replace(vbCr, "")
                     line = line.Replace(vbLf, "")
                     If line <> "" Then
                         is_crlf = True
                     End If
                     Try
-                        Dim reflectSocketIPAddress As IPAddress = IPAddress.Parse(CType(_client.Client.LocalEndPoint(), System.Net.IPEndPoint).Address.ToString)
-                        ProcessMessage(line, _clientIP, reflectSocketIPAddress.ToString())
+                        Dim localAddress As IPAddress = IPAddress.Parse(CType(_client.Client.LocalEndPoint(), System.Net.IPEndPoint).Address.ToString)
+                        ProcessMessage(line, _clientIP, localAddress.ToString())
                     Catch ex As Exception
                     End Try
                 Next
@@ -299,22 +299,22 @@ Public Class tcpControl
         Dim del_message As String = If(getstr.Contains("="), Left(getstr, getstr.IndexOf("=")).Trim(), getstr)
 
         If del_message = "TCPCONTROLPORT" Then
-            Dim tcpcontrolport() As String = Split(GetSetState(getstr, "TCPCONTROLPORT"), ",")
-            For Ctrl As Integer = 0 To tcpcontrolport.Count - 1
-                If found1.DeleteTcpControlPort(CInt(tcpcontrolport(Ctrl).Trim())) Then
-                    SendMessage("STATUS TCPCONTROLPORT " & tcpcontrolport(Ctrl) & " DELETED" & vbCrLf)
+            Dim ports() As String = Split(GetSetState(getstr, "TCPCONTROLPORT"), ",")
+            For i As Integer = 0 To ports.Count - 1
+                If found1.DeleteTcpControlPort(CInt(ports(i).Trim())) Then
+                    SendMessage("STATUS TCPCONTROLPORT " & ports(i) & " DELETED" & vbCrLf)
                 Else
-                    SendMessage("STATUS TCPCONTROLPORT " & tcpcontrolport(Ctrl) & " DEL FAILED" & vbCrLf)
+                    SendMessage("STATUS TCPCONTROLPORT " & ports(i) & " DEL FAILED" & vbCrLf)
                 End If
             Next
             process_messages = True
         ElseIf del_message = "TCPDATAPORT" Then
-            Dim tcpcontrolport() As String = Split(GetSetState(getstr, "TCPDATAPORT"), ",")
-            For Ctrl As Integer = 0 To tcpcontrolport.Count - 1
-                If found1.DeleteTcpDataPort(CInt(tcpcontrolport(Ctrl).Trim())) Then
-                    SendMessage("STATUS TCPDATAPORT " & tcpcontrolport(Ctrl) & " DELETED" & vbCrLf)
+            Dim ports() As String = Split(GetSetState(getstr, "TCPDATAPORT"), ",")
+            For i As Integer = 0 To ports.Count - 1
+                If found1.DeleteTcpDataPort(CInt(ports(i).Trim())) Then
+                    SendMessage("STATUS TCPDATAPORT " & ports(i) & " DELETED" & vbCrLf)
                 Else
-                    SendMessage("STATUS TCPDATAPORT " & tcpcontrolport(Ctrl) & " DEL FAILED" & vbCrLf)
+                    SendMessage("STATUS TCPDATAPORT " & ports(i) & " DEL FAILED" & vbCrLf)
                 End If
             Next
             process_messages = True
@@ -342,12 +342,12 @@ Public Class tcpControl
         getstr = str.Replace("ADD DELAY_" & found1.playerid & ".", "").Trim
         Dim add_message As String = If(getstr.Contains("="), Left(getstr, getstr.IndexOf("=")).Trim(), getstr)
         If add_message = "TCPDATAPORT" Then
-            Dim tcpcontrolport() As String = Split(GetSetState(getstr, "TCPDATAPORT"), ",")
-            For Ctrl As Integer = 0 To tcpcontrolport.Count - 1
-                If found1.AddTcpDataPort(CInt(tcpcontrolport(Ctrl).Trim()), Nothing) Then
-                    SendMessage("STATUS TCPDATAPORT " & tcpcontrolport(Ctrl) & " ADDED" & vbCrLf)
+            Dim ports() As String = Split(GetSetState(getstr, "TCPDATAPORT"), ",")
+            For i As Integer = 0 To ports.Count - 1
+                If found1.AddTcpDataPort(CInt(ports(i).Trim()), Nothing) Then
+                    SendMessage("STATUS TCPDATAPORT " & ports(i) & " ADDED" & vbCrLf)
                 Else
-                    SendMessage("STATUS TCPDATAPORT " & tcpcontrolport(Ctrl) & " FAILED" & vbCrLf)
+                    SendMessage("STATUS TCPDATAPORT " & ports(i) & " FAILED" & vbCrLf)
                 End If
             Next
             process_messages = True
@@ -384,21 +384,21 @@ Public Class tcpControl
 
             ElseIf datacommands(element).Contains("DATAPORT.") Then
                 If datacommands(element).Contains(".TX.") Then
-                    Dim matrixdata() As String = datacommands(element).Split(".")
-                    Dim matrixtorp As String = GetSetState(datacommands(element), "ENABLE")
-                    Dim dChannel As dataChannel = found1.dataPortList.Find(Function(x) x.controlid = CInt(matrixdata(1)))
+                    Dim parts() As String = datacommands(element).Split(".")
+                    Dim enableState As String = GetSetState(datacommands(element), "ENABLE")
+                    Dim dChannel As dataChannel = found1.dataPortList.Find(Function(x) x.controlid = CInt(parts(1)))
                     If Not dChannel Is Nothing Then
-                        If matrixtorp.Contains("&") Then
+                        If enableState.Contains("&") Then
                             For index2 As Integer = 0 To dChannel.senders.Count - 1
-                                If matrixtorp.Contains("TRUE") Then
-                                    If dChannel.senders(index2).ctlid = CInt(matrixdata(3)) Then
+                                If enableState.Contains("TRUE") Then
+                                    If dChannel.senders(index2).ctlid = CInt(parts(3)) Then
                                         dChannel.senders(index2).enabled = True
                                     Else
                                         dChannel.senders(index2).enabled = False
                                     End If
                                     process_messages = True
-                                ElseIf matrixtorp.Contains("FALSE") Then
-                                    If dChannel.senders(index2).ctlid = CInt(matrixdata(3)) Then
+                                ElseIf enableState.Contains("FALSE") Then
+                                    If dChannel.senders(index2).ctlid = CInt(parts(3)) Then
                                         dChannel.senders(index2).enabled = False
                                     Else
                                         dChannel.senders(index2).enabled = True
@@ -408,27 +408,27 @@ Public Class tcpControl
                             Next
 
                         Else
-                            Dim customSender As List(Of dChannelSend) = dChannel.senders.FindAll(Function(x) x.ctlid = CInt(matrixdata(3)))
+                            Dim customSender As List(Of dChannelSend) = dChannel.senders.FindAll(Function(x) x.ctlid = CInt(parts(3)))
                             If Not customSender Is Nothing Then
-                                customSender.ForEach(Sub(x) x.enabled = matrixtorp)
+                                customSender.ForEach(Sub(x) x.enabled = enableState)
                                 process_messages = True
                             End If
                         End If
                     End If
                 Else
-                    Dim matrixdata() As String = datacommands(element).Split(".")
-                    Dim matrixenable As String = GetSetState(datacommands(element), "ENABLE")
-                    If matrixenable.Contains("&") Then
+                    Dim parts() As String = datacommands(element).Split(".")
+                    Dim enableState As String = GetSetState(datacommands(element), "ENABLE")
+                    If enableState.Contains("&") Then
                         For index2 As Integer = 0 To found1.dataPortList.Count - 1
-                            If matrixenable.Contains("TRUE") Then
-                                If found1.dataPortList(index2).controlid = Int(matrixdata(1)) Then
+                            If enableState.Contains("TRUE") Then
+                                If found1.dataPortList(index2).controlid = Int(parts(1)) Then
                                     found1.dataPortList(index2).enabled = True
                                 Else
                                     found1.dataPortList(index2).enabled = False
                                 End If
                                 process_messages = True
-                            ElseIf matrixenable.Contains("FALSE") Then
-                                If found1.dataPortList(index2).controlid = Int(matrixdata(1)) Then
+                            ElseIf enableState.Contains("FALSE") Then
+                                If found1.dataPortList(index2).controlid = Int(parts(1)) Then
                                     found1.dataPortList(index2).enabled = False
                                 Else
                                     found1.dataPortList(index2).enabled = True
@@ -437,9 +437,9 @@ Public Class tcpControl
                             End If
                         Next
                     Else
-                        Dim customreceiver As List(Of dataChannel) = found1.dataPortList.FindAll(Function(x) x.controlid = CInt(matrixdata(1)))
+                        Dim customreceiver As List(Of dataChannel) = found1.dataPortList.FindAll(Function(x) x.controlid = CInt(parts(1)))
                         If Not customreceiver Is Nothing Then
-                            customreceiver.ForEach(Sub(x) x.enabled = matrixenable)
+                            customreceiver.ForEach(Sub(x) x.enabled = enableState)
                             process_messages = True
                         End If
                     End If
