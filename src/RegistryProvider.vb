@@ -318,7 +318,7 @@ Public Class RegistryProvider
                             Else
                                 If CType(glow, GlowQualifiedParameter).Path(3) = 22 Then
                                     Dim dval As Object = Nothing
-                                    value = CType(param, EmberLib.Glow.GlowMinMax).ToString
+                                    value = param.ToString
                                     ' The value must parse as a TimeSpan; for example, "00:00:30"
                                     ' sets a 30-second delay. If it does not parse, DelayTime
                                     ' stays unchanged and no parameter is added to the reply.
