@@ -285,7 +285,6 @@ Public Class RegistryProvider
                 ' the element is not a GlowQualifiedParameter, ends handling with a log line and no
                 ' reply to the client.
                 If CType(glow, GlowQualifiedParameter).Path.ToList.Count = 4 Then
-                    Dim npath = CType(glow, GlowQualifiedParameter).Path(1)
                     If CType(glow, GlowQualifiedParameter).Path(2) = 1 Then  'get controls
                         Dim param As GlowValue = CType(glow.ToList(0).Parent, GlowParameterBase).Value
                         Dim root As EmberLib.Glow.GlowRootElementCollection = GlowRootElementCollection.CreateRoot()
