@@ -286,47 +286,47 @@ Public Class RegistryProvider
                 ' reply to the client.
                 If CType(glow, GlowQualifiedParameter).Path.ToList.Count = 4 Then
                     If CType(glow, GlowQualifiedParameter).Path(2) = 1 Then  'get controls
-                        Dim param As GlowValue = CType(glow.ToList(0).Parent, GlowParameterBase).Value
+                        Dim received As GlowValue = CType(glow.ToList(0).Parent, GlowParameterBase).Value
                         Dim root As EmberLib.Glow.GlowRootElementCollection = GlowRootElementCollection.CreateRoot()
                         '0/player/1/controls/value
-                        Dim npath1 As Integer() = CType(glow, GlowQualifiedParameter).Path
+                        Dim paramPath As Integer() = CType(glow, GlowQualifiedParameter).Path
                         Dim mode As Integer
                         Dim unit As TZDUnit = delayunits.Find(Function(x) x.playerid = CType(glow, GlowQualifiedParameter).Path(1))
                         Dim value As String
-                        If Not unit Is Nothing And Not param Is Nothing Then
+                        If Not unit Is Nothing And Not received Is Nothing Then
                             ' Parameter numbers below 22 are treated as control switches. Number
                             ' 22 is handled below as the delay time.
-                            If npath1(npath1.Length - 1) < 22 Then
+                            If paramPath(paramPath.Length - 1) < 22 Then
                                 Dim controls As New List(Of AxiaControl)
                                 ' Parameter numbers were created as enum index plus one, so
                                 ' subtracting one gives the control index back; for example,
                                 ' parameter 12 gives mode 11.
                                 mode = CType(glow, GlowQualifiedParameter).Path(3) - 1
                                 controls.Add(New AxiaControl(1) With {.Pin1 = CType(mode, AxiaControl.ControlType)})
-                                Helpers.ProcessDelayControl(unit, controls, If(param.Boolean, "76", "72"), 1, True)
+                                Helpers.ProcessDelayControl(unit, controls, If(received.Boolean, "76", "72"), 1, True)
                                 ' Modes 11 to 20 echo the received value and raise StaticControl.
                                 ' Every other control is reported back as False once the command
                                 ' has been processed.
                                 If mode = 11 Or mode = 12 Or mode = 13 Or mode = 14 Or mode = 15 Or mode = 16 Or mode = 17 Or mode = 18 Or mode = 19 Or mode = 20 Then
-                                    Walker.CreateGlowParameter(New Item(Nothing, "", False, Nothing), npath1, Nothing, 4, root, param)
-                                    RaiseEvent StaticControl(path, param)
+                                    Walker.CreateGlowParameter(New Item(Nothing, "", False, Nothing), paramPath, Nothing, 4, root, received)
+                                    RaiseEvent StaticControl(path, received)
                                 Else
 
-                                    Walker.CreateGlowParameter(New Item(Nothing, "", False, Nothing), npath1, Nothing, 4, root, New GlowValue(False))
+                                    Walker.CreateGlowParameter(New Item(Nothing, "", False, Nothing), paramPath, Nothing, 4, root, New GlowValue(False))
                                 End If
                             Else
                                 If CType(glow, GlowQualifiedParameter).Path(3) = 22 Then
-                                    Dim dval As Object = Nothing
-                                    value = param.ToString
+                                    Dim delay As Object = Nothing
+                                    value = received.ToString
                                     ' The value must parse as a TimeSpan; for example, "00:00:30"
                                     ' sets a 30-second delay. If it does not parse, DelayTime
                                     ' stays unchanged and no parameter is added to the reply.
-                                    If Not TimeSpan.TryParse(value, dval) Then
-                                        dval = Nothing
+                                    If Not TimeSpan.TryParse(value, delay) Then
+                                        delay = Nothing
                                     End If
-                                    If Not dval Is Nothing Then
-                                        unit.DelayTime = dval
-                                        Walker.CreateGlowParameter(New Item(Nothing, "", False, Nothing), npath1, Nothing, 4, root, New GlowValue(dval.ToString))
+                                    If Not delay Is Nothing Then
+                                        unit.DelayTime = delay
+                                        Walker.CreateGlowParameter(New Item(Nothing, "", False, Nothing), paramPath, Nothing, 4, root, New GlowValue(delay.ToString))
                                     End If
                                 End If
                             End If
