@@ -242,11 +242,11 @@ Public Class RegistryProvider
 
                         ' The delay time always takes the number after the last enum entry. Access
                         ' 2 makes it write-only.
-                        Dim tparm As New GlowParameter(pnames.Length + 1)
-                        tparm.Access = 2
-                        tparm.Description = "delaytime"
-                        controlnode.Children.Insert(tparm)
-                        tparm.Value = New GlowValue(unit.DelayTime.ToString)
+                        Dim delayParam As New GlowParameter(pnames.Length + 1)
+                        delayParam.Access = 2
+                        delayParam.Description = "delaytime"
+                        controlnode.Children.Insert(delayParam)
+                        delayParam.Value = New GlowValue(unit.DelayTime.ToString)
                     ElseIf path(2) = 2 Then
                         pnames = [Enum].GetValues(GetType(AxiaStatus.Status))
                         For i As Integer = 0 To pnames.Length - 1
@@ -261,11 +261,11 @@ Public Class RegistryProvider
 
                         Next
 
-                        Dim tparm As New GlowParameter(pnames.Length + 1)
-                        tparm.Access = 1
-                        tparm.Description = "delaytime"
-                        statusnode.Children.Insert(tparm)
-                        tparm.Value = New GlowValue(unit.DelayTime.ToString)
+                        Dim delayParam As New GlowParameter(pnames.Length + 1)
+                        delayParam.Access = 1
+                        delayParam.Description = "delaytime"
+                        statusnode.Children.Insert(delayParam)
+                        delayParam.Value = New GlowValue(unit.DelayTime.ToString)
                     End If
 
                     root.Insert(node)
