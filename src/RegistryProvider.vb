@@ -158,10 +158,10 @@ Public Class RegistryProvider
                     For i As Integer = 0 To delayunits.Count - 1
                         ' Units are numbered by playerid, not by list position, so every later
                         ' path(1) is matched against playerid.
-                        Dim tnode As New GlowNode(delayunits(i).playerid)
-                        tnode.Identifier = delayunits(i).TZDUnitName
-                        tnode.EnsureChildren()
-                        node.Children.Insert(tnode)
+                        Dim unitNode As New GlowNode(delayunits(i).playerid)
+                        unitNode.Identifier = delayunits(i).TZDUnitName
+                        unitNode.EnsureChildren()
+                        node.Children.Insert(unitNode)
 
                     Next
 
@@ -180,10 +180,10 @@ Public Class RegistryProvider
                     Dim unit As TZDUnit = delayunits.Find(Function(x) x.playerid = path(1))
                     ' An unknown playerid sends no reply at all.
                     If unit Is Nothing Then Return
-                    Dim dunit As New GlowNode(unit.playerid)
-                    dunit.Identifier = unit.TZDUnitName
-                    dunit.EnsureChildren()
-                    node.Children.Insert(dunit)
+                    Dim unitNode As New GlowNode(unit.playerid)
+                    unitNode.Identifier = unit.TZDUnitName
+                    unitNode.EnsureChildren()
+                    node.Children.Insert(unitNode)
 
                     'add the control node...
                     Dim controlnode As New GlowNode(1)
@@ -193,8 +193,8 @@ Public Class RegistryProvider
                     statusnode.Identifier = "Status"
                     statusnode.EnsureChildren()
 
-                    dunit.Children.Insert(controlnode)
-                    dunit.Children.Insert(statusnode)
+                    unitNode.Children.Insert(controlnode)
+                    unitNode.Children.Insert(statusnode)
 
                     root.Insert(node)
 
@@ -209,10 +209,10 @@ Public Class RegistryProvider
                     'Return the related Delayunit...
                     Dim unit As TZDUnit = delayunits.Find(Function(x) x.playerid = path(1))
                     If unit Is Nothing Then Return
-                    Dim dunit As New GlowNode(unit.playerid)
-                    dunit.Identifier = unit.TZDUnitName
-                    dunit.EnsureChildren()
-                    node.Children.Insert(dunit)
+                    Dim unitNode As New GlowNode(unit.playerid)
+                    unitNode.Identifier = unit.TZDUnitName
+                    unitNode.EnsureChildren()
+                    node.Children.Insert(unitNode)
 
                     'add the control node...
                     Dim controlnode As New GlowNode(1)
@@ -222,8 +222,8 @@ Public Class RegistryProvider
                     statusnode.Identifier = "Status"
                     statusnode.EnsureChildren()
 
-                    dunit.Children.Insert(controlnode)
-                    dunit.Children.Insert(statusnode)
+                    unitNode.Children.Insert(controlnode)
+                    unitNode.Children.Insert(statusnode)
 
                     Dim pnames As Array = [Enum].GetValues(GetType(AxiaControl.ControlType))
 
