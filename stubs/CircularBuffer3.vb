@@ -28,12 +28,12 @@ Namespace ccsCircularBuffer
                     If value = _buffer.Length Then Return
                     ' Keep the newest items in order when shrinking below the count.
                     Dim keep As Integer = Math.Min(_count, value)
-                    Dim nb As T() = New T(value - 1) {}
+                    Dim resized As T() = New T(value - 1) {}
                     Dim skip As Integer = _count - keep
                     For i As Integer = 0 To keep - 1
-                        nb(i) = _buffer((_head + skip + i) Mod _buffer.Length)
+                        resized(i) = _buffer((_head + skip + i) Mod _buffer.Length)
                     Next
-                    _buffer = nb
+                    _buffer = resized
                     _head = 0
                     _count = keep
                 End SyncLock

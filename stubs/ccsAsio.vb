@@ -253,11 +253,11 @@ Namespace ccsAsio
             SyncLock _lock
                 _samplePos += _frames
                 If _outWriter Is Nothing OrElse _disposed Then Return
-                Dim one As Single() = New Single(_frames - 1) {}
+                Dim channelSamples As Single() = New Single(_frames - 1) {}
                 For c As Integer = 0 To _channels - 1
-                    Marshal.Copy(_outputs(c), one, 0, _frames)
+                    Marshal.Copy(_outputs(c), channelSamples, 0, _frames)
                     For i As Integer = 0 To _frames - 1
-                        _outFrame(i * _channels + c) = one(i)
+                        _outFrame(i * _channels + c) = channelSamples(i)
                     Next
                 Next
                 _outWriter.WriteSamples(_outFrame, 0, _outFrame.Length)
@@ -322,14 +322,14 @@ Namespace ccsAsio
             If read <= 0 Then Return
             Dim floats As Single() = New Single(_frames * 2 - 1) {}
             Buffer.BlockCopy(bytes, 0, floats, 0, bytes.Length)
-            Dim one As Single() = New Single(_frames - 1) {}
+            Dim channelSamples As Single() = New Single(_frames - 1) {}
             For c As Integer = 0 To 1
                 Dim ch As Integer = channelOffset + c
                 If ch < 0 OrElse ch >= outputBuffers.Length Then Continue For
                 For i As Integer = 0 To _frames - 1
-                    one(i) = floats(i * 2 + c)
+                    channelSamples(i) = floats(i * 2 + c)
                 Next
-                Marshal.Copy(one, 0, outputBuffers(ch), _frames)
+                Marshal.Copy(channelSamples, 0, outputBuffers(ch), _frames)
             Next
         End Sub
 
