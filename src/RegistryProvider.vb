@@ -158,10 +158,10 @@ Public Class RegistryProvider
                     For i As Integer = 0 To delayunits.Count - 1
                         ' Units are numbered by playerid, not by list position, so every later
                         ' path(1) is matched against playerid.
-                        Dim tnode As New GlowNode(delayunits(i).playerid)
-                        tnode.Identifier = delayunits(i).TZDUnitName
-                        tnode.EnsureChildren()
-                        node.Children.Insert(tnode)
+                        Dim unitNode As New GlowNode(delayunits(i).playerid)
+                        unitNode.Identifier = delayunits(i).TZDUnitName
+                        unitNode.EnsureChildren()
+                        node.Children.Insert(unitNode)
 
                     Next
 
@@ -180,10 +180,10 @@ Public Class RegistryProvider
                     Dim unit As TZDUnit = delayunits.Find(Function(x) x.playerid = path(1))
                     ' An unknown playerid sends no reply at all.
                     If unit Is Nothing Then Return
-                    Dim dunit As New GlowNode(unit.playerid)
-                    dunit.Identifier = unit.TZDUnitName
-                    dunit.EnsureChildren()
-                    node.Children.Insert(dunit)
+                    Dim unitNode As New GlowNode(unit.playerid)
+                    unitNode.Identifier = unit.TZDUnitName
+                    unitNode.EnsureChildren()
+                    node.Children.Insert(unitNode)
 
                     'add the control node...
                     Dim controlnode As New GlowNode(1)
@@ -193,8 +193,8 @@ Public Class RegistryProvider
                     statusnode.Identifier = "Status"
                     statusnode.EnsureChildren()
 
-                    dunit.Children.Insert(controlnode)
-                    dunit.Children.Insert(statusnode)
+                    unitNode.Children.Insert(controlnode)
+                    unitNode.Children.Insert(statusnode)
 
                     root.Insert(node)
 
@@ -209,10 +209,10 @@ Public Class RegistryProvider
                     'Return the related Delayunit...
                     Dim unit As TZDUnit = delayunits.Find(Function(x) x.playerid = path(1))
                     If unit Is Nothing Then Return
-                    Dim dunit As New GlowNode(unit.playerid)
-                    dunit.Identifier = unit.TZDUnitName
-                    dunit.EnsureChildren()
-                    node.Children.Insert(dunit)
+                    Dim unitNode As New GlowNode(unit.playerid)
+                    unitNode.Identifier = unit.TZDUnitName
+                    unitNode.EnsureChildren()
+                    node.Children.Insert(unitNode)
 
                     'add the control node...
                     Dim controlnode As New GlowNode(1)
@@ -222,8 +222,8 @@ Public Class RegistryProvider
                     statusnode.Identifier = "Status"
                     statusnode.EnsureChildren()
 
-                    dunit.Children.Insert(controlnode)
-                    dunit.Children.Insert(statusnode)
+                    unitNode.Children.Insert(controlnode)
+                    unitNode.Children.Insert(statusnode)
 
                     Dim pnames As Array = [Enum].GetValues(GetType(AxiaControl.ControlType))
 
@@ -242,11 +242,11 @@ Public Class RegistryProvider
 
                         ' The delay time always takes the number after the last enum entry. Access
                         ' 2 makes it write-only.
-                        Dim tparm As New GlowParameter(pnames.Length + 1)
-                        tparm.Access = 2
-                        tparm.Description = "delaytime"
-                        controlnode.Children.Insert(tparm)
-                        tparm.Value = New GlowValue(unit.DelayTime.ToString)
+                        Dim delayParam As New GlowParameter(pnames.Length + 1)
+                        delayParam.Access = 2
+                        delayParam.Description = "delaytime"
+                        controlnode.Children.Insert(delayParam)
+                        delayParam.Value = New GlowValue(unit.DelayTime.ToString)
                     ElseIf path(2) = 2 Then
                         pnames = [Enum].GetValues(GetType(AxiaStatus.Status))
                         For i As Integer = 0 To pnames.Length - 1
@@ -261,11 +261,11 @@ Public Class RegistryProvider
 
                         Next
 
-                        Dim tparm As New GlowParameter(pnames.Length + 1)
-                        tparm.Access = 1
-                        tparm.Description = "delaytime"
-                        statusnode.Children.Insert(tparm)
-                        tparm.Value = New GlowValue(unit.DelayTime.ToString)
+                        Dim delayParam As New GlowParameter(pnames.Length + 1)
+                        delayParam.Access = 1
+                        delayParam.Description = "delaytime"
+                        statusnode.Children.Insert(delayParam)
+                        delayParam.Value = New GlowValue(unit.DelayTime.ToString)
                     End If
 
                     root.Insert(node)
@@ -285,49 +285,48 @@ Public Class RegistryProvider
                 ' the element is not a GlowQualifiedParameter, ends handling with a log line and no
                 ' reply to the client.
                 If CType(glow, GlowQualifiedParameter).Path.ToList.Count = 4 Then
-                    Dim npath = CType(glow, GlowQualifiedParameter).Path(1)
                     If CType(glow, GlowQualifiedParameter).Path(2) = 1 Then  'get controls
-                        Dim param As GlowValue = CType(glow.ToList(0).Parent, GlowParameterBase).Value
+                        Dim received As GlowValue = CType(glow.ToList(0).Parent, GlowParameterBase).Value
                         Dim root As EmberLib.Glow.GlowRootElementCollection = GlowRootElementCollection.CreateRoot()
                         '0/player/1/controls/value
-                        Dim npath1 As Integer() = CType(glow, GlowQualifiedParameter).Path
+                        Dim paramPath As Integer() = CType(glow, GlowQualifiedParameter).Path
                         Dim mode As Integer
                         Dim unit As TZDUnit = delayunits.Find(Function(x) x.playerid = CType(glow, GlowQualifiedParameter).Path(1))
                         Dim value As String
-                        If Not unit Is Nothing And Not param Is Nothing Then
+                        If Not unit Is Nothing And Not received Is Nothing Then
                             ' Parameter numbers below 22 are treated as control switches. Number
                             ' 22 is handled below as the delay time.
-                            If npath1(npath1.Length - 1) < 22 Then
+                            If paramPath(paramPath.Length - 1) < 22 Then
                                 Dim controls As New List(Of AxiaControl)
                                 ' Parameter numbers were created as enum index plus one, so
                                 ' subtracting one gives the control index back; for example,
                                 ' parameter 12 gives mode 11.
                                 mode = CType(glow, GlowQualifiedParameter).Path(3) - 1
                                 controls.Add(New AxiaControl(1) With {.Pin1 = CType(mode, AxiaControl.ControlType)})
-                                Helpers.ProcessDelayControl(unit, controls, If(param.Boolean, "76", "72"), 1, True)
+                                Helpers.ProcessDelayControl(unit, controls, If(received.Boolean, "76", "72"), 1, True)
                                 ' Modes 11 to 20 echo the received value and raise StaticControl.
                                 ' Every other control is reported back as False once the command
                                 ' has been processed.
                                 If mode = 11 Or mode = 12 Or mode = 13 Or mode = 14 Or mode = 15 Or mode = 16 Or mode = 17 Or mode = 18 Or mode = 19 Or mode = 20 Then
-                                    Walker.CreateGlowParameter(New Item(Nothing, "", False, Nothing), npath1, Nothing, 4, root, param)
-                                    RaiseEvent StaticControl(path, param)
+                                    Walker.CreateGlowParameter(New Item(Nothing, "", False, Nothing), paramPath, Nothing, 4, root, received)
+                                    RaiseEvent StaticControl(path, received)
                                 Else
 
-                                    Walker.CreateGlowParameter(New Item(Nothing, "", False, Nothing), npath1, Nothing, 4, root, New GlowValue(False))
+                                    Walker.CreateGlowParameter(New Item(Nothing, "", False, Nothing), paramPath, Nothing, 4, root, New GlowValue(False))
                                 End If
                             Else
                                 If CType(glow, GlowQualifiedParameter).Path(3) = 22 Then
-                                    Dim dval As Object = Nothing
-                                    value = CType(param, EmberLib.Glow.GlowMinMax).ToString
+                                    Dim delay As Object = Nothing
+                                    value = received.ToString
                                     ' The value must parse as a TimeSpan; for example, "00:00:30"
                                     ' sets a 30-second delay. If it does not parse, DelayTime
                                     ' stays unchanged and no parameter is added to the reply.
-                                    If Not TimeSpan.TryParse(value, dval) Then
-                                        dval = Nothing
+                                    If Not TimeSpan.TryParse(value, delay) Then
+                                        delay = Nothing
                                     End If
-                                    If Not dval Is Nothing Then
-                                        unit.DelayTime = dval
-                                        Walker.CreateGlowParameter(New Item(Nothing, "", False, Nothing), npath1, Nothing, 4, root, New GlowValue(dval.ToString))
+                                    If Not delay Is Nothing Then
+                                        unit.DelayTime = delay
+                                        Walker.CreateGlowParameter(New Item(Nothing, "", False, Nothing), paramPath, Nothing, 4, root, New GlowValue(delay.ToString))
                                     End If
                                 End If
                             End If
