@@ -88,7 +88,7 @@ Public Class GlowListener
         End If
     End Sub
 
-    ''' <summary>The same "emberplus" item as /settings (Http.2), with the current client count.</summary>
+    ''' <summary>The same "emberplus" item as /settings (Http.json.vb), with the current client count.</summary>
     Private Sub SendClientCount()
         Try
             Dim n As Integer
