@@ -10,7 +10,6 @@ Imports WebSocketSharp
 
 Imports WebSocketSharp.Server
 Imports NAudio.Wave
-Imports LAMEEncoder
 Imports LameDLLWrap
 
 Public Class ReloadSettings

@@ -1,6 +1,5 @@
 Option Compare Text
 
-Imports ccs.Delay
 Imports ccsAsio
 Imports NAudio.Wave
 Imports System.Threading

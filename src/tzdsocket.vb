@@ -14,7 +14,6 @@ Imports WebSocketSharp
 Imports WebSocketSharp.Server
 
 Imports NAudio.Wave
-Imports LAMEEncoder
 Imports LameDLLWrap
 
 

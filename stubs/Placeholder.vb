@@ -1,2 +1,0 @@
-Namespace ccs.Delay
-End Namespace
