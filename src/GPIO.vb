@@ -6,18 +6,18 @@ Imports System.Timers
 ''' </summary>
 Public Class StaticGPIOTimer
     Inherits Timer
-    Public obj As AxiaControl.ControlType
+    Public control As AxiaControl.ControlType
     Public type As Integer
-    Public Sub New(obj As AxiaControl.ControlType, type As Integer)
-        Me.obj = obj
+    Public Sub New(control As AxiaControl.ControlType, type As Integer)
+        Me.control = control
         Me.type = type
     End Sub
 End Class
 Public Class PulseGPIOTimer
     Inherits Timer
-    Public obj As AxiaControl.ControlType
-    Public Sub New(obj As AxiaControl.ControlType)
-        Me.obj = obj
+    Public control As AxiaControl.ControlType
+    Public Sub New(control As AxiaControl.ControlType)
+        Me.control = control
     End Sub
 End Class
 Public Class DelayedCommandTimer

@@ -91,27 +91,27 @@ Partial Public Class Http
             audiowaveout = Helpers.GetWaveOutDevices()
         End If
         If audiowavein IsNot Nothing Then
-            For fg As Object = 0 To audiowavein.Count - 1
+            For deviceIndex As Object = 0 To audiowavein.Count - 1
                 waveinarray.Add(New JObject(
-                        New JProperty("ID", fg),
-                        New JProperty("Name", audiowavein(fg).FriendlyName),
-                        New JProperty("GUID", audiowavein(fg).ID)
+                        New JProperty("ID", deviceIndex),
+                        New JProperty("Name", audiowavein(deviceIndex).FriendlyName),
+                        New JProperty("GUID", audiowavein(deviceIndex).ID)
                         ))
 
             Next
         End If
         If audiowaveout IsNot Nothing Then
-            For jd As Object = 0 To audiowaveout.Count - 1
+            For deviceIndex As Object = 0 To audiowaveout.Count - 1
                 waveoutarray.Add(New JObject(
-                        New JProperty("ID", jd),
-                        New JProperty("Name", audiowaveout(jd).FriendlyName),
-                        New JProperty("GUID", audiowaveout(jd).ID)
+                        New JProperty("ID", deviceIndex),
+                        New JProperty("Name", audiowaveout(deviceIndex).FriendlyName),
+                        New JProperty("GUID", audiowaveout(deviceIndex).ID)
                         ))
 
             Next
         End If
 
-        For hj As Integer = 0 To TZDUnit.Count - 1
+        For unitIndex As Integer = 0 To TZDUnit.Count - 1
             Dim delayunitArray As Newtonsoft.Json.Linq.JArray = New Newtonsoft.Json.Linq.JArray
             Dim controlportsArray As Newtonsoft.Json.Linq.JArray = New Newtonsoft.Json.Linq.JArray
             Dim dataportsArray As Newtonsoft.Json.Linq.JArray = New Newtonsoft.Json.Linq.JArray
@@ -123,82 +123,82 @@ Partial Public Class Http
             Dim axiaSArray As Newtonsoft.Json.Linq.JArray = New Newtonsoft.Json.Linq.JArray
 
 
-            Dim selectedwavein As String = Me.TZDUnit(hj)._waveinDeviceString
-            Dim selectedwaveout As String = Me.TZDUnit(hj)._waveoutDeviceString
+            Dim selectedwavein As String = Me.TZDUnit(unitIndex)._waveinDeviceString
+            Dim selectedwaveout As String = Me.TZDUnit(unitIndex)._waveoutDeviceString
 
 
-            Dim dataPorts As List(Of tcpServerData) = TZDUnit(hj).GetTcpDataPorts()
+            Dim dataPorts As List(Of tcpServerData) = TZDUnit(unitIndex).GetTcpDataPorts()
             For i As Integer = 0 To dataPorts.Count - 1
                 dataportsArray.Add(New JObject(New JProperty("port", dataPorts(i).Port)))
 
             Next
-            Dim dataPortList As List(Of dataChannel) = TZDUnit(hj).dataPortList
+            Dim dataPortList As List(Of dataChannel) = TZDUnit(unitIndex).dataPortList
             dataPortList.Sort(Function(z, y) z.controlid.CompareTo(y.controlid))
 
-            For channelIndex As Integer = 0 To Me.TZDUnit(hj).dataPortList.Count - 1
+            For channelIndex As Integer = 0 To Me.TZDUnit(unitIndex).dataPortList.Count - 1
                 Dim newAddressString As String = ""
-                For senderIndex As Integer = 0 To Me.TZDUnit(hj).dataPortList(channelIndex).senders.Count - 1
-                    If Me.TZDUnit(hj).dataPortList(channelIndex).senders(senderIndex).enabled Then
-                        If Me.TZDUnit(hj).dataPortList(channelIndex).senders.Count = 1 Then
-                            newAddressString += Me.TZDUnit(hj).dataPortList(channelIndex).senders(senderIndex).name
+                For senderIndex As Integer = 0 To Me.TZDUnit(unitIndex).dataPortList(channelIndex).senders.Count - 1
+                    If Me.TZDUnit(unitIndex).dataPortList(channelIndex).senders(senderIndex).enabled Then
+                        If Me.TZDUnit(unitIndex).dataPortList(channelIndex).senders.Count = 1 Then
+                            newAddressString += Me.TZDUnit(unitIndex).dataPortList(channelIndex).senders(senderIndex).name
                         Else
                             If newAddressString = "" Then
-                                newAddressString += Me.TZDUnit(hj).dataPortList(channelIndex).senders(senderIndex).name
+                                newAddressString += Me.TZDUnit(unitIndex).dataPortList(channelIndex).senders(senderIndex).name
                             Else
-                                newAddressString += ", " + Me.TZDUnit(hj).dataPortList(channelIndex).senders(senderIndex).name
+                                newAddressString += ", " + Me.TZDUnit(unitIndex).dataPortList(channelIndex).senders(senderIndex).name
                             End If
                         End If
                     End If
                 Next
                 clientdataportsArray.Add(New JObject(
-                    New JProperty("id", Me.TZDUnit(hj).dataPortList(channelIndex).id),
-                                    New JProperty("controlid", Me.TZDUnit(hj).dataPortList(channelIndex).controlid),
-                        New JProperty("enable", Me.TZDUnit(hj).dataPortList(channelIndex).enabled),
-                        New JProperty("name", Me.TZDUnit(hj).dataPortList(channelIndex).name),
+                    New JProperty("id", Me.TZDUnit(unitIndex).dataPortList(channelIndex).id),
+                                    New JProperty("controlid", Me.TZDUnit(unitIndex).dataPortList(channelIndex).controlid),
+                        New JProperty("enable", Me.TZDUnit(unitIndex).dataPortList(channelIndex).enabled),
+                        New JProperty("name", Me.TZDUnit(unitIndex).dataPortList(channelIndex).name),
                         New JProperty("ipaddress",
-                        Me.TZDUnit(hj).dataPortList(channelIndex).receiver.address),
-                        New JProperty("port", Me.TZDUnit(hj).dataPortList(channelIndex).port),
-                        New JProperty("initMsg", Me.TZDUnit(hj).dataPortList(channelIndex).initMsg),
-                        New JProperty("sendInitMsg", Me.TZDUnit(hj).dataPortList(channelIndex).sendInitMsg),
-                        New JProperty("isConnected", Me.TZDUnit(hj).dataPortList(channelIndex).receiver.isConnected),
-                        New JProperty("datatype", Me.TZDUnit(hj).dataPortList(channelIndex).dataTypeString),
-                        New JProperty("loggingEnabled", Me.TZDUnit(hj).dataPortList(channelIndex).loggingEnabled),
+                        Me.TZDUnit(unitIndex).dataPortList(channelIndex).receiver.address),
+                        New JProperty("port", Me.TZDUnit(unitIndex).dataPortList(channelIndex).port),
+                        New JProperty("initMsg", Me.TZDUnit(unitIndex).dataPortList(channelIndex).initMsg),
+                        New JProperty("sendInitMsg", Me.TZDUnit(unitIndex).dataPortList(channelIndex).sendInitMsg),
+                        New JProperty("isConnected", Me.TZDUnit(unitIndex).dataPortList(channelIndex).receiver.isConnected),
+                        New JProperty("datatype", Me.TZDUnit(unitIndex).dataPortList(channelIndex).dataTypeString),
+                        New JProperty("loggingEnabled", Me.TZDUnit(unitIndex).dataPortList(channelIndex).loggingEnabled),
                         New JProperty("address", newAddressString)
                         ))
 
             Next
 
-            Dim wsControlPorts As List(Of WSControl) = TZDUnit(hj).WSControlPorts
+            Dim wsControlPorts As List(Of WSControl) = TZDUnit(unitIndex).WSControlPorts
             wsControlPorts.Sort(Function(z, y) z.Port.CompareTo(y.Port))
-            Dim wsStatusPorts As List(Of WSStatus) = TZDUnit(hj).WSStatusPorts
+            Dim wsStatusPorts As List(Of WSStatus) = TZDUnit(unitIndex).WSStatusPorts
             wsStatusPorts.Sort(Function(z, y) z.Port.CompareTo(y.Port))
-            Dim axiaControlPorts As List(Of AxiaControl) = TZDUnit(hj).ControlPorts
+            Dim axiaControlPorts As List(Of AxiaControl) = TZDUnit(unitIndex).ControlPorts
             axiaControlPorts.Sort(Function(z, y) z.Port.CompareTo(y.Port))
-            Dim axiaStatusPorts As List(Of AxiaStatus) = TZDUnit(hj).StatusPorts
+            Dim axiaStatusPorts As List(Of AxiaStatus) = TZDUnit(unitIndex).StatusPorts
             axiaStatusPorts.Sort(Function(z, y) z.Port.CompareTo(y.Port))
 
             delayunitArray.Add(New JObject(
                             New JProperty("waveinselected", selectedwavein),
                              New JProperty("waveoutselected", selectedwaveout),
-                             New JProperty("playerid", TZDUnit(hj).playerid),
-                             New JProperty("delaysizehours", TZDUnit(hj).delaybyhours),
-                             New JProperty("delaysizemins", TZDUnit(hj).delaybymins),
-                             New JProperty("delaysizeseconds", TZDUnit(hj).delaybyseconds),
-                             New JProperty("delaysizemilliseconds", TZDUnit(hj).delaybymilliseconds),
-                             New JProperty("useComputerTimeOffset", TZDUnit(hj).useComputerTimeOffset),
-                             New JProperty("filestorage", TZDUnit(hj).filestoragecount),
+                             New JProperty("playerid", TZDUnit(unitIndex).playerid),
+                             New JProperty("delaysizehours", TZDUnit(unitIndex).delaybyhours),
+                             New JProperty("delaysizemins", TZDUnit(unitIndex).delaybymins),
+                             New JProperty("delaysizeseconds", TZDUnit(unitIndex).delaybyseconds),
+                             New JProperty("delaysizemilliseconds", TZDUnit(unitIndex).delaybymilliseconds),
+                             New JProperty("useComputerTimeOffset", TZDUnit(unitIndex).useComputerTimeOffset),
+                             New JProperty("filestorage", TZDUnit(unitIndex).filestoragecount),
                              New JProperty("tcpcontrolports", controlportsArray),
                              New JProperty("tcpdataports", dataportsArray),
                              New JProperty("tcpclientdataports", clientdataportsArray),
-                             New JProperty("TZDUnitName", TZDUnit(hj).TZDUnitName),
-                             New JProperty("guid", TZDUnit(hj).TZDUnitGuid.ToString),
+                             New JProperty("TZDUnitName", TZDUnit(unitIndex).TZDUnitName),
+                             New JProperty("guid", TZDUnit(unitIndex).TZDUnitGuid.ToString),
                              New JProperty("fillschedule", scheduleArray),
-                             New JProperty("emailGroup", TZDUnit(hj).EmailGroup),
-                             New JProperty("axiaControlPorts", JsonConvert.SerializeObject(TZDUnit(hj).ControlPorts).ToString),
-                             New JProperty("axiaStatusPorts", JsonConvert.SerializeObject(TZDUnit(hj).StatusPorts).ToString),
-                             New JProperty("wsControlPorts", JsonConvert.SerializeObject(TZDUnit(hj).WSControlPorts).ToString),
-                             New JProperty("wsStatusPorts", JsonConvert.SerializeObject(TZDUnit(hj).WSStatusPorts).ToString),
-                             New JProperty("daylightSaving", JsonConvert.SerializeObject(TZDUnit(hj).dst).ToString)
+                             New JProperty("emailGroup", TZDUnit(unitIndex).EmailGroup),
+                             New JProperty("axiaControlPorts", JsonConvert.SerializeObject(TZDUnit(unitIndex).ControlPorts).ToString),
+                             New JProperty("axiaStatusPorts", JsonConvert.SerializeObject(TZDUnit(unitIndex).StatusPorts).ToString),
+                             New JProperty("wsControlPorts", JsonConvert.SerializeObject(TZDUnit(unitIndex).WSControlPorts).ToString),
+                             New JProperty("wsStatusPorts", JsonConvert.SerializeObject(TZDUnit(unitIndex).WSStatusPorts).ToString),
+                             New JProperty("daylightSaving", JsonConvert.SerializeObject(TZDUnit(unitIndex).dst).ToString)
                              ))
             mainItem.Add(New JObject(New JProperty("DelayUnit", delayunitArray)))
         Next
@@ -227,7 +227,7 @@ Partial Public Class Http
                     New JProperty("defaultEncodingRate", sortingoptions.defaultEncodingRate)))
 
         mainItem.Add(New JObject(
-                    New JProperty("bdsControl", "{""port"":""" & sortingoptions.new_server.Port & """, ""guid"":""4a4afd61-c991-4beb-a18c-c6fdec3117f0"",""connectedclients"":" & sortingoptions.new_server.ListenerCount & "}")))
+                    New JProperty("bdsControl", "{""port"":""" & sortingoptions.tcpControlServer.Port & """, ""guid"":""4a4afd61-c991-4beb-a18c-c6fdec3117f0"",""connectedclients"":" & sortingoptions.tcpControlServer.ListenerCount & "}")))
 
 
         mainItem.Add(New JObject(

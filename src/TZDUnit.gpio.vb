@@ -93,12 +93,12 @@ Partial Public Class TZDUnit
     Private Sub ReleaseWSPort(sender As Object, e As ElapsedEventArgs)
         Dim t As WSGPIOTimer = sender
         t.Dispose()
-        RaiseEvent UpdateWS(SlioText(t.obj._port, False), t.obj.Server)
+        RaiseEvent UpdateWS(SlioText(t.status._port, False), t.status.Server)
     End Sub
 
     Private Sub ReleaseEmber(sender As Object, e As ElapsedEventArgs)
         Dim t As PulseGPIOTimer = sender
         t.Dispose()
-        RaiseEvent UpdateEmber(playerid, CInt(t.obj), False)
+        RaiseEvent UpdateEmber(playerid, CInt(t.control), False)
     End Sub
 End Class

@@ -97,7 +97,7 @@ Public Class TimeZoneDelay
     ''' ccAsioOut.
     ''' </summary>
     Public AsioClear As New Queue(Of AsioClearObject) 'Queue used to store which delay units need to have their outputs cleared
-    Public new_server As tcpServer 'tcpServer object - Handles Sevice and Build Server Data Output
+    Public tcpControlServer As tcpServer 'tcpServer object - Handles Sevice and Build Server Data Output
 
     Public mailGroups As New List(Of EmailGroup) 'List of email groups - Delay units send messages to selected groups depending on what Unit treshold (Delay catchup)
 
@@ -394,14 +394,14 @@ Public Class TimeZoneDelay
     ''' </summary>
     Sub BeginTcpServer(port As Integer)
         Try
-            new_server = New tcpServer(port, TZDUnits)
-            new_server.EPLicence = EPLicence
-            AddHandler new_server.WebsocketSend, Sub(str As String)
+            tcpControlServer = New tcpServer(port, TZDUnits)
+            tcpControlServer.EPLicence = EPLicence
+            AddHandler tcpControlServer.WebsocketSend, Sub(str As String)
                                                      If Not http Is Nothing Then
                                                          http.BroadcastMessage(str)
                                                      End If
                                                  End Sub
-            AddHandler new_server.RestartService, Sub()
+            AddHandler tcpControlServer.RestartService, Sub()
                                                       tcpControlFail += 1
                                                       ' The control server is rebuilt at most five times,
                                                       ' while tcpControlFail is 1 to 5. The counter is
@@ -416,7 +416,7 @@ Public Class TimeZoneDelay
                                                       End If
                                                   End Sub
 
-            new_server.Listen()
+            tcpControlServer.Listen()
         Catch ex As Exception
 
         End Try
@@ -791,8 +791,8 @@ Public Class TimeZoneDelay
         TZDUnitThread = Nothing
         TcpControlThread.Abort()
         TcpControlThread = Nothing
-        new_server.StopListening()
-        new_server = Nothing
+        tcpControlServer.StopListening()
+        tcpControlServer = Nothing
         TZDUnits.Clear()
     End Sub
 
@@ -1717,8 +1717,8 @@ Public Class TimeZoneDelay
         End Try
     End Sub
     Sub StopBdsControlServer()
-        new_server.StopListening()
-        new_server = Nothing
+        tcpControlServer.StopListening()
+        tcpControlServer = Nothing
     End Sub
 
     Sub StartEmberPlus()

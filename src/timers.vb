@@ -23,11 +23,11 @@ End Class
 Public Class WSGPIOTimer
     Inherits Timer
 
-    Public obj As WSStatus
+    Public status As WSStatus
 
 
-    Public Sub New(obj As WSStatus)
-        Me.obj = obj
+    Public Sub New(status As WSStatus)
+        Me.status = status
     End Sub
 
 End Class

@@ -89,7 +89,7 @@ Public Class LicenceLoggingTests
                           Dim c = blade.AcceptTcpClientAsync()
                           Assert.True(c.Wait(10000), "the blade got no connection")
                           connections.Add(c.Result)
-                          Assert.True(SpinWait.SpinUntil(Function() svc.http IsNot Nothing AndAlso svc.new_server IsNot Nothing, 10000))
+                          Assert.True(SpinWait.SpinUntil(Function() svc.http IsNot Nothing AndAlso svc.tcpControlServer IsNot Nothing, 10000))
                       End Sub
         Try
             GetType(TimeZoneDelay).GetMethod("OnStart", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(svc, {New String() {}})

@@ -45,7 +45,7 @@ Public Class TcpControlTests
         unit.EPLicence = New Licence With {.isValid = True}
         svc.TCPControlPort = controlPort
         svc.BeginTcpServer(controlPort)
-        AddHandler svc.new_server.WebsocketSend, Sub(s As String)
+        AddHandler svc.tcpControlServer.WebsocketSend, Sub(s As String)
                                                      SyncLock webMessages
                                                          webMessages.Add(s)
                                                      End SyncLock
@@ -228,14 +228,14 @@ Public Class TcpControlTests
         ' A deliberate stop (service OnStop) closes the port and does not rebuild it.
         svc.StopBdsControlServer()
         Thread.Sleep(500)
-        Assert.Null(svc.new_server)
+        Assert.Null(svc.tcpControlServer)
         Assert.Equal(0, svc.tcpControlFail)
         Assert.False(Listening(controlPort))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         client?.Close()
-        If svc.new_server IsNot Nothing Then svc.StopBdsControlServer()
+        If svc.tcpControlServer IsNot Nothing Then svc.StopBdsControlServer()
         unit.StopTZDUnit()
         If savedSettings Is Nothing Then File.Delete(settingsPath) Else File.WriteAllText(settingsPath, savedSettings)
         Try

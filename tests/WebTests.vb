@@ -32,7 +32,7 @@ Public Class WebFixture
         Svc._defaultLocations = Store
         ' As LoadSettings leaves it: the licence library refuses.
         GetType(TimeZoneDelay).GetField("EPLicence", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, New Licence With {.tlli = New TreeksLicensingLibrary2.EasyIntegration.TLLInterface({}, "", False)})
-        Svc.new_server = New tcpServer(FreePort(), Svc.TZDUnits)
+        Svc.tcpControlServer = New tcpServer(FreePort(), Svc.TZDUnits)
         SetMailSettings(Svc)
         Svc._asioout = New ccAsioOut(Svc.TZDUnits, Svc.AsioClear, TimeZoneDelay.logger, Store, "")
         Svc.AddNewPlayer()
