@@ -277,9 +277,9 @@ Public Class tcpControl
     Private Function GetTZDUnit(str As String) As TZDUnit
         Dim unit_no As String = Mid(str, str.IndexOf("DELAY_") + 7, str.IndexOf(".") - (str.IndexOf("DELAY_") + 6))
         Try
-            Dim found1 As TZDUnit = TZDUnits.Find(Function(x) x.playerid = unit_no)
-            If (Not found1 Is Nothing) Then
-                Return found1
+            Dim unit As TZDUnit = TZDUnits.Find(Function(x) x.playerid = unit_no)
+            If (Not unit Is Nothing) Then
+                Return unit
             End If
         Catch ex As Exception
 
@@ -291,17 +291,17 @@ Public Class tcpControl
         Dim process_messages As Boolean = False
         Dim getstr As String
 
-        Dim found1 As TZDUnit = GetTZDUnit(str)
-        If found1 Is Nothing Then
+        Dim unit As TZDUnit = GetTZDUnit(str)
+        If unit Is Nothing Then
             Return False
         End If
-        getstr = str.Replace("DEL DELAY_" & found1.playerid & ".", "").Trim
+        getstr = str.Replace("DEL DELAY_" & unit.playerid & ".", "").Trim
         Dim del_message As String = If(getstr.Contains("="), Left(getstr, getstr.IndexOf("=")).Trim(), getstr)
 
         If del_message = "TCPCONTROLPORT" Then
             Dim ports() As String = Split(GetSetState(getstr, "TCPCONTROLPORT"), ",")
             For i As Integer = 0 To ports.Count - 1
-                If found1.DeleteTcpControlPort(CInt(ports(i).Trim())) Then
+                If unit.DeleteTcpControlPort(CInt(ports(i).Trim())) Then
                     SendMessage("STATUS TCPCONTROLPORT " & ports(i) & " DELETED" & vbCrLf)
                 Else
                     SendMessage("STATUS TCPCONTROLPORT " & ports(i) & " DEL FAILED" & vbCrLf)
@@ -311,7 +311,7 @@ Public Class tcpControl
         ElseIf del_message = "TCPDATAPORT" Then
             Dim ports() As String = Split(GetSetState(getstr, "TCPDATAPORT"), ",")
             For i As Integer = 0 To ports.Count - 1
-                If found1.DeleteTcpDataPort(CInt(ports(i).Trim())) Then
+                If unit.DeleteTcpDataPort(CInt(ports(i).Trim())) Then
                     SendMessage("STATUS TCPDATAPORT " & ports(i) & " DELETED" & vbCrLf)
                 Else
                     SendMessage("STATUS TCPDATAPORT " & ports(i) & " DEL FAILED" & vbCrLf)
@@ -323,7 +323,7 @@ Public Class tcpControl
         End If
 
         If process_messages Then
-            found1.SaveSetting()
+            unit.SaveSetting()
 
             Return True
         Else
@@ -335,16 +335,16 @@ Public Class tcpControl
     Private Function process_add_messages(str As String) As Boolean
         Dim process_messages As Boolean = False
         Dim getstr As String
-        Dim found1 As TZDUnit = GetTZDUnit(str)
-        If found1 Is Nothing Then
+        Dim unit As TZDUnit = GetTZDUnit(str)
+        If unit Is Nothing Then
             Return False
         End If
-        getstr = str.Replace("ADD DELAY_" & found1.playerid & ".", "").Trim
+        getstr = str.Replace("ADD DELAY_" & unit.playerid & ".", "").Trim
         Dim add_message As String = If(getstr.Contains("="), Left(getstr, getstr.IndexOf("=")).Trim(), getstr)
         If add_message = "TCPDATAPORT" Then
             Dim ports() As String = Split(GetSetState(getstr, "TCPDATAPORT"), ",")
             For i As Integer = 0 To ports.Count - 1
-                If found1.AddTcpDataPort(CInt(ports(i).Trim()), Nothing) Then
+                If unit.AddTcpDataPort(CInt(ports(i).Trim()), Nothing) Then
                     SendMessage("STATUS TCPDATAPORT " & ports(i) & " ADDED" & vbCrLf)
                 Else
                     SendMessage("STATUS TCPDATAPORT " & ports(i) & " FAILED" & vbCrLf)
@@ -356,7 +356,7 @@ Public Class tcpControl
         End If
 
         If process_messages Then
-            found1.SaveSetting()
+            unit.SaveSetting()
             Return True
         Else
             Return False
@@ -367,17 +367,17 @@ Public Class tcpControl
     Private Function process_set_messages(str As String) As Boolean
         Dim process_messages As Boolean = False
 
-        Dim found1 As TZDUnit = GetTZDUnit(str)
-        If found1 Is Nothing Then
+        Dim unit As TZDUnit = GetTZDUnit(str)
+        If unit Is Nothing Then
             Return False
         End If
-        Dim datacommands As String() = Split(str.Replace("SET DELAY_" & found1.playerid & ".", "").Trim, ",")
+        Dim datacommands As String() = Split(str.Replace("SET DELAY_" & unit.playerid & ".", "").Trim, ",")
         Dim redundantstr As String() = New String(datacommands.Count) {}
         For element As Integer = 0 To datacommands.Count - 1
             Dim setmessage As String = If(datacommands(element).Contains("="), Left(datacommands(element), datacommands(element).IndexOf("=")).Trim(), datacommands(element))
             If setmessage = "OFFSET" Then
 
-                found1.DelayTime = TimeSpan.Parse(GetSetState(datacommands(element), "OFFSET"))
+                unit.DelayTime = TimeSpan.Parse(GetSetState(datacommands(element), "OFFSET"))
                 process_messages = True
             ElseIf setmessage = "DELAYCONTROL" Then
 
@@ -386,7 +386,7 @@ Public Class tcpControl
                 If datacommands(element).Contains(".TX.") Then
                     Dim parts() As String = datacommands(element).Split(".")
                     Dim enableState As String = GetSetState(datacommands(element), "ENABLE")
-                    Dim dChannel As dataChannel = found1.dataPortList.Find(Function(x) x.controlid = CInt(parts(1)))
+                    Dim dChannel As dataChannel = unit.dataPortList.Find(Function(x) x.controlid = CInt(parts(1)))
                     If Not dChannel Is Nothing Then
                         If enableState.Contains("&") Then
                             For index2 As Integer = 0 To dChannel.senders.Count - 1
@@ -419,25 +419,25 @@ Public Class tcpControl
                     Dim parts() As String = datacommands(element).Split(".")
                     Dim enableState As String = GetSetState(datacommands(element), "ENABLE")
                     If enableState.Contains("&") Then
-                        For index2 As Integer = 0 To found1.dataPortList.Count - 1
+                        For index2 As Integer = 0 To unit.dataPortList.Count - 1
                             If enableState.Contains("TRUE") Then
-                                If found1.dataPortList(index2).controlid = Int(parts(1)) Then
-                                    found1.dataPortList(index2).enabled = True
+                                If unit.dataPortList(index2).controlid = Int(parts(1)) Then
+                                    unit.dataPortList(index2).enabled = True
                                 Else
-                                    found1.dataPortList(index2).enabled = False
+                                    unit.dataPortList(index2).enabled = False
                                 End If
                                 process_messages = True
                             ElseIf enableState.Contains("FALSE") Then
-                                If found1.dataPortList(index2).controlid = Int(parts(1)) Then
-                                    found1.dataPortList(index2).enabled = False
+                                If unit.dataPortList(index2).controlid = Int(parts(1)) Then
+                                    unit.dataPortList(index2).enabled = False
                                 Else
-                                    found1.dataPortList(index2).enabled = True
+                                    unit.dataPortList(index2).enabled = True
                                 End If
                                 process_messages = True
                             End If
                         Next
                     Else
-                        Dim customreceiver As List(Of dataChannel) = found1.dataPortList.FindAll(Function(x) x.controlid = CInt(parts(1)))
+                        Dim customreceiver As List(Of dataChannel) = unit.dataPortList.FindAll(Function(x) x.controlid = CInt(parts(1)))
                         If Not customreceiver Is Nothing Then
                             customreceiver.ForEach(Sub(x) x.enabled = enableState)
                             process_messages = True
@@ -450,7 +450,7 @@ Public Class tcpControl
 
         Next
         If process_messages Then
-            found1.SaveSetting()
+            unit.SaveSetting()
             Dim ja As New JArray()
             ja.Add(New JObject(New JProperty("refreshsettings", "{""status"":""refreshsettings""}")))
             RaiseEvent WebsocketSend(ja.ToString)
@@ -472,18 +472,18 @@ Public Class tcpControl
     Private Function process_get_messages(str As String) As Boolean
         Dim process_messages As Boolean = False
 
-        Dim found1 As TZDUnit = GetTZDUnit(str)
-        If found1 Is Nothing Then
+        Dim unit As TZDUnit = GetTZDUnit(str)
+        If unit Is Nothing Then
             Return False
         End If
-        Dim datacommands As String() = Split(str.Replace("GET DELAY_" & found1.playerid & ".", "").Trim, ",")
+        Dim datacommands As String() = Split(str.Replace("GET DELAY_" & unit.playerid & ".", "").Trim, ",")
 
 
         Dim redundantstr As String() = New String(datacommands.Count) {}
 
         For element As Integer = 0 To datacommands.Count - 1
             If datacommands(element).Trim = "OFFSET" Then
-                redundantstr(element) = "OFFSET=" & found1.DelayTime.ToString()
+                redundantstr(element) = "OFFSET=" & unit.DelayTime.ToString()
                 process_messages = True
             End If
         Next
@@ -503,7 +503,7 @@ Public Class tcpControl
             Next
         End If
         If realstring <> "" Then
-            SendMessage("STATUS DELAY_" & found1.playerid & "." & realstring & vbCrLf)
+            SendMessage("STATUS DELAY_" & unit.playerid & "." & realstring & vbCrLf)
 
         End If
         If process_messages Then
@@ -516,11 +516,11 @@ Public Class tcpControl
     Private Function process_sub_messages(str As String) As Boolean
         Dim process_messages As Boolean = False
 
-        Dim found1 As TZDUnit = GetTZDUnit(str)
-        If found1 Is Nothing Then
+        Dim unit As TZDUnit = GetTZDUnit(str)
+        If unit Is Nothing Then
             Return False
         End If
-        Dim datacommands As String() = Split(str.Replace("SUB DELAY_" & found1.playerid & ".", "").Trim, ",")
+        Dim datacommands As String() = Split(str.Replace("SUB DELAY_" & unit.playerid & ".", "").Trim, ",")
 
 
         Dim redundantstr As String() = New String(datacommands.Count) {}
@@ -553,7 +553,7 @@ Public Class tcpControl
             Next
         End If
         If realstring <> "" Then
-            SendMessage("SUB DELAY_" & found1.playerid & "." & realstring & vbCrLf)
+            SendMessage("SUB DELAY_" & unit.playerid & "." & realstring & vbCrLf)
 
         End If
         If process_messages Then
@@ -567,11 +567,11 @@ Public Class tcpControl
     Private Function process_unsub_messages(str As String) As Boolean
         Dim process_messages As Boolean = False
 
-        Dim found1 As TZDUnit = GetTZDUnit(str)
-        If found1 Is Nothing Then
+        Dim unit As TZDUnit = GetTZDUnit(str)
+        If unit Is Nothing Then
             Return False
         End If
-        Dim datacommands As String() = Split(str.Replace("UNSUB DELAY_" & found1.playerid & ".", "").Trim, ",")
+        Dim datacommands As String() = Split(str.Replace("UNSUB DELAY_" & unit.playerid & ".", "").Trim, ",")
 
 
         Dim redundantstr As String() = New String(datacommands.Count) {}
@@ -604,7 +604,7 @@ Public Class tcpControl
             Next
         End If
         If realstring <> "" Then
-            SendMessage("SUB DELAY_" & found1.playerid & "." & realstring & vbCrLf)
+            SendMessage("SUB DELAY_" & unit.playerid & "." & realstring & vbCrLf)
 
         End If
         If process_messages Then
