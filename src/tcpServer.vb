@@ -403,8 +403,10 @@ End Class
 
         _client.Close()
 
+        ' The close can end the pending read, whose close path removes the client and sets _clientIP to Nothing.
         SyncLock AllConnectedClientList
-            AllConnectedClients.Remove(_clientIP)
+            Dim clientIP = _clientIP
+            If clientIP IsNot Nothing Then AllConnectedClients.Remove(clientIP)
             AllConnectedClientList.Remove(Me)
         End SyncLock
 

@@ -125,19 +125,24 @@ Public Class TcpControlTests
         Assert.Equal({True, False}, ch1.senders.Select(Function(s) s.enabled))
         Assert.Equal({True, True}, ch2.senders.Select(Function(s) s.enabled))
 
-        ' Unit TCP data ports: added port listens and is saved; a second add of it fails.
-        Dim dataPort = FreePort()
-        Assert.Equal({"STATUS TCPDATAPORT " & dataPort & " ADDED", "STATUS TCPDATAPORT " & dataPort & " FAILED"},
-                     Cmd("ADD DELAY_" & Id & ".TCPDATAPORT=" & dataPort & "," & dataPort))
-        Assert.True(Listening(dataPort))
-        Assert.Equal(CStr(dataPort), SavedUnit().SelectSingleNode("TcpDataControlPort/port").InnerText)
-        Dim dataClient As New TcpClient("127.0.0.1", dataPort) With {.ReceiveTimeout = 3000}
-        Assert.True(SpinWait.SpinUntil(Function() tcpControlData.AllConnectedClientList.ToArray().Any(Function(x) x.port = dataPort), 3000))
-        Assert.Equal({"STATUS TCPDATAPORT " & dataPort & " DELETED", "STATUS TCPDATAPORT 1 DEL FAILED"},
-                     Cmd("DEL DELAY_" & Id & ".TCPDATAPORT=" & dataPort & ",1"))
-        Assert.False(Listening(dataPort))
-        Assert.Equal(0, dataClient.GetStream().Read(New Byte(0) {}, 0, 1)) ' its client was closed too
-        Assert.Null(SavedUnit().SelectSingleNode("TcpDataControlPort/port"))
+        ' Unit TCP data ports: an added port listens and is saved; a second add of it fails. DEL closes every
+        ' client of the port, also one whose read ends while DEL closes it; as that race goes either way,
+        ' several ports are added and deleted in turn.
+        Dim dataPort As Integer
+        For round = 1 To 4
+            dataPort = FreePort()
+            Assert.Equal({"STATUS TCPDATAPORT " & dataPort & " ADDED", "STATUS TCPDATAPORT " & dataPort & " FAILED"},
+                         Cmd("ADD DELAY_" & Id & ".TCPDATAPORT=" & dataPort & "," & dataPort))
+            Assert.True(Listening(dataPort))
+            Assert.Equal(CStr(dataPort), SavedUnit().SelectSingleNode("TcpDataControlPort/port").InnerText)
+            Dim dataClients = Enumerable.Range(0, 10).Select(Function(i) New TcpClient("127.0.0.1", dataPort) With {.ReceiveTimeout = 3000}).ToList()
+            Assert.True(SpinWait.SpinUntil(Function() tcpControlData.AllConnectedClientList.ToArray().Count(Function(x) x.port = dataPort) = dataClients.Count, 3000))
+            Assert.Equal({"STATUS TCPDATAPORT " & dataPort & " DELETED", "STATUS TCPDATAPORT 1 DEL FAILED"},
+                         Cmd("DEL DELAY_" & Id & ".TCPDATAPORT=" & dataPort & ",1"))
+            Assert.False(Listening(dataPort))
+            Assert.All(dataClients, Sub(c) Assert.Equal(0, c.GetStream().Read(New Byte(0) {}, 0, 1))) ' every client of the port was closed too
+            Assert.Null(SavedUnit().SelectSingleNode("TcpDataControlPort/port"))
+        Next
         Assert.Equal({"STATUS TCPCONTROLPORT " & controlPort & " DEL FAILED"}, Cmd("DEL DELAY_" & Id & ".TCPCONTROLPORT=" & controlPort))
         Assert.Equal({"ERROR IN COMMAND"}, Cmd("DEL DELAY_99.TCPDATAPORT=" & dataPort))
 
